@@ -1,0 +1,136 @@
+Imports Teigha.DatabaseServices
+Imports TORTERIO.TORTERIOTools
+Imports Teigha.Geometry
+
+''' <summary>
+''' Geometry helpers for splitting an area along a line and for flat distances. Errors are reported
+''' through TORTERIOMessaging, not thrown.
+''' </summary>
+Public Class TORTERIOMathTools
+    '
+    ''' <summary>
+    ''' Splitted area by move
+    ''' </summary>
+    ''' <param name="BaseCurve">base area as curve</param>
+    ''' <param name="BaseSplitLine">base split curve</param>
+    ''' <param name="DestArea">destination area</param>
+    ''' <param name="PntInResultArea">point in resultarea</param>
+    ''' <param name="MoveVector">move vector</param>
+    ''' <returns>splitted area as curve</returns>
+    ''' <remarks></remarks>
+    Public Shared Function getSplittedAreaByMove(ByRef BaseCurve As Curve,
+                                                 ByRef BaseSplitLine As Curve,
+                                                 ByVal DestArea As Double,
+                                                 ByVal PntInResultArea As Point2d,
+                                                 ByVal MoveVector As Vector2d) As Curve
+        '
+        Dim SplitCurve As Curve = Nothing
+        '
+        If BaseCurve IsNot Nothing AndAlso BaseCurve.Closed AndAlso
+            BaseCurve.Area > DestArea AndAlso DestArea > 0.0 AndAlso MoveVector.Length > 0.0 Then
+            '
+        ElseIf BaseCurve Is Nothing Then
+            '
+            TORTERIOMessaging.MessageAdd2("Keine Basisfläche angegeben", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+            '
+        ElseIf Not BaseCurve.Closed Then
+            '
+            TORTERIOMessaging.MessageAdd2("Basislinienzug ist keine Fläche (nicht geschlossen)", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+            '
+        ElseIf BaseCurve.Area <= DestArea Then
+            '
+            TORTERIOMessaging.MessageAdd2("Basisfläche ist kleiner als gewünschte Zielfläche", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+            '
+        ElseIf DestArea <= 0.0 Then
+            '
+            TORTERIOMessaging.MessageAdd2("gewünschte Zielfläche muss > 0 sein", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+            '
+        ElseIf MoveVector.Length <= 0.0 Then
+            '
+            TORTERIOMessaging.MessageAdd2("kein Richtungsvector definiert", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+            '
+        End If
+        '
+        Return SplitCurve
+        '
+    End Function
+    '
+    Private Shared Function getSplitCurve(ByRef BaseCurve As Curve, ByRef SplitLine As Curve, ByVal PntInResultArea As Point2d) As Curve
+        '
+        Dim SplitCurve As Curve = Nothing
+        ' Each check runs only while bOK is still True, so the first failure stops the later ones.
+        Dim bOK As Boolean = True
+        '
+        If BaseCurve IsNot Nothing AndAlso SplitLine IsNot Nothing Then
+            '
+            Dim SplitPnts As New Point3dCollection
+            '
+            Dim IntPointFrom As Integer = 0
+            Dim IntPointTo As Integer = 0
+            '
+            Try
+                '
+                Dim BaseEnt As Entity = BaseCurve
+                Dim SplitEnt As Entity = SplitLine
+                ' Only intersections that lie on both curves count. Points on the extension of the
+                ' split line are ignored.
+                Dim IntersectType As Intersect = Intersect.OnBothOperands
+                SplitPnts = TORTERIOAcTools.getIntersectPoints(BaseEnt, SplitEnt, IntersectType)
+                '
+                If bOK Then bOK = SplitPnts IsNot Nothing
+                ' Fewer than two intersections means the line does not cut across the area. This
+                ' case fails without a message.
+                If bOK Then bOK = SplitPnts.Count >= 2
+
+                ' More than two intersections would produce more than two pieces, so it is
+                ' rejected with a message.
+                If bOK AndAlso SplitPnts.Count > 2 Then
+                    '
+                    ' Aktuell abgelehnt:
+                    ' 
+                    bOK = False
+                    TORTERIOMessaging.MessageAdd2("Schnittlinie ergibt mehr als 2 Schnittpunkte mit Basisfläche, derzeit nicht unterstützt", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                    '
+                End If
+
+                If bOK Then
+                    '
+                End If
+
+            Catch em As System.Exception
+                '
+                TORTERIOMessaging.MessageAdd2("Fehler bei Schnittpunktberechnung", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                ' The message does not carry the exception details.
+                bOK = False
+                '
+            End Try
+
+        End If
+
+        ' Ensures the caller gets either a curve that passed every check or Nothing.
+        If Not bOK AndAlso SplitCurve IsNot Nothing Then
+            '
+            SplitCurve.Dispose()
+            SplitCurve = Nothing
+            '
+        End If
+        '
+        Return SplitCurve
+        '
+    End Function
+    '
+    '
+    ''' <summary>
+    ''' 2D Distance
+    ''' </summary>
+    ''' <param name="Pnt1">Point1</param>
+    ''' <param name="Pnt2">Point2</param>
+    ''' <returns>Distance 2D</returns>
+    ''' <remarks></remarks>
+    Public Shared Function getDistance2D(ByRef Pnt1 As Point3d, ByRef Pnt2 As Point3d) As Double
+        '
+        Return Math.Sqrt(Math.Pow((Pnt1.X - Pnt2.X), 2.0) + Math.Pow((Pnt1.Y - Pnt2.Y), 2.0))
+        '
+    End Function
+
+End Class
