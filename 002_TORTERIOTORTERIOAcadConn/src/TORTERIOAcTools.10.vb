@@ -1,7 +1,7 @@
 Imports Teigha
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
-Imports BricscadApp = Bricscad.ApplicationServices
+Imports BricscadAppServices = Bricscad.ApplicationServices
 Imports TORTERIO.TORTERIOTools
 Partial Public Class TORTERIOAcTools
     ''' <summary>

@@ -4,7 +4,7 @@ Imports BricscadDb
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports TORTERIO.TORTERIOTools.TORTERIOStringTools
-Imports TORTERIO.TORTERIOTools.TORTERIOMathTools
+Imports TORTERIO.TORTERIOAcadConn.TORTERIOMathTools
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 Imports TORTERIO.TORTERIOTools.TORTERIOSystemTools
 

@@ -143,14 +143,15 @@ Partial Public Class TORTERIOAcTools
      ''' <returns>Point3dCollection</returns>
      ''' <remarks></remarks>
      Public Shared Function cleanDuplicatePoints(ByRef PntColl As Point3dCollection, ByVal Tolerance As Double, ByVal RemoveLastIfEqualsStart As Boolean) As Point3dCollection
-         cleanDuplicatePoints = New Point3dCollection
+         Dim Result As New Point3dCollection
+         cleanDuplicatePoints = Result
          'hintereinanderfolgende doppelte Punkte entfernen
          If PntColl IsNot Nothing Then
              If PntColl.Count > 0 Then
                  For Each PI As Point3d In PntColl
                      ' Only neighbours are compared, so a point repeated later in the list is
                      ' kept. A gap must exceed Tolerance for the point to stay.
-                     If cleanDuplicatePoints.Count = 0 OrElse PI.DistanceTo(cleanDuplicatePoints(cleanDuplicatePoints.Count - 1)) > Tolerance Then
+                     If cleanDuplicatePoints.Count = 0 OrElse PI.DistanceTo(Result(cleanDuplicatePoints.Count - 1)) > Tolerance Then
                          cleanDuplicatePoints.Add(PI)
                      End If
                  Next
@@ -159,7 +160,7 @@ Partial Public Class TORTERIOAcTools
          ' Uses <= where the loop above uses >, so a point at exactly Tolerance from the start
          ' counts as equal here. If every point lay within Tolerance of the first, only one is
          ' left, and this step then returns an empty collection.
-         If RemoveLastIfEqualsStart AndAlso cleanDuplicatePoints.Count > 0 AndAlso cleanDuplicatePoints(cleanDuplicatePoints.Count - 1).DistanceTo(cleanDuplicatePoints(0)) <= Tolerance Then
+         If RemoveLastIfEqualsStart AndAlso cleanDuplicatePoints.Count > 0 AndAlso Result(cleanDuplicatePoints.Count - 1).DistanceTo(Result(0)) <= Tolerance Then
              'letzten Punkt entfernen falls er gleich dem Start ist
              cleanDuplicatePoints.RemoveAt(cleanDuplicatePoints.Count - 1)
          End If

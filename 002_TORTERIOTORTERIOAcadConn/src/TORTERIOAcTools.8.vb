@@ -465,7 +465,7 @@ Partial Public Class TORTERIOAcTools
                             ' Entities on layer "0" take the reference's properties. A ByBlock
                             ' colour (index 0) takes the reference's colour too, while any other
                             ' colour is restored after SetPropertiesFrom.
-                            If ent.Layer = "0" Then
+                            If DirectCast(ent, BrxDb.Entity).Layer = "0" Then
                                 If DirectCast(ent, BrxDb.Entity).ColorIndex = 0 Then
                                     DirectCast(ent, BrxDb.Entity).SetPropertiesFrom(BlRef)
                                 Else

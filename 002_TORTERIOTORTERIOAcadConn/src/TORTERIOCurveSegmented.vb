@@ -3,8 +3,8 @@ Imports Bricscad.DatabaseServices
 Imports Teigha.Geometry
 Imports Bricscad.EditorInput
 Imports Teigha.Colors
-Imports BricscadApp = Bricscad.ApplicationServices.Application
-Imports BricscadDb = Teigha.DatabaseServices
+Imports BricscadApplication = Bricscad.ApplicationServices.Application
+Imports TeighaDb = Teigha.DatabaseServices
 Imports TD = Teigha
 Imports System.Windows.Forms
 Imports System.Drawing
@@ -342,7 +342,7 @@ Public Class TORTERIOCurveSegmented
                             Dim EndP2D As Teigha.Geometry.Point2d = CA2D.EvaluatePoint(EndAng)
                             Dim Cen2D As Teigha.Geometry.Point2d = CA2D.Center
                             Dim StAng As Double = New Teigha.Geometry.Line2d(Cen2D, StP2D).Direction.Angle
-                            Dim Endang As Double = New Teigha.Geometry.Line2d(Cen2D, EndP2D).Direction.Angle
+                            Endang = New Teigha.Geometry.Line2d(Cen2D, EndP2D).Direction.Angle
                             Dim Cen3D As New Teigha.Geometry.Point3d(Cen2D.X, Cen2D.Y, CurveCasted.Elevation)
                             ' Polyline vertices and arc centres are in the polyline's own
                             ' coordinate system. They are moved to world coordinates only when the

@@ -4,11 +4,11 @@ Imports Teigha.Runtime
 Imports Teigha.Geometry
 Imports Teigha.DatabaseServices
 Imports Bricscad.EditorInput
-Imports BricscadDb = Teigha.DatabaseServices
+Imports TeighaDb = Teigha.DatabaseServices
 Imports BricscadGe = Teigha.Geometry
-Imports BricscadApp = Bricscad.ApplicationServices
+Imports BricscadAppServices = Bricscad.ApplicationServices
 Imports System.Math
-Imports TORTERIO.TORTERIOTools.TORTERIOAcTools
+Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
 
 Partial Public Class TORTERIODgmRaster
 
@@ -217,7 +217,7 @@ Partial Public Class TORTERIODgmRaster
 #Region "Grid XY"
     Private Function updateDgm_GridXY(ByRef TrAct As Transaction) As Boolean
         Dim doActivate As Boolean = True
-        Dim AcadDoc As BricscadApp.Document = getAcadDoc()
+        Dim AcadDoc As BricscadAppServices.Document = getAcadDoc()
         If Not AcadDoc Is Nothing Then
 
             ' The stages build on each other: outline, then XY grid, then heights. A stage is
@@ -249,7 +249,7 @@ Partial Public Class TORTERIODgmRaster
         Return IsValid_GridXY
     End Function
 
-    Private Function createGrid(ByRef AcadDoc As BricscadApp.Document, ByRef TrAct As Transaction) As Point3d(,)
+    Private Function createGrid(ByRef AcadDoc As BricscadAppServices.Document, ByRef TrAct As Transaction) As Point3d(,)
         'this one actually creates the grid after the Pnts have been created
         Dim HighestID = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         createGrid = Nothing
@@ -481,7 +481,7 @@ Partial Public Class TORTERIODgmRaster
 #Region "Grid_Z"
     Private Function updateDgm_GridZ(ByRef TrAct As Transaction) As Boolean
         Dim doActivate As Boolean = True
-        Dim AcadDoc As BricscadApp.Document = getAcadDoc()
+        Dim AcadDoc As BricscadAppServices.Document = getAcadDoc()
         If Not AcadDoc Is Nothing Then
             If Not IsValid_GridXY Then
                 'create the grid
@@ -505,7 +505,7 @@ Partial Public Class TORTERIODgmRaster
     ''' Heights are replaced only in Z. X and Y of each grid point stay as readDgmGrid returned
     ''' them.
     ''' </summary>
-    Private Function adjustGridHeights(ByRef AcadDoc As BricscadApp.Document, ByRef TrAct As Transaction) As Boolean
+    Private Function adjustGridHeights(ByRef AcadDoc As BricscadAppServices.Document, ByRef TrAct As Transaction) As Boolean
 
         Dim HighestID = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         Dim doactivate As Boolean = True

@@ -548,7 +548,7 @@ Partial Public Class TORTERIODgmRaster
                                    Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMinZ) AndAlso _
                                    Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMaxZ) Then
                                     'calculate and draw contours in specific contour intervals
-                                    Dim newCollectedContours As DBObjectCollection = myIsoline(ContMinZ, ContMaxZ, FacePts, pContourDistMinor)
+                                    Dim newCollectedContours As DBObjectCollection = calculateContours(Face)
                                     If newCollectedContours IsNot Nothing AndAlso newCollectedContours.Count > 0 Then
                                         For Each dbo As DBObject In newCollectedContours
                                             CollectedContoursBag.Add(dbo)
@@ -579,5 +579,12 @@ Partial Public Class TORTERIODgmRaster
         End If
     End Function
 #End Region
+
+    ''' <summary>
+    ''' Rounds a height to the accuracy that the class compares heights with (8 digits).
+    ''' </summary>
+    Private Shared Function getRndAcc(ByVal Value As Double) As Double
+        Return Math.Round(Value, 8)
+    End Function
 
 End Class

@@ -7,6 +7,8 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
 Imports TORTERIO.TORTERIOTools
+Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
+Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
 
 Imports System.Drawing
 

@@ -625,7 +625,16 @@ Partial Public Class TORTERIODgmRaster
             Private pPnts As Point3dCollection
             Private pZLevel As Double
             Private pLayerID As ObjectId
+            Private pIsValid As Boolean = True
 
+            ''' <summary>
+            ''' An empty contour line that addMyContourLines fills from the segments of one level.
+            ''' </summary>
+            Sub New()
+                pID = pNextID
+                pNextID += 1
+                pPnts = New Point3dCollection
+            End Sub
 
             ''' <summary>
             ''' Only the start and end points are kept, because joining segments compares their
@@ -683,5 +692,67 @@ Partial Public Class TORTERIODgmRaster
                     Return pZLevel
                 End Get
             End Property
+
+            ''' <summary>
+            ''' Joins the unused segments whose end meets the start or end of Target (within
+            ''' DgmPntTolerance), in one pass over Segments, and lists them in addContours. An
+            ''' empty Target starts with the first unused segment. A pass that joins nothing to an
+            ''' open line makes it invalid.
+            ''' </summary>
+            Friend Sub addMyContourLines(ByVal Segments As List(Of MyContourLine), ByVal addContours As List(Of MyContourLine), ByVal Target As MyContourLine)
+                Dim Tol As New Tolerance(DgmPntTolerance, DgmPntTolerance)
+                For Each Seg As MyContourLine In Segments
+                    If Seg.isUsed Then Continue For
+                    Dim TPnts As Point3dCollection = Target.pPnts
+                    If TPnts.Count = 0 Then
+                        TPnts.Add(Seg.pPnts(0))
+                        TPnts.Add(Seg.pPnts(1))
+                        Target.pZLevel = Seg.ZLevel
+                    ElseIf TPnts(TPnts.Count - 1).IsEqualTo(Seg.pPnts(0), Tol) Then
+                        TPnts.Add(Seg.pPnts(1))
+                    ElseIf TPnts(TPnts.Count - 1).IsEqualTo(Seg.pPnts(1), Tol) Then
+                        TPnts.Add(Seg.pPnts(0))
+                    ElseIf TPnts(0).IsEqualTo(Seg.pPnts(1), Tol) Then
+                        TPnts.Insert(0, Seg.pPnts(0))
+                    ElseIf TPnts(0).IsEqualTo(Seg.pPnts(0), Tol) Then
+                        TPnts.Insert(0, Seg.pPnts(1))
+                    Else
+                        Continue For
+                    End If
+                    Seg.isUsed = True
+                    addContours.Add(Seg)
+                    If Target.IsClosed Then Exit For
+                Next
+                If addContours.Count = 0 AndAlso Not Target.IsClosed Then Target.pIsValid = False
+            End Sub
+
+            ''' <summary>True when the joined points end where they start.</summary>
+            Friend ReadOnly Property IsClosed As Boolean
+                Get
+                    Return pPnts.Count > 2 AndAlso pPnts(0).IsEqualTo(pPnts(pPnts.Count - 1), New Tolerance(DgmPntTolerance, DgmPntTolerance))
+                End Get
+            End Property
+
+            ''' <summary>False once a join found no segment to add.</summary>
+            Friend ReadOnly Property IsValid As Boolean
+                Get
+                    Return pIsValid
+                End Get
+            End Property
+
+            ''' <summary>
+            ''' A new polyline through the joined points at the line's level, closed when the
+            ''' points end where they start.
+            ''' </summary>
+            Friend Function newContourPolyline() As Polyline
+                Dim NewPoly As New Polyline()
+                Dim LastIndex As Integer = If(IsClosed, pPnts.Count - 2, pPnts.Count - 1)
+                For i As Integer = 0 To LastIndex
+                    NewPoly.AddVertexAt(NewPoly.NumberOfVertices, New Point2d(pPnts(i).X, pPnts(i).Y), 0, 0, 0)
+                Next
+                NewPoly.Closed = IsClosed
+                NewPoly.Elevation = pZLevel
+                Return NewPoly
+            End Function
         End Class
     End Class

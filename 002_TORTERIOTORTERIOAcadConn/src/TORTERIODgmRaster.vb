@@ -1,5 +1,5 @@
 Imports TORTERIO.TORTERIOTools
-Imports BricscadDb = Teigha.DatabaseServices
+Imports TeighaDb = Teigha.DatabaseServices
 Imports BricscadGeom = Teigha.Geometry
 Imports BricscadColor = Teigha.Colors
 
@@ -23,8 +23,8 @@ Partial Public Class TORTERIODgmRaster
     Private pDgmBasePnt As BricscadGeom.Point3d = BricscadGeom.Point3d.Origin
     Private pDgmLayerName As String = "TORTERIODgm_DGM"            'on which layer is the DGM stored? The layer name of the blockref
     Private pDgmOutlineLayer As String = "TORTERIODgm_Outline"
-    Private pDgmBlockDefID As BricscadDb.ObjectId = BricscadDb.ObjectId.Null
-    Private pDgmBlockRefID As BricscadDb.ObjectId = BricscadDb.ObjectId.Null
+    Private pDgmBlockDefID As TeighaDb.ObjectId = TeighaDb.ObjectId.Null
+    Private pDgmBlockRefID As TeighaDb.ObjectId = TeighaDb.ObjectId.Null
     Private pDgmBlockRefTransform As BricscadGeom.Matrix3d
     'Gridprops
     Private pArrLenX As Int16 = -1
@@ -47,7 +47,7 @@ Partial Public Class TORTERIODgmRaster
     Private pContourDistMinor As Double = -1
     Private pContourDistMajor As Double = -1
     Private pShowBorderObj As Boolean = True
-    Private pOutlineObjHandle As BricscadDb.Handle = Nothing
+    Private pOutlineObjHandle As TeighaDb.Handle = Nothing
     Private pAngRad As Double = 0
     Private pGridSize As Double = -1
     Private pPointsForZEval As Integer = 5          'how many surrounding points to be considered for evaluation (home many closes)
@@ -96,10 +96,10 @@ Partial Public Class TORTERIODgmRaster
     ''' <param name="PntColl">Point collection with Z (absolute, NOT related to DGM base point)</param>
     ''' <param name="RadiusColl">optional point radii collection - required if only -Z coordinates are used</param>
     ''' <remarks></remarks>
-    Sub New(ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef TrAct As BricscadDb.Transaction,
+    Sub New(ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef TrAct As TeighaDb.Transaction,
             ByVal DgmName As String, ByVal DgmBasePnt As BricscadGeom.Point3d, ByVal DgmLayer As String, ByVal OutlineLayerName As String,
             ByRef PntColl As BricscadGeom.Point3dCollection, ByRef RadiusColl As BricscadGeom.DoubleCollection)
-        Dim AcadDocDB As BricscadDb.Database = AcadDoc.Database
+        Dim AcadDocDB As TeighaDb.Database = AcadDoc.Database
         pDgmName = DgmName
         pDgmBasePnt = DgmBasePnt
         ' Blank names keep the default layer, and other names are trimmed before use.
@@ -123,7 +123,7 @@ Partial Public Class TORTERIODgmRaster
     ''' <param name="PntColl">Point collection with Z (absolute, NOT related to DGM base point)</param>
     ''' <param name="RadiusColl">optional point radii collection - required if only -Z coordinates are used</param>
     ''' <remarks></remarks>
-    Sub New(ByRef AcadDocDB As BricscadDb.Database, ByRef TrAct As BricscadDb.Transaction,
+    Sub New(ByRef AcadDocDB As TeighaDb.Database, ByRef TrAct As TeighaDb.Transaction,
             ByVal DgmName As String, ByVal DgmBasePnt As BricscadGeom.Point3d, ByVal DgmLayer As String, ByVal OutlineLayerName As String,
             ByRef PntColl As BricscadGeom.Point3dCollection, ByRef RadiusColl As BricscadGeom.DoubleCollection)
         pDgmName = DgmName
@@ -145,12 +145,12 @@ Partial Public Class TORTERIODgmRaster
     ''' <param name="BlRefID">ID of the blockref, with XRecord information</param>
     ''' <param name="ThrowErrorIfNotValid">throw an error if the object is invalid, otherwise set pIsValid to false and show an error message</param>
     ''' <remarks></remarks>
-    Sub New(ByRef TrAct As BricscadDb.Transaction,
-                ByRef BlRefID As BricscadDb.ObjectId, ByVal ThrowErrorIfNotValid As Boolean)
+    Sub New(ByRef TrAct As TeighaDb.Transaction,
+                ByRef BlRefID As TeighaDb.ObjectId, ByVal ThrowErrorIfNotValid As Boolean)
         ' A failure at any step, including an ID that is not a block reference, ends with pIsValid
         ' False. With ThrowErrorIfNotValid set, the caller always gets the same exception message.
         Try
-            Dim tBlRef As BricscadDb.BlockReference = TrAct.GetObject(BlRefID, BricscadDb.OpenMode.ForRead)
+            Dim tBlRef As TeighaDb.BlockReference = TrAct.GetObject(BlRefID, TeighaDb.OpenMode.ForRead)
             ' With ThrowErrorIfNotValid False, read problems are reported as warnings instead of
             ' critical messages.
             If isDgmBlockNameValid(tBlRef.Name) AndAlso readDgmDetails_GeneralProperties(TrAct, tBlRef, ThrowErrorIfNotValid) Then
@@ -167,7 +167,7 @@ Partial Public Class TORTERIODgmRaster
     End Sub
 #End Region
 
-    Shared Function isValidDgm(ByRef TrAct As BricscadDb.Transaction, ByVal BlRefID As BricscadDb.ObjectId) As Boolean
+    Shared Function isValidDgm(ByRef TrAct As TeighaDb.Transaction, ByVal BlRefID As TeighaDb.ObjectId) As Boolean
         Dim Erg As Boolean = False
         Try
             Dim TestDgm As New TORTERIODgmRaster(TrAct, BlRefID, False)
@@ -187,8 +187,8 @@ Partial Public Class TORTERIODgmRaster
     ''' <param name="DgmName">desired DgmName</param>
     ''' <returns>The rerquested ISHDGMD object</returns>
     ''' <remarks></remarks>
-    Shared Function getDgmByName(ByRef AcadDocDB As BricscadDb.Database,
-                                 ByRef TrAct As BricscadDb.Transaction, ByVal DgmName As String) As TORTERIODgmRaster
+    Shared Function getDgmByName(ByRef AcadDocDB As TeighaDb.Database,
+                                 ByRef TrAct As TeighaDb.Transaction, ByVal DgmName As String) As TORTERIODgmRaster
         Throw New Exception("Not implemented yet")
     End Function
 
@@ -199,7 +199,7 @@ Partial Public Class TORTERIODgmRaster
     ''' <param name="TrAct">Current transaction</param>
     ''' <returns>List with Namestrings</returns>
     ''' <remarks></remarks>
-    Shared Function getDgmNameList(ByRef AcadDocDB As BricscadDb.Database, ByRef TrAct As BricscadDb.Transaction) As List(Of String)
+    Shared Function getDgmNameList(ByRef AcadDocDB As TeighaDb.Database, ByRef TrAct As TeighaDb.Transaction) As List(Of String)
         Throw New Exception("Not implemented yet")
     End Function
 #Region "General functions, DGM details"
@@ -256,8 +256,8 @@ Partial Public Class TORTERIODgmRaster
     End Function
 
 #Region "Handling XRecords in BlockDefs and BlockRefs"
-    Private Function readDgmDetails_GeneralProperties(ByRef TrAct As BricscadDb.Transaction,
-                                                      ByRef BlRef As BricscadDb.BlockReference, ByVal evalErrorAsCritical As Boolean) As Boolean
+    Private Function readDgmDetails_GeneralProperties(ByRef TrAct As TeighaDb.Transaction,
+                                                      ByRef BlRef As TeighaDb.BlockReference, ByVal evalErrorAsCritical As Boolean) As Boolean
         Dim Erg As Boolean = False
         ' Critical by default. Callers that do not want an exception downgrade messages to
         ' warnings.
@@ -266,15 +266,15 @@ Partial Public Class TORTERIODgmRaster
 
         If Not TrAct Is Nothing AndAlso Not BlRef Is Nothing AndAlso isDgmBlockNameValid(BlRef.Name) Then
             Try
-                Dim tBlockDef As BricscadDb.BlockTableRecord = TryCast(TrAct.GetObject(BlRef.BlockTableRecord, BricscadDb.OpenMode.ForRead), BricscadDb.BlockTableRecord)
+                Dim tBlockDef As TeighaDb.BlockTableRecord = TryCast(TrAct.GetObject(BlRef.BlockTableRecord, TeighaDb.OpenMode.ForRead), TeighaDb.BlockTableRecord)
                 If Not tBlockDef Is Nothing Then
                     If tBlockDef.ExtensionDictionary.IsValid Then
                         ' The DGM layer is always taken from the block reference, never from the
                         ' Xrecord, so moving the reference to another layer changes it.
                         pDgmLayerName = BlRef.Layer
-                        Dim BlDefExtDict As BricscadDb.DBDictionary = TrAct.GetObject(tBlockDef.ExtensionDictionary, BricscadDb.OpenMode.ForRead)
+                        Dim BlDefExtDict As TeighaDb.DBDictionary = TrAct.GetObject(tBlockDef.ExtensionDictionary, TeighaDb.OpenMode.ForRead)
                         If Not BlDefExtDict Is Nothing AndAlso BlDefExtDict.GetAt(XRecName_Properties).IsValid Then
-                            Dim GenPropRec As BricscadDb.Xrecord = TrAct.GetObject(BlDefExtDict.GetAt(XRecName_Properties), BricscadDb.OpenMode.ForRead)
+                            Dim GenPropRec As TeighaDb.Xrecord = TrAct.GetObject(BlDefExtDict.GetAt(XRecName_Properties), TeighaDb.OpenMode.ForRead)
                             If Not GenPropRec Is Nothing Then
                                 If Not GenPropRec.Data Is Nothing Then
                                     ' The IDs are set only when the property data exists. After a
@@ -284,7 +284,7 @@ Partial Public Class TORTERIODgmRaster
                                     ' The positions in this array are the storage contract and
                                     ' must match the Values array in saveDgmDetails_GeneralProps.
                                     ' Index 0 holds only the record name and is not read back.
-                                    Dim tValArr() As BricscadDb.TypedValue = GenPropRec.Data.AsArray
+                                    Dim tValArr() As TeighaDb.TypedValue = GenPropRec.Data.AsArray
                                     ' Grid lengths are Int16, so each grid axis can hold at most
                                     ' 32767 entries. -1 means the value has not been read yet.
                                     pArrLenX = tValArr(1).Value.ToString
@@ -303,7 +303,7 @@ Partial Public Class TORTERIODgmRaster
                                     pShowBorderObj = tValArr(7).Value.ToString
                                     ' The handle is read back as hexadecimal text. Example: "1A3"
                                     ' gives handle 419.
-                                    pOutlineObjHandle = New BricscadDb.Handle(Convert.ToInt64(tValArr(8).Value.ToString, 16))
+                                    pOutlineObjHandle = New TeighaDb.Handle(Convert.ToInt64(tValArr(8).Value.ToString, 16))
                                     pAngRad = Val(tValArr(9).Value.ToString.Replace(",", "."))           'just ensure proper conversion for DE-locale
                                     pGridSize = Val(tValArr(10).Value.ToString.Replace(",", "."))        'just ensure proper conversion for DE-locale
                                     pDgmName = tValArr(11).Value.ToString
@@ -359,15 +359,15 @@ Partial Public Class TORTERIODgmRaster
         End If
         Return Erg
     End Function
-    Private Function saveDgmDetails_GeneralProps(ByRef TrAct As BricscadDb.Transaction) As Boolean
+    Private Function saveDgmDetails_GeneralProps(ByRef TrAct As TeighaDb.Transaction) As Boolean
         Dim Erg As Boolean = True
         If pDgmBlockRefID.IsValid AndAlso Not pDgmBlockRefID.IsErased Then
             Try
-                Dim tBlockRef As BricscadDb.BlockReference = TrAct.GetObject(pDgmBlockRefID, BricscadDb.OpenMode.ForRead)
+                Dim tBlockRef As TeighaDb.BlockReference = TrAct.GetObject(pDgmBlockRefID, TeighaDb.OpenMode.ForRead)
                 ' The Xrecord does not store the DGM layer. Saving therefore moves the reference
                 ' to pDgmLayerName and creates that layer when it is missing.
                 If tBlockRef.Layer <> pDgmLayerName Then
-                    Dim LayerID As BricscadDb.ObjectId = TORTERIOAcTools.createLayer(TrAct, tBlockRef.Database, pDgmLayerName, 7, -1, 0, "", True, True, 0)
+                    Dim LayerID As TeighaDb.ObjectId = TORTERIOAcTools.createLayer(TrAct, tBlockRef.Database, pDgmLayerName, 7, -1, 0, "", True, True, 0)
                     If LayerID.IsValid Then
                         ' The reference was opened for read above and must be upgraded before its
                         ' layer can be changed.
@@ -382,44 +382,44 @@ Partial Public Class TORTERIODgmRaster
         End If
         If pDgmBlockDefID.IsValid AndAlso Not pDgmBlockDefID.IsErased Then
             Try
-                Dim tBlockDef As BricscadDb.BlockTableRecord = TrAct.GetObject(pDgmBlockDefID, BricscadDb.OpenMode.ForWrite)
+                Dim tBlockDef As TeighaDb.BlockTableRecord = TrAct.GetObject(pDgmBlockDefID, TeighaDb.OpenMode.ForWrite)
                 ' The first save on a new definition has no extension dictionary yet.
                 If Not tBlockDef.ExtensionDictionary.IsValid Then tBlockDef.CreateExtensionDictionary()
-                Dim DefExtDict As BricscadDb.DBDictionary = TrAct.GetObject(tBlockDef.ExtensionDictionary, BricscadDb.OpenMode.ForWrite)
+                Dim DefExtDict As TeighaDb.DBDictionary = TrAct.GetObject(tBlockDef.ExtensionDictionary, TeighaDb.OpenMode.ForWrite)
                 ' Indices 0 to 27 are read back by position in readDgmDetails_GeneralProperties.
                 ' Append new fields at the end and extend both methods together, or older drawings
                 ' shift every later field.
-                Dim Values(27) As BricscadDb.TypedValue
-                Values(0) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataAsciiString, XRecName_Properties)
-                Values(1) = New BricscadDb.TypedValue(400, pArrLenX)
-                Values(2) = New BricscadDb.TypedValue(400, pArrLenY)
-                Values(3) = New BricscadDb.TypedValue(BricscadDb.DxfCode.Bool, ShowTriang)
-                Values(4) = New BricscadDb.TypedValue(BricscadDb.DxfCode.Bool, ShowContour)
-                Values(5) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, ContourDistMnr)
-                Values(6) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, ContourDistMjr)
-                Values(7) = New BricscadDb.TypedValue(BricscadDb.DxfCode.Bool, ShowBorderObj)
-                Values(8) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataHandle, OutlineObjHandle)
-                Values(9) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, AngRad)
-                Values(10) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, GridSize)
-                Values(11) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataAsciiString, DgmName)
-                Values(12) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ColorRgb, GridColorMax.ToArgb)
-                Values(13) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ColorRgb, GridColorMin.ToArgb)
-                Values(14) = New BricscadDb.TypedValue(BricscadDb.DxfCode.Bool, DGMSmoothing)
-                Values(15) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, SmoothingMult0)
-                Values(16) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, SmoothingMult1)
-                Values(17) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, SmoothingMult2)
-                Values(18) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, SmoothingMult3)
-                Values(19) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, SmoothingMult4)
-                Values(20) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, SmoothingMult5)
-                Values(21) = New BricscadDb.TypedValue(BricscadDb.DxfCode.Bool, ShowColors)
-                Values(22) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataAsciiString, pDgmOutlineLayer)
-                Values(23) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataAsciiString, pDgmFaceLayerName)
-                Values(24) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataAsciiString, pDgmContourMnrLayerName)
-                Values(25) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataAsciiString, pDgmContourMjrLayerName)
-                Values(26) = New BricscadDb.TypedValue(400, pPointsForZEval)
-                Values(27) = New BricscadDb.TypedValue(BricscadDb.DxfCode.ExtendedDataReal, pPointsInfluenceRadius)
-                Dim ResBuf As New BricscadDb.ResultBuffer(Values)
-                Dim XRecDGM As New BricscadDb.Xrecord
+                Dim Values(27) As TeighaDb.TypedValue
+                Values(0) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataAsciiString, XRecName_Properties)
+                Values(1) = New TeighaDb.TypedValue(400, pArrLenX)
+                Values(2) = New TeighaDb.TypedValue(400, pArrLenY)
+                Values(3) = New TeighaDb.TypedValue(TeighaDb.DxfCode.Bool, ShowTriang)
+                Values(4) = New TeighaDb.TypedValue(TeighaDb.DxfCode.Bool, ShowContour)
+                Values(5) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, ContourDistMnr)
+                Values(6) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, ContourDistMjr)
+                Values(7) = New TeighaDb.TypedValue(TeighaDb.DxfCode.Bool, ShowBorderObj)
+                Values(8) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataHandle, OutlineObjHandle)
+                Values(9) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, AngRad)
+                Values(10) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, GridSize)
+                Values(11) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataAsciiString, DgmName)
+                Values(12) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ColorRgb, GridColorMax.ToArgb)
+                Values(13) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ColorRgb, GridColorMin.ToArgb)
+                Values(14) = New TeighaDb.TypedValue(TeighaDb.DxfCode.Bool, DGMSmoothing)
+                Values(15) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, SmoothingMult0)
+                Values(16) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, SmoothingMult1)
+                Values(17) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, SmoothingMult2)
+                Values(18) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, SmoothingMult3)
+                Values(19) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, SmoothingMult4)
+                Values(20) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, SmoothingMult5)
+                Values(21) = New TeighaDb.TypedValue(TeighaDb.DxfCode.Bool, ShowColors)
+                Values(22) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataAsciiString, pDgmOutlineLayer)
+                Values(23) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataAsciiString, pDgmFaceLayerName)
+                Values(24) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataAsciiString, pDgmContourMnrLayerName)
+                Values(25) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataAsciiString, pDgmContourMjrLayerName)
+                Values(26) = New TeighaDb.TypedValue(400, pPointsForZEval)
+                Values(27) = New TeighaDb.TypedValue(TeighaDb.DxfCode.ExtendedDataReal, pPointsInfluenceRadius)
+                Dim ResBuf As New TeighaDb.ResultBuffer(Values)
+                Dim XRecDGM As New TeighaDb.Xrecord
 
                 ' SetAt under the same key replaces the previous properties record, so every save
                 ' rewrites the full set of fields.
@@ -440,17 +440,17 @@ Partial Public Class TORTERIODgmRaster
     End Function
 #End Region
 
-    Sub eraseDGM(ByRef TrAct As BricscadDb.Transaction)
+    Sub eraseDGM(ByRef TrAct As TeighaDb.Transaction)
         Try
             If pDgmBlockDefID.IsValid AndAlso Not pDgmBlockDefID.IsErased Then
-                Dim tBlockDef As BricscadDb.BlockTableRecord = TrAct.GetObject(pDgmBlockDefID, BricscadDb.OpenMode.ForWrite)
+                Dim tBlockDef As TeighaDb.BlockTableRecord = TrAct.GetObject(pDgmBlockDefID, TeighaDb.OpenMode.ForWrite)
                 ' All references are erased before the definition, so no reference is left
                 ' pointing at an erased definition.
-                Dim IDs As BricscadDb.ObjectIdCollection = tBlockDef.GetBlockReferenceIds(True, True)
+                Dim IDs As TeighaDb.ObjectIdCollection = tBlockDef.GetBlockReferenceIds(True, True)
                 If Not IDs Is Nothing Then
-                    For Each ID As BricscadDb.ObjectId In IDs
+                    For Each ID As TeighaDb.ObjectId In IDs
                         If ID.IsValid AndAlso Not ID.IsErased Then
-                            TrAct.GetObject(ID, BricscadDb.OpenMode.ForWrite).Erase()
+                            TrAct.GetObject(ID, TeighaDb.OpenMode.ForWrite).Erase()
                         End If
                     Next
                 End If
@@ -459,7 +459,7 @@ Partial Public Class TORTERIODgmRaster
             ' This reference may already be erased by the loop above, and the IsErased check then
             ' skips it.
             If pDgmBlockRefID.IsValid AndAlso Not pDgmBlockRefID.IsErased Then
-                TrAct.GetObject(pDgmBlockRefID, BricscadDb.OpenMode.ForWrite).Erase()
+                TrAct.GetObject(pDgmBlockRefID, TeighaDb.OpenMode.ForWrite).Erase()
             End If
             ' If an exception is raised, this line is never reached and pIsValid keeps its
             ' previous value.

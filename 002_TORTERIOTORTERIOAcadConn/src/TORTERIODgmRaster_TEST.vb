@@ -37,7 +37,7 @@ Public Class TORTERIODgmRaster_TEST
         '
         Try
             '
-            AcadDoc = Application.DocumentManager.MdiActiveDocument
+            AcadDoc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
             ' The lock is held for the whole command and released in Finally, after the
             ' transaction has been disposed.
             AcadDocLock = AcadDoc.LockDocument

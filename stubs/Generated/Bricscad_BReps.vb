@@ -1,0 +1,18 @@
+' Stand-in for the CAD host's API (namespace Bricscad.BReps): compile stubs generated from the
+' inventory of the members that the project calls. A member whose job is not served yet
+' throws NotImplementedException naming itself; the working members live in stubs/Host.
+
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports Teigha.Runtime
+Imports Teigha.Colors
+Imports Teigha.GraphicsInterface
+Imports Teigha.GraphicsSystem
+Imports Teigha.Export_Import
+Imports Bricscad.ApplicationServices
+Imports Bricscad.EditorInput
+Imports BricscadApp
+Imports BricscadDb
+
+Namespace Bricscad.BReps
+End Namespace
