@@ -6,7 +6,7 @@ Public Class LayoutExportTests
         Using d As New TestDrawing()
             d.RunShell("TORTERIO_Layouts2PDF", d.Source, d.Target)
             Assert.Equal({"house_000_Plan.pdf", "house_001_Detail.pdf"}, d.OutputFiles())
-            ' Plan reaches 420,297; the viewport and the frozen circle lie further out but are left out.
+            ' Plan reaches 420,297; the viewport, the frozen circle and the xref lie further out but are left out.
             Assert.Equal("/MediaBox [-10 -10 1213 854]", TestDrawing.MediaBox(Path.Combine(d.OutputFolder, "house_000_Plan.pdf")))
             ' Detail reaches 287,200; the line on the non-plotting layer is left out.
             Assert.Equal("/MediaBox [-10 -10 836 579]", TestDrawing.MediaBox(Path.Combine(d.OutputFolder, "house_001_Detail.pdf")))

@@ -14,12 +14,15 @@ Public Class TestDrawing
         "LAYER name=0" & vbLf &
         "LAYER name=Hidden frozen=1" & vbLf &
         "LAYER name=NoPlot plottable=0" & vbLf &
+        "BLOCK name=Site xref=site.dwg" & vbLf &
+        "  LINE start=0,0 end=10,10" & vbLf &
         "MODEL" & vbLf &
         "  LINE start=0,0 end=5000,3000" & vbLf &
         "LAYOUT name=Plan taborder=1 limits=0,0,420,297" & vbLf &
         "  LINE start=0,0 end=420,297" & vbLf &
         "  VIEWPORT center=400,400 width=500 height=300" & vbLf &
         "  CIRCLE center=900,900 radius=50 layer=Hidden" & vbLf &
+        "  INSERT block=Site position=1000,1000" & vbLf &
         "LAYOUT name=Detail taborder=2 limits=0,0,297,210" & vbLf &
         "  LINE start=10,10 end=287,200" & vbLf &
         "  LINE start=0,0 end=600,600 layer=NoPlot" & vbLf
