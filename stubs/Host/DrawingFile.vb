@@ -72,6 +72,7 @@ Namespace HostShell
         ''' <summary>Reads the file into a new database that holds only its root tables.</summary>
         Public Shared Sub Read(db As Database, fileName As String)
             Dim owner As BlockTableRecord = Nothing
+            Dim defaultsDone As Boolean = False
             Dim lineNo As Integer = 0
             For Each raw As String In IO.File.ReadAllLines(fileName)
                 lineNo += 1
@@ -92,6 +93,11 @@ Namespace HostShell
                     If eq < 0 Then Throw New FormatException(fileName & "(" & lineNo & "): property without '=': " & w(i))
                     props(w(i).Substring(0, eq)) = w(i).Substring(eq + 1)
                 Next
+                ' Layer 0 and model space come before the first layout or entity.
+                If kind <> "LAYER" AndAlso kind <> "BLOCK" AndAlso Not defaultsDone Then
+                    EnsureDefaults(db)
+                    defaultsDone = True
+                End If
                 Try
                     Select Case kind
                         Case "LAYER"
@@ -107,10 +113,8 @@ Namespace HostShell
                             If props.ContainsKey("origin") Then owner.Origin = ParsePoint(props("origin"))
                             db.BlockTable.AddRecord(owner, handle)
                         Case "MODEL"
-                            EnsureDefaults(db)
                             owner = CType(db.FindLayout("Model").BlockTableRecordId.Target, BlockTableRecord)
                         Case "LAYOUT"
-                            EnsureDefaults(db)
                             Dim lay As Layout = db.AddLayout(Prop(props, "name", "Layout"), CInt(Prop(props, "taborder", db.Layouts.Count().ToString())), handle)
                             If props.ContainsKey("limits") Then
                                 Dim v As Double() = props("limits").Split(","c).Select(Function(x) Num(x)).ToArray()
@@ -118,7 +122,6 @@ Namespace HostShell
                             End If
                             owner = CType(lay.BlockTableRecordId.Target, BlockTableRecord)
                         Case Else
-                            EnsureDefaults(db)
                             If owner Is Nothing Then owner = CType(db.FindLayout("Model").BlockTableRecordId.Target, BlockTableRecord)
                             Dim ent As Entity = ReadEntity(db, kind, props)
                             owner.AppendRead(ent, handle)

@@ -119,6 +119,7 @@ Namespace HostShell
             Catch ex As TargetInvocationException
                 output.WriteLine("Error in command " & name & ": " & ex.InnerException.GetType().Name & ": " & ex.InnerException.Message)
             End Try
+            doc.Editor.OnCommandEnded()
         End Sub
 
     End Module
