@@ -1,0 +1,45 @@
+Imports TORTERIO.TORTERIOAcadConn
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports Bricscad.ApplicationServices
+
+''' <summary>The library's drag jigs, fed with the values a user types while dragging.</summary>
+Public Class JigTests
+
+    Private Const Drawing As String =
+        "MODEL" & vbLf &
+        "  LINE 100 start=0,0 end=10,0" & vbLf &
+        "  CIRCLE 101 center=5,5 radius=2" & vbLf
+
+    Private Shared Function Target(db As Database, handle As Long) As DBObject
+        Dim id As ObjectId
+        db.TryGetObjectId(New Handle(handle), id)
+        Return id.GetObject(OpenMode.ForRead)
+    End Function
+
+    <Fact>
+    Public Sub MoveEnt_EachEntityFollowsTheDraggedPoint_ACancelledDragReturnsFalse()
+        Using d As New TestDrawing(Drawing)
+            HostShell.Console.Output = New StringWriter()
+            HostShell.Console.Input = New StringReader("7,2" & vbLf & "3,4" & vbLf)
+            Dim doc As Document = Application.DocumentManager.Open(d.Name)
+            Try
+                Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                    Dim line As Entity = Target(doc.Database, &H100)
+                    Dim circle As Entity = Target(doc.Database, &H101)
+                    Dim ret As Point3d
+                    Assert.True(TORTERIOAcJig.moveEnt(tr, doc.Editor, line, "", Point3d.Origin, ret))
+                    Assert.Equal(New Point3d(7, 2, 0), ret)
+                    Assert.True(TORTERIOAcJig.moveEnt(tr, doc.Editor, circle, "", New Point3d(5, 5, 0), ret))
+                    Assert.False(TORTERIOAcJig.moveEnt(tr, doc.Editor, line, "", New Point3d(7, 2, 0), ret))
+                    Assert.Equal(New Point3d(3, 4, 0), ret)
+                    Assert.Equal(New Point3d(17, 2, 0), CType(line, Line).EndPoint)
+                    Assert.Equal(New Point3d(3, 4, 0), CType(circle, Circle).Center)
+                End Using
+            Finally
+                Application.DocumentManager.Close(doc)
+            End Try
+        End Using
+    End Sub
+
+End Class
