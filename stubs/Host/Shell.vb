@@ -114,6 +114,7 @@ Namespace HostShell
                     pInstances(m.DeclaringType) = target
                 End If
             End If
+            doc.Editor.OnCommandStarted()
             Try
                 m.Invoke(target, Nothing)
             Catch ex As TargetInvocationException
