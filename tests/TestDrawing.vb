@@ -42,11 +42,12 @@ Public Class TestDrawing
         Name = Source & "\plans\house.dwg"
     End Sub
 
-    ''' <summary>Runs the shell on the drawing with the plug-in loaded; returns what it printed.</summary>
+    ''' <summary>Runs the shell on the drawing with the plug-in and its library loaded; returns what it printed.</summary>
     Public Function RunShell(ParamArray lines As String()) As String
         Dim plugin As String = GetType(MiveLor.cMain).Assembly.Location
+        Dim library As String = GetType(TORTERIO.TORTERIOAcadConn.TORTERIOAcConn).Assembly.Location
         Dim output As New StringWriter()
-        HostShell.Program.Run({Name, "--netload", plugin}, New StringReader(String.Join(vbLf, lines) & vbLf), output)
+        HostShell.Program.Run({Name, "--netload", plugin, "--netload", library}, New StringReader(String.Join(vbLf, lines) & vbLf), output)
         Return output.ToString()
     End Function
 
