@@ -504,7 +504,7 @@ Public Module AcadVersionSpecific
                                                              Teigha.GraphicsInterface.AutoTransform.None, _
                                                               Teigha.Geometry.Matrix3d.Identity)
 
-            Dim materialTexture = New Teigha.GraphicsInterface.MaterialTexture()
+            Dim materialTexture = New Teigha.GraphicsInterface.ImageFileTexture() With {.SourceFileName = TextureFileName}
             Dim materialMap = New Teigha.GraphicsInterface.MaterialMap(Teigha.GraphicsInterface.Source.File, _
                                                    materialTexture, scaleFactor, mapper)
 

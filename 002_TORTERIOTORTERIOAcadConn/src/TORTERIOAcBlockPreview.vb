@@ -31,6 +31,7 @@ Public Class TORTERIOAcBlockPreview
       Dim aModel As Model = Nothing
       Try
         acEd = AcadDoc.Editor
+        acTrans = AcadDoc.Database.TransactionManager.StartTransaction()
         Dim btr As BlockTableRecord = TORTERIOAcTools.getBlockDef(acTrans, AcadDoc.Database, BlockName, OpenMode.ForRead)
         If Not btr Is Nothing Then
           If btr.HasPreviewIcon Then

@@ -114,7 +114,7 @@ Partial Public Class TORTERIOAcTools
                     ' A path starting with \\ is kept as is. A path failing this test is resolved
                     ' against the drawing's folder. Example: drawing D:\p\a.dwg and xref .\b.dwg
                     ' give D:\p\.\b.dwg, with the dot segment not normalized.
-                    If Xrefdir.StartsWith("\\") OrElse Xrefdir.Substring(2, 1) = ":" Then
+                    If Xrefdir.StartsWith("\\") OrElse Xrefdir.Substring(1, 1) = ":" Then
                         RetColl.Add(Xrefdir)
                     Else
                         RetColl.Add(System.IO.Path.Combine(getDirName(AcadDocDB.Filename), Xrefdir))

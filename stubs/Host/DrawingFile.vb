@@ -12,7 +12,7 @@
 '   LINE start= end=             CIRCLE center= radius=       ARC center= radius= start= end=
 '   PLINE vertices=x,y[,bulge];x,y[,bulge];... closed=0|1 elevation=
 '   TEXT position= height= rotation= value=                   POINT position=
-'   VIEWPORT center= width= height=                           INSERT block= position= scale= rotation=
+'   VIEWPORT center= width= height= [frozen=layer;layer...]   INSERT block= position= scale= rotation=
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
@@ -172,7 +172,9 @@ Namespace HostShell
                 Case "POINT"
                     Return New DBPoint(ParsePoint(props("position")))
                 Case "VIEWPORT"
-                    Return New Viewport With {.CenterPoint = ParsePoint(props("center")), .Width = Num(props("width")), .Height = Num(props("height"))}
+                    Dim vp As New Viewport With {.CenterPoint = ParsePoint(props("center")), .Width = Num(props("width")), .Height = Num(props("height"))}
+                    If props.ContainsKey("frozen") Then vp.FreezeLayersInViewport(props("frozen").Split(";"c).Select(Function(n) db.LayerTable(n)).GetEnumerator())
+                    Return vp
                 Case "INSERT"
                     Dim br As New BlockReference(ParsePoint(props("position")), db.BlockTable(props("block")))
                     Dim s As Double = Num(Prop(props, "scale", "1"))
@@ -254,7 +256,8 @@ Namespace HostShell
                         s = "POINT position=" & Fmt(CType(e, DBPoint).Position)
                     Case TypeOf e Is Viewport
                         Dim x As Viewport = CType(e, Viewport)
-                        s = "VIEWPORT center=" & Fmt(x.CenterPoint) & " width=" & Fmt(x.Width) & " height=" & Fmt(x.Height)
+                        s = "VIEWPORT center=" & Fmt(x.CenterPoint) & " width=" & Fmt(x.Width) & " height=" & Fmt(x.Height) &
+                            If(x.pFrozenLayers.Count > 0, " frozen=" & Quote(String.Join(";", x.pFrozenLayers.Select(Function(id) CType(id.Target, LayerTableRecord).Name))), "")
                     Case TypeOf e Is BlockReference
                         Dim x As BlockReference = CType(e, BlockReference)
                         s = "INSERT block=" & Quote(x.Name) & " position=" & Fmt(x.Position) & " scale=" & Fmt(x.ScaleFactors.X) & " rotation=" & FmtDeg(x.Rotation)

@@ -85,4 +85,13 @@ Namespace Teigha.Colors
         ByAlpha = 2
     End Enum
 
+    ''' <summary>A colour as one packed value.</summary>
+    Partial Public Structure EntityColor
+        Private ReadOnly pValue As Integer
+
+        Public Sub New(value As Integer)
+            pValue = value
+        End Sub
+    End Structure
+
 End Namespace
