@@ -498,11 +498,7 @@ Public Class TORTERIOAcConn
         On Error Resume Next
         ' Any error in the conversion leaves Result at the default point (0,0,0).
         Dim Result As New Teigha.Geometry.Point3d, Pnt As New Teigha.Geometry.Point3d
-        If running32BIT(False) Then
-            AcadVersionSpecific.acedCoordFromPixelToWorld32(0, New System.Drawing.Point(ScreenX, ScreenY), Pnt)
-        Else
-            AcadVersionSpecific.acedCoordFromPixelToWorld64(0, New System.Drawing.Point(ScreenX, ScreenY), Pnt)
-        End If
+        Pnt = AcadVersionSpecific.acedCoordFromPixelToWorld(AcadDocEditor_Current, New System.Drawing.Point(ScreenX, ScreenY), 0)
         If Err.Number = 0 Then Result = Pnt
         On Error GoTo 0
         Return Result
@@ -511,11 +507,7 @@ Public Class TORTERIOAcConn
     Public Shared Function getScreenCoordsFromWorldCoords(ByVal Pnt As Teigha.Geometry.Point3d) As System.Drawing.Point
         Dim Result As System.Drawing.Point
         Dim PointScr As System.Drawing.Point
-        If running32BIT(False) Then
-            AcadVersionSpecific.acedCoordFromWorldToPixel32(0, Pnt, PointScr)
-        Else
-            AcadVersionSpecific.acedCoordFromWorldToPixel64(0, Pnt, PointScr)
-        End If
+        PointScr = AcadVersionSpecific.acedCoordFromWorldToPixel(AcadDocEditor_Current, Pnt, 0)
         If Err.Number = 0 Then Result = PointScr
         Return Result
     End Function

@@ -19,8 +19,5 @@ Namespace Bricscad.Internal
         Public Shared Function EntLast() As ObjectId
             Throw New NotImplementedException("Utils.EntLast")
         End Function
-        Public Shared Sub SetFocusToDwgView()
-            Throw New NotImplementedException("Utils.SetFocusToDwgView")
-        End Sub
     End Class
 End Namespace

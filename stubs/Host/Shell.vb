@@ -2,8 +2,11 @@
 ' command line (or a new drawing), loads each plug-in assembly given with --netload, registers
 ' the methods marked with CommandMethod, and then reads standard input line by line: outside a
 ' prompt a line is a command name; inside a prompt it is the answer. Its own commands:
-' SAVEAS <file> writes the drawing text file, QUIT ends the shell.
+' SAVEAS <file> writes the drawing text file, QUIT ends the shell. A command that a plug-in sends
+' runs like a typed one: AcadDocument.SendCommand types its lines ahead of the input, and
+' Editor.Command runs one at once (SentCommand).
 Imports System.Reflection
+Imports System.Threading
 Imports Bricscad.ApplicationServices
 
 Namespace HostShell
@@ -13,16 +16,152 @@ Namespace HostShell
         Private Sub New()
         End Sub
 
+        Private Shared pOutput As New CommandLine(System.Console.Out)
+
         Public Shared Property Input As IO.TextReader = System.Console.In
-        Public Shared Property Output As IO.TextWriter = System.Console.Out
+
+        ''' <summary>Lines that are read before the input, as if they had been typed.</summary>
+        Friend Shared ReadOnly TypedAhead As New Queue(Of String)
+
+        Public Shared Property Output As IO.TextWriter
+            Get
+                Return pOutput
+            End Get
+            Set(value As IO.TextWriter)
+                pOutput = If(TryCast(value, CommandLine), New CommandLine(value))
+            End Set
+        End Property
+
+        ''' <summary>The last line written that is not blank (LASTPROMPT).</summary>
+        Friend Shared ReadOnly Property LastLine As String
+            Get
+                Return pOutput.LastLine
+            End Get
+        End Property
+
+        ''' <summary>The next line typed ahead or of the input; Nothing at the end of input.</summary>
+        Friend Shared Function ReadLine() As String
+            If TypedAhead.Count > 0 Then Return TypedAhead.Dequeue()
+            Return Input.ReadLine()
+        End Function
 
         ''' <summary>Prints the message, reads the answer and echoes it; Nothing at the end of input.</summary>
         Public Shared Function Prompt(message As String) As String
             Output.Write(message & ": ")
-            Dim line As String = Input.ReadLine()
+            Dim line As String = SentCommand.NextValue()
+            If line Is Nothing Then line = ReadLine()
             Output.WriteLine(If(line, "*Cancel*"))
             Return line
         End Function
+    End Class
+
+    ''' <summary>The command line: passes the text on and keeps its last line that is not blank.</summary>
+    Friend NotInheritable Class CommandLine
+        Inherits IO.TextWriter
+
+        Private ReadOnly pInner As IO.TextWriter
+        Private ReadOnly pLine As New Text.StringBuilder()
+        Private pLast As String = ""
+
+        Friend Sub New(inner As IO.TextWriter)
+            pInner = inner
+        End Sub
+
+        Public Overrides ReadOnly Property Encoding As Text.Encoding
+            Get
+                Return pInner.Encoding
+            End Get
+        End Property
+
+        Public Overrides Sub Write(value As Char)
+            pInner.Write(value)
+            If value <> vbCr AndAlso value <> vbLf Then
+                pLine.Append(value)
+            ElseIf pLine.ToString().Trim().Length > 0 Then
+                pLast = pLine.ToString()
+                pLine.Clear()
+            End If
+        End Sub
+
+        Public Overrides Sub Flush()
+            pInner.Flush()
+        End Sub
+
+        Friend ReadOnly Property LastLine As String
+            Get
+                Return If(pLine.ToString().Trim().Length > 0, pLine.ToString(), pLast)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' A command that a plug-in runs with Editor.Command. It runs on a thread of its own, by turns
+    ''' with the thread that sent it: the sender waits until the command has ended or asks for a value
+    ''' that has not been sent yet, and the next send goes on with it. A value "\" is read from the
+    ''' input. When the sender's own command ends, the sent command reads what it still asks from the input.
+    ''' </summary>
+    Friend NotInheritable Class SentCommand
+        Private Shared ReadOnly pRunning As New List(Of SentCommand)
+        Private ReadOnly pSender As Thread = Thread.CurrentThread
+        Private ReadOnly pValues As New Queue(Of String)
+        Private ReadOnly pToCommand As New SemaphoreSlim(0)
+        Private ReadOnly pToSender As New SemaphoreSlim(0)
+        Private pThread As Thread
+        Private pReleased As Boolean
+
+        ''' <summary>Sends the values to the command that this thread sent and that still runs, or runs the first as a command line.</summary>
+        Friend Shared Sub Send(values As IList(Of String))
+            Dim c As SentCommand = pRunning.Find(Function(r) r.pSender Is Thread.CurrentThread)
+            If c Is Nothing Then
+                If values.Count = 0 Then Return
+                c = New SentCommand()
+                For Each v As String In values.Skip(1)
+                    c.pValues.Enqueue(v)
+                Next
+                c.pThread = New Thread(Sub() c.Run(values(0))) With {.IsBackground = True}
+                pRunning.Add(c)
+                c.pThread.Start()
+            Else
+                For Each v As String In values
+                    c.pValues.Enqueue(v)
+                Next
+                c.pToCommand.Release()
+            End If
+            c.pToSender.Wait()
+        End Sub
+
+        Private Sub Run(line As String)
+            Try
+                Program.RunLine(line)
+            Catch ex As Exception
+                Console.Output.WriteLine("Error: " & ex.Message)
+            Finally
+                pRunning.Remove(Me)
+                pToSender.Release()
+            End Try
+        End Sub
+
+        ''' <summary>The next value sent to the command on this thread; Nothing when the input answers.</summary>
+        Friend Shared Function NextValue() As String
+            Dim c As SentCommand = pRunning.Find(Function(r) r.pThread Is Thread.CurrentThread)
+            If c Is Nothing Then Return Nothing
+            While c.pValues.Count = 0 AndAlso Not c.pReleased
+                c.pToSender.Release()
+                c.pToCommand.Wait()
+            End While
+            If c.pValues.Count = 0 Then Return Nothing
+            Dim value As String = c.pValues.Dequeue()
+            Return If(value = "\", Nothing, value)
+        End Function
+
+        ''' <summary>Lets the command that this thread sent read from the input, and waits for its end.</summary>
+        Friend Shared Sub Release()
+            Dim c As SentCommand = pRunning.Find(Function(r) r.pSender Is Thread.CurrentThread)
+            If c Is Nothing Then Return
+            c.pReleased = True
+            c.pToCommand.Release()
+            c.pToSender.Wait()
+        End Sub
     End Class
 
     Public Module Program
@@ -40,6 +179,7 @@ Namespace HostShell
             Console.Output = output
             pCommands.Clear()
             pInstances.Clear()
+            Console.TypedAhead.Clear()
             Dim drawing As String = ""
             Dim plugins As New List(Of String)
             Dim i As Integer = 0
@@ -52,9 +192,8 @@ Namespace HostShell
                     i += 1
                 End If
             End While
-            Dim doc As Document
             Try
-                doc = Application.DocumentManager.Open(drawing)
+                Application.DocumentManager.Open(drawing)
                 For Each p As String In plugins
                     NetLoad(Assembly.LoadFrom(p))
                 Next
@@ -66,18 +205,17 @@ Namespace HostShell
             Try
                 While True
                     output.Write("Command: ")
-                    Dim line As String = input.ReadLine()
+                    Dim line As String = Console.ReadLine()
                     If line Is Nothing Then Exit While
                     line = line.Trim()
                     output.WriteLine(line)
-                    If line.Length = 0 Then Continue While
-                    Dim name As String = line.Split(" "c)(0)
-                    Dim rest As String = line.Substring(name.Length).Trim()
-                    If name.ToUpperInvariant() = "QUIT" Then Exit While
-                    RunCommand(doc, name, rest)
+                    If line.ToUpperInvariant() = "QUIT" Then Exit While
+                    RunLine(line)
                 End While
             Finally
-                Application.DocumentManager.Close(doc)
+                For Each d As Document In Application.DocumentManager.Cast(Of Document)().ToList()
+                    Application.DocumentManager.Close(d)
+                Next
             End Try
             Return 0
         End Function
@@ -90,6 +228,14 @@ Namespace HostShell
                     If a IsNot Nothing Then pCommands(a.GlobalName) = m
                 Next
             Next
+        End Sub
+
+        ''' <summary>Runs a command line, its name and what follows, in the active document.</summary>
+        Friend Sub RunLine(line As String)
+            If line.Trim().Length = 0 Then Return
+            Dim name As String = line.Trim().Split(" "c)(0)
+            RunCommand(Application.DocumentManager.MdiActiveDocument, name, line.Trim().Substring(name.Length).Trim())
+            SentCommand.Release()
         End Sub
 
         Private Sub RunCommand(doc As Document, name As String, rest As String)
