@@ -13,6 +13,10 @@
 '   PLINE vertices=x,y[,bulge];x,y[,bulge];... closed=0|1 elevation=
 '   TEXT position= height= rotation= value=                   POINT position=
 '   VIEWPORT center= width= height= [frozen=layer;layer...]   INSERT block= position= scale= rotation=
+'   ATTDEF position= height= rotation= tag= prompt= value= invisible=0|1   (in a block)
+'   ATTRIB position= height= rotation= tag= value= invisible=0|1   (an attribute of the INSERT before it)
+' A dynamic block lists its property values on its BLOCK line as dynamic="Name=value;Name=value";
+' an anonymous copy "*Un" that holds a reference's values names its dynamic block as source=.
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
@@ -72,6 +76,7 @@ Namespace HostShell
         ''' <summary>Reads the file into a new database that holds only its root tables.</summary>
         Public Shared Sub Read(db As Database, fileName As String)
             Dim owner As BlockTableRecord = Nothing
+            Dim lastInsert As BlockReference = Nothing
             Dim defaultsDone As Boolean = False
             Dim lineNo As Integer = 0
             For Each raw As String In IO.File.ReadAllLines(fileName)
@@ -112,6 +117,16 @@ Namespace HostShell
                             owner = New BlockTableRecord With {.Name = Prop(props, "name", ""), .PathName = Prop(props, "xref", "")}
                             If props.ContainsKey("origin") Then owner.Origin = ParsePoint(props("origin"))
                             db.BlockTable.AddRecord(owner, handle)
+                            For Each pair As String In Prop(props, "dynamic", "").Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
+                                Dim v As String = pair.Substring(pair.IndexOf("="c) + 1)
+                                Dim d As Double
+                                owner.DynamicValues(pair.Substring(0, pair.IndexOf("="c))) = If(Double.TryParse(v, Globalization.NumberStyles.Float, Inv, d), CObj(d), v)
+                            Next
+                            If props.ContainsKey("source") Then
+                                Dim source As ObjectId = db.BlockTable(props("source"))
+                                owner.DynamicSourceId = source
+                                owner.XData = New ResultBuffer({New TypedValue(1001, "AcDbBlockRepBTag"), New TypedValue(1070, 1), New TypedValue(1005, source.Handle.ToString())})
+                            End If
                         Case "MODEL"
                             owner = CType(db.FindLayout("Model").BlockTableRecordId.Target, BlockTableRecord)
                         Case "LAYOUT"
@@ -124,7 +139,12 @@ Namespace HostShell
                         Case Else
                             If owner Is Nothing Then owner = CType(db.FindLayout("Model").BlockTableRecordId.Target, BlockTableRecord)
                             Dim ent As Entity = ReadEntity(db, kind, props)
-                            owner.AppendRead(ent, handle)
+                            If kind = "ATTRIB" Then
+                                lastInsert.AttributeCollection.AppendRead(CType(ent, AttributeReference), handle)
+                            Else
+                                owner.AppendRead(ent, handle)
+                            End If
+                            If kind = "INSERT" Then lastInsert = CType(ent, BlockReference)
                             ent.LayerId = db.LayerTable(Prop(props, "layer", "0"))
                             If props.ContainsKey("color") Then ent.ColorIndex = CInt(props("color"))
                     End Select
@@ -169,6 +189,12 @@ Namespace HostShell
                 Case "TEXT"
                     Return New DBText With {.Position = ParsePoint(props("position")), .Height = Num(Prop(props, "height", "2.5")),
                                             .Rotation = Deg(Prop(props, "rotation", "0")), .TextString = Prop(props, "value", "")}
+                Case "ATTDEF"
+                    Return New AttributeDefinition With {.Position = ParsePoint(props("position")), .Height = Num(Prop(props, "height", "2.5")), .Rotation = Deg(Prop(props, "rotation", "0")),
+                                                         .Tag = props("tag"), .Prompt = Prop(props, "prompt", ""), .TextString = Prop(props, "value", ""), .Invisible = Flag(props, "invisible", False)}
+                Case "ATTRIB"
+                    Return New AttributeReference With {.Position = ParsePoint(props("position")), .Height = Num(Prop(props, "height", "2.5")), .Rotation = Deg(Prop(props, "rotation", "0")),
+                                                        .Tag = props("tag"), .TextString = Prop(props, "value", ""), .Invisible = Flag(props, "invisible", False)}
                 Case "POINT"
                     Return New DBPoint(ParsePoint(props("position")))
                 Case "VIEWPORT"
@@ -214,7 +240,9 @@ Namespace HostShell
             For Each id As ObjectId In db.BlockTable
                 Dim b As BlockTableRecord = CType(id.Target, BlockTableRecord)
                 If b.IsLayout Then Continue For
-                sb.AppendLine("BLOCK " & b.Handle.ToString() & " name=" & Quote(b.Name) & " origin=" & Fmt(b.Origin) & If(b.IsFromExternalReference, " xref=" & Quote(b.PathName), ""))
+                sb.AppendLine("BLOCK " & b.Handle.ToString() & " name=" & Quote(b.Name) & " origin=" & Fmt(b.Origin) & If(b.IsFromExternalReference, " xref=" & Quote(b.PathName), "") &
+                              If(b.DynamicValues.Count > 0, " dynamic=" & Quote(String.Join(";", b.DynamicValues.Select(Function(kv) kv.Key & "=" & If(TypeOf kv.Value Is Double, Fmt(CDbl(kv.Value)), kv.Value.ToString())))), "") &
+                              If(b.DynamicSourceId.IsNull, "", " source=" & Quote(CType(b.DynamicSourceId.Target, BlockTableRecord).Name)))
                 WriteEntities(sb, b)
             Next
             For Each l As Layout In db.Layouts
@@ -230,7 +258,7 @@ Namespace HostShell
         End Sub
 
         Private Shared Sub WriteEntities(sb As Text.StringBuilder, owner As BlockTableRecord)
-            For Each e As Entity In owner.Entities
+            For Each e As Entity In owner.Entities.SelectMany(AddressOf WithAttributes)
                 Dim s As String
                 Select Case True
                     Case TypeOf e Is Line
@@ -249,6 +277,10 @@ Namespace HostShell
                             v.Add(Fmt(x.GetPoint2dAt(i).X) & "," & Fmt(x.GetPoint2dAt(i).Y) & If(x.GetBulgeAt(i) <> 0, "," & Fmt(x.GetBulgeAt(i)), ""))
                         Next
                         s = "PLINE vertices=" & String.Join(";", v) & " closed=" & If(x.Closed, 1, 0) & " elevation=" & Fmt(x.Elevation)
+                    Case TypeOf e Is AttributeDefinition OrElse TypeOf e Is AttributeReference
+                        Dim x As Object = e
+                        s = If(TypeOf e Is AttributeDefinition, "ATTDEF", "ATTRIB") & " position=" & Fmt(CType(e, DBText).Position) & " height=" & Fmt(x.Height) & " rotation=" & FmtDeg(x.Rotation) &
+                            " tag=" & Quote(x.Tag) & If(TypeOf e Is AttributeDefinition, " prompt=" & Quote(x.Prompt), "") & " value=" & Quote(x.TextString) & " invisible=" & If(x.Invisible, 1, 0)
                     Case TypeOf e Is DBText
                         Dim x As DBText = CType(e, DBText)
                         s = "TEXT position=" & Fmt(x.Position) & " height=" & Fmt(x.Height) & " rotation=" & FmtDeg(x.Rotation) & " value=" & Quote(x.TextString)
@@ -269,6 +301,12 @@ Namespace HostShell
                               If(e.Color.ColorMethod = Teigha.Colors.ColorMethod.ByAci AndAlso e.ColorIndex <> 256, " color=" & e.ColorIndex, ""))
             Next
         End Sub
+
+        ''' <summary>The entity, and of a block reference its attributes after it.</summary>
+        Private Shared Function WithAttributes(e As Entity) As IEnumerable(Of Entity)
+            If Not TypeOf e Is BlockReference Then Return {e}
+            Return {e}.Concat(CType(e, BlockReference).AttributeCollection.Attributes)
+        End Function
     End Class
 
 End Namespace
