@@ -180,6 +180,10 @@ Public Class SessionTests
                       Assert.Equal(New Point3d(500, 3000, 0), TORTERIOAcConn.getWorldCoordsFromScreenCoords(0, 0))
                       Dim p As Point3d = AcadVersionSpecific.acedCoordFromPixelToWorld(doc.Editor, New Drawing.Point(100, 700), 0)
                       Assert.Equal(New Drawing.Point(100, 700), AcadVersionSpecific.acedCoordFromWorldToPixel(doc.Editor, p, 0))
+                      doc.Editor.CurrentUserCoordinateSystem = Matrix3d.Displacement(New Vector3d(10, 0, 0))
+                      Dim utility As BricscadApp.IAcadUtility = CType(doc.AcadDocument, BricscadApp.IAcadDocument).Utility
+                      Assert.Equal(New Double() {5, 1, 0}, utility.TranslateCoordinates(New Double() {15, 1, 0}, BricscadDb.AcCoordinateSystem.acWorld, BricscadDb.AcCoordinateSystem.acUCS, 0))
+                      Assert.Equal(New Double() {15, 1, 0}, utility.TranslateCoordinates(New Double() {15, 1, 0}, BricscadDb.AcCoordinateSystem.acUCS, BricscadDb.AcCoordinateSystem.acWorld, 1))
                   End Sub)
     End Sub
 

@@ -203,7 +203,7 @@ Namespace BricscadApp
 
         Public ReadOnly Property Utility As AcadUtility Implements IAcadDocument.Utility
             Get
-                Throw New NotImplementedException("IAcadDocument.Utility")
+                Return New AcadUtility(pDocument)
             End Get
         End Property
     End Class
@@ -229,8 +229,24 @@ Namespace BricscadApp
     Public Class AcadUtility
         Implements IAcadUtility
 
+        Private ReadOnly pDocument As Bricscad.ApplicationServices.Document
+
+        Friend Sub New(doc As Bricscad.ApplicationServices.Document)
+            pDocument = doc
+        End Sub
+
+        ''' <summary>
+        ''' Between the world and the editor's current UCS; the display systems are the world's, as
+        ''' the one view looks straight down without twist. A displacement (1) is moved as a vector.
+        ''' </summary>
         Public Function TranslateCoordinates(Point As Object, FromCoordSystem As BricscadDb.AcCoordinateSystem, ToCoordSystem As BricscadDb.AcCoordinateSystem, Displacement As Integer, Optional OCSNormal As Object = Nothing) As Object Implements IAcadUtility.TranslateCoordinates
-            Throw New NotImplementedException("IAcadUtility.TranslateCoordinates")
+            Dim a As Double() = CType(Point, Double())
+            Dim m As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Identity
+            If FromCoordSystem = BricscadDb.AcCoordinateSystem.acUCS Then m = pDocument.Editor.CurrentUserCoordinateSystem
+            If ToCoordSystem = BricscadDb.AcCoordinateSystem.acUCS Then m = pDocument.Editor.CurrentUserCoordinateSystem.Inverse() * m
+            Dim p As Teigha.Geometry.Point3d = New Teigha.Geometry.Point3d(a(0), a(1), If(a.Length > 2, a(2), 0)).TransformBy(m)
+            If Displacement <> 0 Then p = Teigha.Geometry.Point3d.Origin + Teigha.Geometry.Point3d.Origin.TransformBy(m).GetVectorTo(p)
+            Return p.ToArray()
         End Function
     End Class
 
