@@ -139,7 +139,7 @@ Namespace BricscadApp
 
         Public ReadOnly Property Database As BricscadDb.AcadDatabase Implements IAcadDocument.Database
             Get
-                Throw New NotImplementedException("IAcadDocument.Database")
+                Return New BricscadDb.AcadDatabase(pDocument.Database)
             End Get
         End Property
 
@@ -514,8 +514,40 @@ Namespace BricscadDb
     Public Class AcadModelSpace
         Implements IAcadBlock
 
+        Private ReadOnly pDatabase As Database
+
+        Friend Sub New(db As Database)
+            pDatabase = db
+        End Sub
+
+        ''' <summary>
+        ''' A reference in model space of the block of the name; a drawing file's name gives the
+        ''' block named as the file, read from it when the drawing lacks it. The attributes take the
+        ''' definitions' values.
+        ''' </summary>
         Public Function InsertBlock(InsertionPoint As Object, Name As String, Xscale As Double, Yscale As Double, Zscale As Double, Rotation As Double, Optional Password As Object = Nothing) As AcadBlockReference Implements IAcadBlock.InsertBlock
-            Throw New NotImplementedException("IAcadBlock.InsertBlock")
+            Dim blockName As String = IO.Path.GetFileNameWithoutExtension(Name.Replace("\"c, "/"c))
+            Dim bt As BlockTable = CType(pDatabase.BlockTableId.Target, BlockTable)
+            If Not bt.Has(blockName) Then
+                Using source As New Database(False, True)
+                    source.ReadDwgFile(Name, IO.FileShare.Read, True, "")
+                    pDatabase.Insert(blockName, source, False)
+                End Using
+            End If
+            Dim p As Double() = CType(InsertionPoint, Double())
+            Dim br As New BlockReference(New Teigha.Geometry.Point3d(p(0), p(1), p(2)), bt(blockName))
+            br.ScaleFactors = New Teigha.Geometry.Scale3d(Xscale, Yscale, Zscale)
+            br.Rotation = Rotation
+            br.SetDatabaseDefaults(pDatabase)
+            CType(pDatabase.BlockTable(BlockTableRecord.ModelSpace).Target, BlockTableRecord).AppendEntity(br)
+            pDatabase.AddToTopTransaction(br)
+            For Each def As AttributeDefinition In CType(bt(blockName).Target, BlockTableRecord).Entities.OfType(Of AttributeDefinition)()
+                Dim att As New AttributeReference()
+                att.SetAttributeFromBlock(def, br.BlockTransform)
+                br.AttributeCollection.AppendAttribute(att)
+                pDatabase.AddToTopTransaction(att)
+            Next
+            Return New AcadBlockReference(br)
         End Function
     End Class
 
@@ -526,9 +558,15 @@ Namespace BricscadDb
     Public Class AcadDatabase
         Implements IAcadDatabase
 
+        Private ReadOnly pDatabase As Database
+
+        Friend Sub New(db As Database)
+            pDatabase = db
+        End Sub
+
         Public ReadOnly Property ModelSpace As AcadModelSpace Implements IAcadDatabase.ModelSpace
             Get
-                Throw New NotImplementedException("IAcadDatabase.ModelSpace")
+                Return New AcadModelSpace(pDatabase)
             End Get
         End Property
     End Class
