@@ -16,8 +16,5 @@ Imports BricscadDb
 
 Namespace Bricscad.Internal
     Partial Public Class Utils
-        Public Shared Function EntLast() As ObjectId
-            Throw New NotImplementedException("Utils.EntLast")
-        End Function
     End Class
 End Namespace

@@ -349,8 +349,11 @@ Namespace BricscadDb
             MaxPoint = ext.MaxPoint.ToArray()
         End Sub
 
+        ''' <summary>Group codes and values in two arrays, taken as the entity's XData is set.</summary>
         Public Sub SetXData(XDataType As Object, XDataValue As Object) Implements IAcadEntity.SetXData
-            Throw New NotImplementedException("IAcadEntity.SetXData")
+            Dim codes As Short() = CType(XDataType, Short())
+            Dim values As Object() = CType(XDataValue, Object())
+            DBObject.XData = New ResultBuffer(codes.Select(Function(c, i) New TypedValue(c, values(i))).ToArray())
         End Sub
     End Class
 

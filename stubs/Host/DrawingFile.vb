@@ -8,7 +8,8 @@
 '   BLOCK [handle] name= origin= [xref=path]          a block definition
 '   MODEL [handle]                                    model space (layout "Model")
 '   LAYOUT [handle] name= taborder= limits=minx,miny,maxx,maxy
-' Entities, each with optional layer= and color=:
+' Entities, each with optional layer=, color= and xdata=code:value;code:value;... (extended
+' data: 1001:application first, then its values):
 '   LINE start= end=             CIRCLE center= radius=       ARC center= radius= start= end=
 '   PLINE vertices=x,y[,bulge];x,y[,bulge];... closed=0|1 elevation=
 '   TEXT position= height= rotation= value=                   POINT position=
@@ -147,6 +148,7 @@ Namespace HostShell
                             If kind = "INSERT" Then lastInsert = CType(ent, BlockReference)
                             ent.LayerId = db.LayerTable(Prop(props, "layer", "0"))
                             If props.ContainsKey("color") Then ent.ColorIndex = CInt(props("color"))
+                            If props.ContainsKey("xdata") Then ent.XData = New ResultBuffer(props("xdata").Split(";"c).Select(AddressOf ParseTypedValue).ToArray())
                     End Select
                 Catch ex As Exception When Not TypeOf ex Is FormatException
                     Throw New FormatException(fileName & "(" & lineNo & "): " & ex.Message, ex)
@@ -210,6 +212,23 @@ Namespace HostShell
                 Case Else
                     Throw New FormatException("unknown object type " & kind)
             End Select
+        End Function
+
+        ''' <summary>One item of extended data, code:value; 1040-1042 are reals, 1070 and 1071 integers.</summary>
+        Private Shared Function ParseTypedValue(s As String) As TypedValue
+            Dim colon As Integer = s.IndexOf(":"c)
+            Dim code As Integer = CInt(s.Substring(0, colon))
+            Dim v As String = s.Substring(colon + 1)
+            Select Case code
+                Case 1040 To 1042 : Return New TypedValue(code, Num(v))
+                Case 1070 : Return New TypedValue(code, CShort(v))
+                Case 1071 : Return New TypedValue(code, CInt(v))
+                Case Else : Return New TypedValue(code, v)
+            End Select
+        End Function
+
+        Private Shared Function FmtTypedValue(tv As TypedValue) As String
+            Return tv.TypeCode & ":" & If(TypeOf tv.Value Is Double, Fmt(CDbl(tv.Value)), Convert.ToString(tv.Value, Inv))
         End Function
 
         Private Shared Function Fmt(d As Double) As String
@@ -298,7 +317,8 @@ Namespace HostShell
                 End Select
                 Dim kind As String = s.Substring(0, s.IndexOf(" "c))
                 sb.AppendLine("  " & kind & " " & e.Handle.ToString() & s.Substring(kind.Length) & " layer=" & Quote(e.Layer) &
-                              If(e.Color.ColorMethod = Teigha.Colors.ColorMethod.ByAci AndAlso e.ColorIndex <> 256, " color=" & e.ColorIndex, ""))
+                              If(e.Color.ColorMethod = Teigha.Colors.ColorMethod.ByAci AndAlso e.ColorIndex <> 256, " color=" & e.ColorIndex, "") &
+                              If(e.XData Is Nothing, "", " xdata=" & Quote(String.Join(";", e.XData.AsArray().Select(AddressOf FmtTypedValue)))))
             Next
         End Sub
 
