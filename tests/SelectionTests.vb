@@ -1,0 +1,120 @@
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports TORTERIO.TORTERIOAcadConn
+
+''' <summary>The library's prompts and selections, answered through the shell's input.</summary>
+Public Class SelectionTests
+
+    Private Const Plan As String =
+        "LAYER name=0" & vbLf & "LAYER name=A1" & vbLf & "LAYER name=A2" & vbLf & "LAYER name=B" & vbLf &
+        "BLOCK name=Door" & vbLf & "  LINE start=0,0 end=1,0" & vbLf &
+        "BLOCK name=Window" & vbLf & "  LINE start=0,0 end=1,0" & vbLf &
+        "MODEL" & vbLf &
+        "  LINE 100 start=0,0 end=10,0 layer=A1" & vbLf &
+        "  CIRCLE 101 center=20,0 radius=2 layer=A2" & vbLf &
+        "  LINE 102 start=0,5 end=10,5 layer=B" & vbLf &
+        "  PLINE 103 vertices=0,10;10,10;10,20;0,20 closed=1 layer=A1" & vbLf &
+        "  INSERT 104 block=Door position=2,12 layer=A1" & vbLf &
+        "  INSERT 105 block=Window position=5,15 layer=A1" & vbLf &
+        "  INSERT 106 block=Door position=30,30 layer=B" & vbLf &
+        "LAYOUT name=Plan taborder=1" & vbLf &
+        "  LINE 200 start=0,0 end=10,0 layer=A1" & vbLf
+
+    ''' <summary>Runs the job on the plan as the active document, the answers being the shell's input.</summary>
+    Private Shared Function Run(Of T)(answers As String, job As Func(Of Document, T)) As T
+        Using d As New TestDrawing(Plan)
+            HostShell.Console.Input = New StringReader(answers)
+            HostShell.Console.Output = New StringWriter()
+            Dim doc As Document = Application.DocumentManager.Open(d.Name)
+            Try
+                Return job(doc)
+            Finally
+                Application.DocumentManager.Close(doc)
+            End Try
+        End Using
+    End Function
+
+    Private Shared Function HandlesOf(ids As IEnumerable(Of ObjectId)) As String
+        If ids Is Nothing Then Return "-"
+        Return String.Join(" ", ids.Select(Function(id) id.Handle.ToString()).OrderBy(Function(h) h))
+    End Function
+
+    Private Shared Function HandlesOf(ss As Bricscad.EditorInput.SelectionSet) As String
+        Return If(ss Is Nothing, "-", HandlesOf(ss.GetObjectIds()))
+    End Function
+
+    <Fact>
+    Public Sub Prompts_ReturnTheTypedAnswerAndFalseWhenCancelled()
+        Dim got As String = Run("3,4" & vbLf & "" & vbLf & "-1" & vbLf & "7" & vbLf & "0,0" & vbLf & "5,5,1" & vbLf,
+            Function(doc)
+                Dim p As Point3d, d1 As Double, d2 As Double, win As Point3dCollection = Nothing
+                Dim ok1 As Boolean = TORTERIOAcTools.getPoint(doc.Editor, "Point", p)
+                Dim ok2 As Boolean = TORTERIOAcTools.getDouble(doc.Editor, "Width", 2.5, False, False, d1)
+                Dim ok3 As Boolean = TORTERIOAcTools.getDistance(doc.Editor, "Depth", -1, False, False, d2)
+                Dim ok4 As Boolean = TORTERIOAcTools.getWindow(doc.Editor, "First corner", "Other corner", win)
+                Dim cancelled As Boolean = TORTERIOAcTools.getPoint(doc.Editor, "More", p)
+                Return String.Join(";", ok1, p, ok2, d1, ok3, d2, ok4, win(1), cancelled)
+            End Function)
+        Assert.Equal("True;(3,4,0);True;2.5;True;7;True;(5,5,1);False", got)
+    End Sub
+
+    <Fact>
+    Public Sub SelectAll_AppliesTypeLayerAndLayout()
+        Dim got As String = Run("",
+            Function(doc)
+                Return String.Join(";",
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_ByObjectType(doc.Editor, "LINE,CIRCLE", "A*", True, False, "")),
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_ByObjectType(doc.Editor, "LINE,CIRCLE", "A*", False, False, "")),
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_ByObjectTypeLayout(doc.Editor, "LINE", "A1", "Plan", False, "")))
+            End Function)
+        Assert.Equal("100 101;100 101 200;200", got)
+    End Sub
+
+    <Fact>
+    Public Sub GetSelection_KeepsOnlyPickedBlocksThatPassTheFilter()
+        Dim got As String = Run("104 105 106 100 104" & vbLf,
+            Function(doc) HandlesOf(TORTERIOAcTools.getSelectionSet_ByBlockNames(doc.Editor, "do*.dwg", "A1", True, True, "Blocks")))
+        Assert.Equal("104", got)
+    End Sub
+
+    <Fact>
+    Public Sub FenceWindowAndPoint_SelectByGeometry()
+        Dim got As String = Run("",
+            Function(doc)
+                Dim fence As New Point3dCollection({New Point3d(1, -1, 0), New Point3d(1, 25, 0)})
+                Return String.Join(";",
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_Fence(doc.Editor, "A1", True, fence)),
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_WindowCrossing(doc.Editor, "", True, New Point3d(9, -1, 0), New Point3d(11, 11, 0))),
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(20, 2, 0), 0.5).Cast(Of ObjectId)))
+            End Function)
+        Assert.Equal("100 103;100 102 103;101", got)
+    End Sub
+
+    <Fact>
+    Public Sub SelectAll_ByXdataApplication()
+        Dim got As String = Run("",
+            Function(doc)
+                For Each h As Long In {&H100, &H102, &H200}
+                    doc.Database.ObjectByHandle(h).XData = New ResultBuffer({New TypedValue(1001, If(h = &H102, "OTHER", "APP1")), New TypedValue(1000, "x")})
+                Next
+                Return HandlesOf(TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(doc.Editor, "APP1").Cast(Of ObjectId))
+            End Function)
+        Assert.Equal("100", got)
+    End Sub
+
+    <Fact>
+    Public Sub SingleSelections_PromptAgainUntilTheRightKindIsPicked()
+        Dim got As String = Run("104" & vbLf & "100" & vbLf & "103" & vbLf & "104" & vbLf & "105" & vbLf & "FF" & vbLf,
+            Function(doc)
+                Using tr As Transaction = doc.TransactionManager.StartTransaction()
+                    Return String.Join(";",
+                        TORTERIOAcTools.selectSingleCurve_asID(tr, doc, "Closed curve", True).Handle,
+                        TORTERIOAcTools.selectSingle_byBlockName(tr, doc, "WIN*", "Window").Handle,
+                        TORTERIOAcTools.selectSingle_byGeomName_asID(tr, doc, "Line", "Line").IsNull)
+                End Using
+            End Function)
+        Assert.Equal("103;105;True", got)
+    End Sub
+
+End Class
