@@ -138,6 +138,25 @@ Public Class BlockTests
     End Sub
 
     <Fact>
+    Public Sub InsertBlockJig_DragsTheReferenceToTheTypedPointAndAngle()
+        WithDrawing(Sub(doc, tr, folder)
+                        Dim door As ObjectId = Ref(tr, TORTERIOAcTools.BlockRefInsert(tr, doc, Nothing, folder & "\Door.DWG", Point3d.Origin, ObjectId.Null, 1.0, 0)).BlockTableRecord
+                        Dim table As ObjectId = CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForRead), BlockTable)("Table")
+                        HostShell.Console.Input = New StringReader("10,20" & vbLf & "90" & vbLf & "5,5" & vbLf)
+                        Dim id As ObjectId = BlockTools.insertBlockJig(doc.Editor, tr, door, 0, True, New Scale3d(1, 1, 1), False, ObjectId.Null, AttValuesStr:="NAME=D-7")
+                        Dim br As BlockReference = Ref(tr, id)
+                        Assert.True(br.Position.IsEqualTo(New Point3d(10, 20, 0)))
+                        Assert.Equal(Math.PI / 2, br.Rotation, 6)
+                        Dim name As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(tr, id, "NAME")
+                        Assert.Equal("D-7", name.TextString)
+                        Assert.True(name.Position.IsEqualTo(New Point3d(9, 21, 0)), name.Position.ToString())
+                        Dim id2 As ObjectId = BlockTools.insertBlockJig(doc.Editor, tr, table, 0, False, New Scale3d(1, 1, 1), False, ObjectId.Null, DynBlockValuesStr:="Width=1500")
+                        Assert.Equal(1500.0, TORTERIOAcTools.BlockRefGetDynamicPropValue(Ref(tr, id2), "Width"))
+                        Assert.True(Ref(tr, id2).Position.IsEqualTo(New Point3d(5, 5, 0)))
+                    End Sub)
+    End Sub
+
+    <Fact>
     Public Sub BlockRefExplode2_GivesTheEntitiesAndTheAttributesAsText()
         WithDrawing(Sub(doc, tr, folder)
                         Dim id As ObjectId = TORTERIOAcTools.BlockRefInsert(tr, doc, Nothing, folder & "\Door.DWG", New Point3d(100, 0, 0), ObjectId.Null, 1.0, 0)
