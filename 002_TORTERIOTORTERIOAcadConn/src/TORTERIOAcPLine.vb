@@ -128,7 +128,7 @@ Public Class TORTERIOAcPLine
 
             ' Vertex data comes through COM. Coordinates is a flat x, y, z array, so each vertex
             ' takes three entries and i / 3 is its vertex index for GetBulge.
-            With CType(CObj(PLine2D), BricscadDb.AcadPolyline)
+            With CType(PLine2D.AcadObject, BricscadDb.AcadPolyline)
                 Dim ACoords As Double() = CType(.Coordinates, Double())
                 For i As Integer = 0 To ACoords.GetUpperBound(0) Step 3
                     result.AddVertexAt(i, _

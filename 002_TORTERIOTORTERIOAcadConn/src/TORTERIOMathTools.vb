@@ -29,6 +29,39 @@ Public Class TORTERIOMathTools
         If BaseCurve IsNot Nothing AndAlso BaseCurve.Closed AndAlso
             BaseCurve.Area > DestArea AndAlso DestArea > 0.0 AndAlso MoveVector.Length > 0.0 Then
             '
+            ' The split line is moved along the vector in steps until the area cut off changes
+            ' sides of the destination area; the step where it does is then halved down.
+            Dim Ext As Extents3d = BaseCurve.GeometricExtents
+            Dim MaxMove As Double = Ext.MinPoint.DistanceTo(Ext.MaxPoint) / MoveVector.Length
+            Dim PrevMove As Double = 0.0, PrevDiff As Double = Double.NaN
+            For StepNo As Integer = 0 To 100
+                Dim MoveBy As Double = MaxMove * StepNo / 100
+                Dim Diff As Double = getSplitAreaDiff(BaseCurve, BaseSplitLine, DestArea, PntInResultArea, MoveVector, MoveBy)
+                If Not Double.IsNaN(Diff) AndAlso Not Double.IsNaN(PrevDiff) AndAlso Math.Sign(Diff) <> Math.Sign(PrevDiff) Then
+                    Dim Lower As Double = PrevMove, Upper As Double = MoveBy
+                    For Halving As Integer = 0 To 60
+                        Dim Middle As Double = (Lower + Upper) / 2
+                        Dim MiddleDiff As Double = getSplitAreaDiff(BaseCurve, BaseSplitLine, DestArea, PntInResultArea, MoveVector, Middle)
+                        If Double.IsNaN(MiddleDiff) OrElse Math.Sign(MiddleDiff) = Math.Sign(PrevDiff) Then
+                            Lower = Middle
+                        Else
+                            Upper = Middle
+                        End If
+                    Next
+                    SplitCurve = getSplitCurve(BaseCurve, getMovedCurve(BaseSplitLine, MoveVector, Upper), PntInResultArea)
+                    ' A change of sides where the line passes the point is no solution: go on.
+                    If SplitCurve IsNot Nothing AndAlso Math.Abs(SplitCurve.Area - DestArea) <= DestArea * 0.000001 Then Exit For
+                    If SplitCurve IsNot Nothing Then SplitCurve.Dispose()
+                    SplitCurve = Nothing
+                End If
+                PrevMove = MoveBy
+                If Not Double.IsNaN(Diff) Then PrevDiff = Diff
+            Next
+            '
+            If SplitCurve Is Nothing Then
+                TORTERIOMessaging.MessageAdd2("Zielfläche durch Verschieben der Schnittlinie nicht erreichbar", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+            End If
+            '
         ElseIf BaseCurve Is Nothing Then
             '
             TORTERIOMessaging.MessageAdd2("Keine Basisfläche angegeben", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -95,6 +128,29 @@ Public Class TORTERIOMathTools
 
                 If bOK Then
                     '
+                    ' The base curve is split at the two points; each part is closed along the
+                    ' split line, and the part holding the given point is the result.
+                    Dim Parts As DBObjectCollection = BaseCurve.GetSplitCurves(SplitPnts)
+                    For Each Part As Curve In Parts
+                        Dim PartArea As Polyline = Nothing
+                        If TypeOf Part Is Polyline Then
+                            PartArea = CType(Part, Polyline).Clone()
+                        ElseIf TypeOf Part Is Arc Then
+                            PartArea = TORTERIOAcPLine.createLwPolyWCS(CType(Part, Arc))
+                        ElseIf TypeOf Part Is Line Then
+                            PartArea = TORTERIOAcPLine.createLwPolyWCS(CType(Part, Line))
+                        End If
+                        Part.Dispose()
+                        If PartArea Is Nothing Then Continue For
+                        PartArea.Closed = True
+                        If SplitCurve Is Nothing AndAlso New MPolygon_TORTERIO(PartArea).isInside2D(New Point3d(PntInResultArea.X, PntInResultArea.Y, 0.0)) Then
+                            SplitCurve = PartArea
+                        Else
+                            PartArea.Dispose()
+                        End If
+                    Next
+                    bOK = SplitCurve IsNot Nothing
+                    '
                 End If
 
             Catch em As System.Exception
@@ -117,6 +173,25 @@ Public Class TORTERIOMathTools
         '
         Return SplitCurve
         '
+    End Function
+    '
+    ''' <summary>
+    ''' Area cut off by the split line moved by MoveBy times the vector, less the destination area;
+    ''' NaN when the moved line does not cut the area or the point lies in no part
+    ''' </summary>
+    Private Shared Function getSplitAreaDiff(ByRef BaseCurve As Curve, ByRef BaseSplitLine As Curve, ByVal DestArea As Double,
+                                             ByVal PntInResultArea As Point2d, ByVal MoveVector As Vector2d, ByVal MoveBy As Double) As Double
+        Dim MovedLine As Curve = getMovedCurve(BaseSplitLine, MoveVector, MoveBy)
+        Dim Part As Curve = getSplitCurve(BaseCurve, MovedLine, PntInResultArea)
+        MovedLine.Dispose()
+        If Part Is Nothing Then Return Double.NaN
+        Dim Diff As Double = Part.Area - DestArea
+        Part.Dispose()
+        Return Diff
+    End Function
+    '
+    Private Shared Function getMovedCurve(ByRef Curve As Curve, ByVal MoveVector As Vector2d, ByVal MoveBy As Double) As Curve
+        Return Curve.GetTransformedCopy(Matrix3d.Displacement(New Vector3d(MoveVector.X * MoveBy, MoveVector.Y * MoveBy, 0.0)))
     End Function
     '
     '

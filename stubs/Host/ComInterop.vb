@@ -289,7 +289,7 @@ Namespace BricscadDb
             If TypeOf obj Is Layout Then Return New AcadLayout(CType(obj, Layout))
             If TypeOf obj Is AttributeReference Then Return New AcadAttributeReference(obj)
             If TypeOf obj Is BlockReference Then Return New AcadBlockReference(obj)
-            If TypeOf obj Is Polyline Then Return New AcadPolyline(obj)
+            If TypeOf obj Is Polyline OrElse TypeOf obj Is Polyline2d Then Return New AcadPolyline(obj)
             If TypeOf obj Is Entity Then Return New AcadEntity(obj)
             Return New AcadObject(obj)
         End Function
@@ -463,9 +463,12 @@ Namespace BricscadDb
             MyBase.New(obj)
         End Sub
 
-        ''' <summary>The vertices as x, y pairs.</summary>
+        ''' <summary>The vertices as x, y pairs; of a 2D polyline as x, y, z triples.</summary>
         Public Property Coordinates As Object Implements IAcadPolyline.Coordinates
             Get
+                If TypeOf DBObject Is Polyline2d Then
+                    Return CType(DBObject, Polyline2d).StretchPointList().SelectMany(Function(p) p.ToArray()).ToArray()
+                End If
                 Dim pl As Polyline = CType(DBObject, Polyline)
                 Dim c(pl.NumberOfVertices * 2 - 1) As Double
                 For i As Integer = 0 To pl.NumberOfVertices - 1
@@ -480,6 +483,7 @@ Namespace BricscadDb
         End Property
 
         Public Function GetBulge(Index As Integer) As Double Implements IAcadPolyline.GetBulge
+            If TypeOf DBObject Is Polyline2d Then Return CType(DBObject, Polyline2d).GetBulgeAt(Index)
             Return CType(DBObject, Polyline).GetBulgeAt(Index)
         End Function
     End Class

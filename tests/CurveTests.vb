@@ -1,0 +1,118 @@
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports TORTERIO.TORTERIOAcadConn
+
+''' <summary>The library's curve jobs: segmentation, curve utilities, offsets and conversions, geometry math.</summary>
+Public Class CurveTests
+
+    ''' <summary>A closed "D": straight from (0,0) to (10,0), a half circle about (10,5) out to x=15, then
+    ''' straight on through (10,10) and (0,10); counter-clockwise, area 100 + 12.5π, length 30 + 5π.</summary>
+    Private Shared Function DShape() As Polyline
+        Dim p As New Polyline()
+        p.AddVertexAt(0, New Point2d(0, 0), 0, 0, 0)
+        p.AddVertexAt(1, New Point2d(10, 0), 1, 0, 0)
+        p.AddVertexAt(2, New Point2d(10, 10), 0, 0, 0)
+        p.AddVertexAt(3, New Point2d(0, 10), 0, 0, 0)
+        p.Closed = True
+        Return p
+    End Function
+
+    Private Shared Function Has(points As Point3dCollection, x As Double, y As Double) As Boolean
+        Return points.Cast(Of Point3d).Any(Function(p) p.DistanceTo(New Point3d(x, y, 0)) < 0.000001)
+    End Function
+
+    <Fact>
+    Public Sub Segmentation_KeepsVerticesAndDividesArcsByChordHeightOrStep()
+        Dim d As Polyline = DShape()
+        Dim pts As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(CType(d, Curve), 0.01, 0.0001)
+        Assert.True(Has(pts, 0, 0) AndAlso Has(pts, 10, 0) AndAlso Has(pts, 10, 10) AndAlso Has(pts, 0, 10))
+        Dim center As New Point3d(10, 5, 0)
+        Dim onArc As Point3d() = pts.Cast(Of Point3d).Where(Function(p) p.X > 10.000001).ToArray()
+        Assert.Equal(24, onArc.Length)
+        For i As Integer = 1 To pts.Count - 1
+            Dim mid As Point3d = pts(i - 1) + pts(i - 1).GetVectorTo(pts(i)) * 0.5
+            If pts(i - 1).X >= 10 AndAlso pts(i).X >= 10 AndAlso mid.X > 10 Then Assert.InRange(5 - mid.DistanceTo(center), 0, 0.01)
+        Next
+
+        Dim byStep As Point3dCollection = TORTERIOAcTools.CurveToPoints_SegArcsOnly(CType(d, Curve), 1.0)
+        Assert.True(Has(byStep, 10, 0) AndAlso Has(byStep, 15, 5) = False AndAlso Has(byStep, 0, 10))
+        Assert.Equal(byStep(0), byStep(byStep.Count - 1))
+        Assert.Equal(21, byStep.Count)
+    End Sub
+
+    <Fact>
+    Public Sub CurveUtilities_MeasureSplitAndJoin()
+        Dim d As Polyline = DShape()
+        Assert.Equal(30 + 5 * Math.PI, TORTERIOAcTools.CurveLength(d), 9)
+        Assert.Equal(Math.PI / 2, TORTERIOAcTools.CurvePointAngle(d, New Point3d(15, 5, 0)), 9)
+        Assert.Equal(1, TORTERIOAcTools.CurveClosedType(d, 0.001))
+        Dim db As New Database(True, True)
+        Using tr As Transaction = db.TransactionManager.StartTransaction()
+            Dim parts As DBObjectCollection = TORTERIOAcTools.getSplitCurves(tr, db, d, New Point3dCollection({New Point3d(5, 0, 0), New Point3d(5, 10, 0)}), 0.001, 0)
+            ' The pieces are joined from the first one on, both ways, so the joined line starts at (0,10).
+            Dim lengths As Double() = parts.Cast(Of Curve).Select(Function(c) TORTERIOAcTools.CurveLength(c)).ToArray()
+            Assert.Equal({15, Math.Round(10 + 5 * Math.PI, 9), 5}, lengths.Select(Function(l) Math.Round(l, 9)).ToArray())
+        End Using
+        Dim joined As Polyline2d = TORTERIOAcTools.getPline2DFromCurves(New DBObjectCollection From {New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), New Arc(New Point3d(10, 5, 0), Vector3d.ZAxis, 5, -Math.PI / 2, Math.PI / 2)}, 0.001)
+        Assert.Equal(10 + 5 * Math.PI, TORTERIOAcTools.CurveLength(joined), 9)
+        Dim lw As Polyline = TORTERIOAcPLine.createLwPolyWCS(joined)
+        Assert.Equal(3, lw.NumberOfVertices)
+        Assert.Equal(1.0, lw.GetBulgeAt(1), 9)
+    End Sub
+
+    <Fact>
+    Public Sub Intersections_OnTheExtensionOnlyWhenAsked()
+        Dim d As Curve = DShape()
+        Dim beside As Curve = New Line(New Point3d(20, 5, 0), New Point3d(30, 5, 0))
+        Assert.Equal(0, TORTERIOAcTools.getIntersectPoints(beside, d, Intersect.OnBothOperands).Count)
+        Assert.Equal(0, TORTERIOAcTools.getIntersectPoints(beside, d, Intersect.ExtendArgument).Count)
+        Dim pts As Point3dCollection = TORTERIOAcTools.getIntersectPoints(beside, d, Intersect.ExtendThis)
+        Assert.Equal(2, pts.Count)
+        Assert.True(Has(pts, 0, 5) AndAlso Has(pts, 15, 5))
+    End Sub
+
+    <Fact>
+    Public Sub CleanDuplicatePoints_DropsNeighboursWithinToleranceAndTheClosingPoint()
+        Dim pts As New Point3dCollection({New Point3d(0, 0, 0), New Point3d(0, 0.0001, 0), New Point3d(5, 0, 0), New Point3d(5, 0, 0), New Point3d(0, 0, 0)})
+        Dim clean As Point3dCollection = TORTERIOAcTools.cleanDuplicatePoints(pts, 0.001, True)
+        Assert.Equal({New Point3d(0, 0, 0), New Point3d(5, 0, 0)}, clean.Cast(Of Point3d).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Offset_GoesToTheOuterSideOfAClosedPolylineWhicheverItsDirection()
+        Dim d As Polyline = DShape()
+        Dim outer As DBObjectCollection = TORTERIOAcPLine.PolyOffset(Nothing, d, 1.0, True)
+        Assert.Equal(1, outer.Count)
+        Assert.Equal(11 * 12 + 18 * Math.PI, CType(outer(0), Curve).Area, 6)
+        Assert.True(CType(outer(0), Curve).Closed)
+        Dim inner As DBObjectCollection = TORTERIOAcPLine.PolyOffset(Nothing, d, -1.0, True)
+        Assert.Equal(9 * 8 + 8 * Math.PI, CType(inner(0), Curve).Area, 6)
+        Assert.Equal(1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(Nothing, d, 1.0))
+        Dim reverse As Polyline = TORTERIOAcPLine.revertLwPoly(d)
+        Assert.Equal(-1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(Nothing, reverse, 1.0))
+        Assert.Equal(d.Area, reverse.Area, 9)
+    End Sub
+
+    <Fact>
+    Public Sub SplittedAreaByMove_CutsOffTheAskedArea()
+        Dim d As Polyline = DShape()
+        Dim cut As New Line(New Point3d(1, -5, 0), New Point3d(1, 20, 0))
+        Dim part As Curve = TORTERIOMathTools.getSplittedAreaByMove(d, cut, 50.0, New Point2d(0.5, 5), New Vector2d(1, 0))
+        Assert.Equal(50.0, part.Area, 4)
+        Assert.Equal(5.0, part.GeometricExtents.MaxPoint.X, 4)
+        Assert.Null(TORTERIOMathTools.getSplittedAreaByMove(d, cut, 500.0, New Point2d(0.5, 5), New Vector2d(1, 0)))
+    End Sub
+
+    <Fact>
+    Public Sub GeometryMath_AnglesPolarPointsAndPlanes()
+        Assert.Equal(5 * Math.PI / 4, TORTERIOAcTools.getAngle(New Point3d(0, 0, 0), New Point3d(-1, -1, 0)), 9)
+        Assert.Equal(Math.PI / 9, TORTERIOAcTools.getAngleDiff(35 * Math.PI / 18, Math.PI / 18), 9)
+        Dim polar As Point3d = TORTERIOAcTools.getPolarPoint(New Point3d(1, 2, 3), 2, Math.PI / 2)
+        Assert.True(polar.IsEqualTo(New Point3d(1, 4, 3), New Tolerance(0.000000001, 0.000000001)))
+        Assert.Equal(1.5, TORTERIOAcTools.TORTERIOMath_ZfromPlane(0, 0, 0, 1, 0, 1, 0, 1, 2, 0.5, 0.5), 9)
+        Assert.Equal(3.0, TORTERIOAcTools.TORTERIOMath_ZfromPlane(New Point3d(0, 0, 0), New Point3d(1, 0, 0), New Point3d(0, 1, 1), New Point3d(2, 3, 10)), 9)
+        Dim pts As New Point3dCollection({New Point3d(5, 5, 0), New Point3d(1, 1, 0), New Point3d(-1, -1, 0)})
+        Assert.Equal(New Point3d(1, 1, 0), TORTERIOAcTools.getNearestPointInCollection(New Point3d(0, 0, 0), pts))
+    End Sub
+
+End Class
