@@ -60,6 +60,7 @@ Partial Public Class TORTERIOAcTools
 
             RetPntMin = DefakteRefExt.MinPoint
             RetPntMax = DefakteRefExt.MaxPoint
+            retBool = True
           Catch ex As Exception
             Call TORTERIOMessaging.MessageAdd2("Error getting GeomExtents", ex, TORTERIOMessaging.MsgTypes.MT_Error, False, Nothing)
           End Try

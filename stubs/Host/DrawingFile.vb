@@ -168,6 +168,8 @@ Namespace HostShell
             Next
             Dim ts As TextStyleTable = CType(db.TextStyleTableId.Target, TextStyleTable)
             If Not ts.Has("Standard") Then ts.Add(New TextStyleTableRecord With {.Name = "Standard"})
+            Dim ds As DimStyleTable = CType(db.DimStyleTableId.Target, DimStyleTable)
+            If Not ds.Has("Standard") Then ds.Add(New DimStyleTableRecord With {.Name = "Standard"})
             If Not db.Layouts.Any(Function(l) l.ModelType) Then db.AddLayout("Model", 0)
         End Sub
 
@@ -247,7 +249,7 @@ Namespace HostShell
             Return If(s.Contains(" ") OrElse s.Length = 0, """" & s & """", s)
         End Function
 
-        ''' <summary>Writes the database in the format read above.</summary>
+        ''' <summary>Writes the database in the format read above, the entities of a block in their draw order.</summary>
         Public Shared Sub Write(db As Database, fileName As String)
             Dim sb As New Text.StringBuilder()
             sb.AppendLine("# drawing text file of the CAD host stand-in")
@@ -277,7 +279,7 @@ Namespace HostShell
         End Sub
 
         Private Shared Sub WriteEntities(sb As Text.StringBuilder, owner As BlockTableRecord)
-            For Each e As Entity In owner.Entities.SelectMany(AddressOf WithAttributes)
+            For Each e As Entity In owner.DrawOrder.SelectMany(AddressOf WithAttributes)
                 Dim s As String
                 Select Case True
                     Case TypeOf e Is Line
