@@ -44,12 +44,32 @@ Public Class TestDrawing
 
     ''' <summary>Runs the shell on the drawing with the plug-in and its library loaded; returns what it printed.</summary>
     Public Function RunShell(ParamArray lines As String()) As String
+        Return RunShell(CType(Nothing, Action), lines)
+    End Function
+
+    ''' <summary>The same; start runs once the shell has opened the drawing, before the first command.</summary>
+    Public Function RunShell(start As Action, ParamArray lines As String()) As String
         Dim plugin As String = GetType(MiveLor.cMain).Assembly.Location
         Dim library As String = GetType(TORTERIO.TORTERIOAcadConn.TORTERIOAcConn).Assembly.Location
         Dim output As New StringWriter()
-        HostShell.Program.Run({Name, "--netload", plugin, "--netload", library}, New StringReader(String.Join(vbLf, lines) & vbLf), output)
+        HostShell.Program.Run({Name, "--netload", plugin, "--netload", library}, New StartingReader(start, String.Join(vbLf, lines) & vbLf), output)
         Return output.ToString()
     End Function
+
+    Private Class StartingReader
+        Inherits StringReader
+        Private pStart As Action
+
+        Public Sub New(start As Action, text As String)
+            MyBase.New(text)
+            pStart = start
+        End Sub
+
+        Public Overrides Function ReadLine() As String
+            If pStart IsNot Nothing Then pStart() : pStart = Nothing
+            Return MyBase.ReadLine()
+        End Function
+    End Class
 
     Public ReadOnly Property OutputFolder As String
         Get
