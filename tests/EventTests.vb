@@ -1,8 +1,51 @@
+Imports TORTERIO.TORTERIOAcadConn
 Imports Teigha.DatabaseServices
 Imports Bricscad.ApplicationServices
 
 ''' <summary>The library's document and editor event handlers, and its quick info window.</summary>
 Public Class EventTests
+
+    Private Const Drawing As String =
+        "MODEL" & vbLf &
+        "  LINE 100 start=0,0 end=10,0" & vbLf &
+        "  CIRCLE 101 center=5,5 radius=2" & vbLf
+
+    ''' <summary>Answers of the two jig commands: the first selects and modifies both entities, the second appends one.</summary>
+    Private Shared ReadOnly Commands As String() = {"TestMoveRotationScaleJig", "100 101", "0,0", "10,0", "90", "2", "TestRectangDrawJig", "1,1", "5,4"}
+
+    Private Shared Function State() As String
+        Return If(Application.DocumentManager.MdiActiveDocument.Editor.IsQuiescent, " when idle", " in the command")
+    End Function
+
+    <Fact>
+    Public Sub DocDB_ReportsTheModifiedEntitiesOfACommandOnceItEnds_AppendedOnesAndSysvarsAtOnce()
+        Using d As New TestDrawing(Drawing)
+            Dim log As New List(Of String)
+            d.RunShell(Sub()
+                           Dim handler As TORTERIOAcDocDB = TORTERIOAcDocDB.SharedInit(Application.DocumentManager.MdiActiveDocument)
+                           AddHandler handler.ObjectModified, Sub(ByRef ids As ICollection) log.Add(ids.Count & " modified" & State())
+                           AddHandler handler.ObjectAppended, Sub(ByRef obj As DBObject) log.Add(obj.GetType().Name & " appended" & State())
+                           AddHandler handler.SysVarChanged, Sub(ByRef name As String) log.Add(name)
+                       End Sub, Commands)
+            Application.SetSystemVariable("USERI1", 1)
+            TORTERIOAcDocDB.SharedExit()
+            Application.SetSystemVariable("USERI1", 2)
+            Assert.Equal({"2 modified when idle", "Polyline appended in the command", "USERI1"}, log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DocED_RaisesSelectionChangedOnceForTheSelectionOfACommand()
+        Using d As New TestDrawing(Drawing)
+            Dim log As New List(Of String)
+            d.RunShell(Sub()
+                           Dim handler As TORTERIOAcDocED = TORTERIOAcDocED.SharedInit(Application.DocumentManager.MdiActiveDocument)
+                           AddHandler handler.SelectionChanged, Sub() log.Add("changed" & State())
+                       End Sub, Commands)
+            TORTERIOAcDocED.SharedExit()
+            Assert.Equal({"changed when idle"}, log)
+        End Using
+    End Sub
 
     <Fact>
     Public Sub CycleQuickInfo_ShowsTheLayerOfAnEntityOrATextAndFollowsItsLabel()
