@@ -190,4 +190,58 @@ Public Class LayoutImageTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub GetImage_GivesBitmapsOfTheAskedSizeOfABlockIconAndOfARegion()
+        Using d As New TestDrawing(Drawing)
+            WithDocument(d, Sub(doc)
+                                For Each block As String In {"Door", "Site"}
+                                    Assert.Equal(New Size(64, 48), TORTERIOAcBlockPreview.getImage(doc, block, New Size(64, 48), False).Size)
+                                Next
+                                Assert.Null(TORTERIOAcBlockPreview.getImage(doc, "Missing", New Size(64, 48), False))
+                                Dim msId As ObjectId = TORTERIOAcTools.getModelSpaceID(doc.Database)
+                                Dim region As Bitmap = TORTERIOAcBlockPreview.getImage(doc, msId, New Point3d(0, 0, 0), New Point3d(200, 100, 0), New Size(200, 100), False, New ObjectIdCollection({doc.Database.LayerTable("Hidden")}))
+                                Assert.Equal(New Size(200, 100), region.Size)
+                                Assert.Null(TORTERIOAcBlockPreview.getImage(doc, doc.Database.LayerTableId, Point3d.Origin, New Point3d(10, 10, 0), New Size(10, 10), False))
+                            End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetImages_SnapsEachEntityOnceAndRestoresTheView()
+        Using d As New TestDrawing(Drawing)
+            WithDocument(d, Sub(doc)
+                                Dim view As Teigha.GraphicsSystem.View = doc.GraphicsManager.GetGsView(2, True)
+                                view.SetView(New Point3d(5, 5, 1), New Point3d(5, 5, 0), Vector3d.YAxis, 40, 30)
+                                Dim ents As List(Of Entity)
+                                Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                                    ents = ModelEntities(tr, doc.Database).Take(2).ToList()
+                                End Using
+                                Dim images = TORTERIOAcBlockPreview.getImages(doc, TORTERIOAcTools.getModelSpaceID(doc.Database), {ents(0), Nothing, ents(1), ents(0)}.ToList(), New Size(10, 10), Color.Black)
+                                Assert.Equal(ents, images.Keys.ToList())
+                                Dim shot As Bitmap = images(ents(1))
+                                Assert.Equal(New Size(800, 600), shot.Size)
+                                Assert.Equal(Color.Black.ToArgb(), shot.GetPixel(0, 0).ToArgb())
+                                Assert.Equal(New Point3d(5, 5, 0), view.Target)
+                                Assert.Equal(40.0, view.FieldWidth)
+                                Assert.Equal(Color.White, view.Device.BackgroundColor)
+                            End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DwgToBMP_WritesTheBitmapOnceUnlessItMayOverwrite()
+        Using d As New TestDrawing(Drawing)
+            Dim bmpFile As String = Path.Combine(d.Root, "door.bmp")
+            WithDocument(d, Sub(doc)
+                                Dim door As ObjectId = doc.Database.BlockTable("Door")
+                                For Each overwrite As Boolean In {True, False}
+                                    Assert.Equal(overwrite, TORTERIOAcadTools_DwgToImage.DwgToBMP(door, bmpFile, overwrite, New Size(120, 80), New Extents3d(), 1, Vector3d.YAxis, False, False, True, False))
+                                Next
+                            End Sub)
+            Using bmp As New Bitmap(bmpFile)
+                Assert.Equal(New Size(120, 80), bmp.Size)
+            End Using
+        End Using
+    End Sub
+
 End Class
