@@ -116,6 +116,22 @@ Public Class BlockTests
                         TORTERIOAcTools.BlockRefScale(tr, br, 2)
                         Assert.True(nr.Position.IsEqualTo(New Point3d(8, 0, 0)), nr.Position.ToString())
                         Assert.Equal(4.0, nr.Height, 6)
+                        Assert.True(TORTERIOAcTools.BlockRefScaleCOM(br, New Scale3d(3, 3, 3)))
+                        Assert.True(nr.Position.IsEqualTo(New Point3d(7, -5, 0)), nr.Position.ToString())
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub BlockRefClip_KeepsTheBoundaryInTheBlocksCoordinates()
+        WithDrawing(Sub(doc, tr, folder)
+                        Dim br As BlockReference = Ref(tr, TORTERIOAcTools.BlockRefInsert(tr, doc, Nothing, folder & "\Door.DWG", New Point3d(100, 0, 0), ObjectId.Null, 2.0, 0))
+                        Dim pts As New Point3dCollection({New Point3d(100, 0, 0), New Point3d(120, 0, 0)})
+                        Assert.False(TORTERIOAcConn.BlockRefClip(br, pts))
+                        pts.Add(New Point3d(120, 20, 0))
+                        Assert.True(TORTERIOAcConn.BlockRefClip(br, pts))
+                        Dim filters As DBDictionary = tr.GetObject(CType(tr.GetObject(br.ExtensionDictionary, OpenMode.ForRead), DBDictionary).GetAt("ACAD_FILTER"), OpenMode.ForRead)
+                        Dim clip As Filters.SpatialFilter = tr.GetObject(filters.GetAt("SPATIAL"), OpenMode.ForRead)
+                        Assert.Equal(New Point2d(10, 10), clip.Definition.Points(2))
                     End Sub)
     End Sub
 

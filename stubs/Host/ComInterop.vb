@@ -372,30 +372,46 @@ Namespace BricscadDb
             MyBase.New(obj)
         End Sub
 
+        ''' <summary>The alignment of the attribute's horizontal and vertical modes.</summary>
         Public Property Alignment As AcAlignment Implements IAcadAttributeReference.Alignment
             Get
-                Throw New NotImplementedException("IAcadAttributeReference.Alignment")
+                Dim att As AttributeReference = CType(DBObject, AttributeReference)
+                Dim h As Integer = Array.IndexOf(Horizontal, att.HorizontalMode)
+                Select Case att.VerticalMode
+                    Case TextVerticalMode.TextTop : Return CType(AcAlignment.acAlignmentTopLeft + Math.Min(h, 2), AcAlignment)
+                    Case TextVerticalMode.TextVerticalMid : Return CType(AcAlignment.acAlignmentMiddleLeft + Math.Min(h, 2), AcAlignment)
+                    Case TextVerticalMode.TextBottom : Return CType(AcAlignment.acAlignmentBottomLeft + Math.Min(h, 2), AcAlignment)
+                    Case Else : Return CType(h, AcAlignment)
+                End Select
             End Get
             Set(value As AcAlignment)
-                Throw New NotImplementedException("IAcadAttributeReference.Alignment")
+                Dim att As AttributeReference = CType(DBObject, AttributeReference)
+                Dim n As Integer = CInt(value)
+                att.HorizontalMode = Horizontal(If(n < 6, n, (n - 6) Mod 3))
+                att.VerticalMode = If(n < 6, TextVerticalMode.TextBase, {TextVerticalMode.TextTop, TextVerticalMode.TextVerticalMid, TextVerticalMode.TextBottom}((n - 6) \ 3))
             End Set
         End Property
 
+        ''' <summary>The horizontal modes in the order of the alignments left, center, right, aligned, middle, fit.</summary>
+        Private Shared ReadOnly Horizontal As TextHorizontalMode() = {TextHorizontalMode.TextLeft, TextHorizontalMode.TextCenter, TextHorizontalMode.TextRight, TextHorizontalMode.TextAlign, TextHorizontalMode.TextMid, TextHorizontalMode.TextFit}
+
         Public Property InsertionPoint As Object Implements IAcadAttributeReference.InsertionPoint
             Get
-                Throw New NotImplementedException("IAcadAttributeReference.InsertionPoint")
+                Return CType(DBObject, AttributeReference).Position.ToArray()
             End Get
             Set(value As Object)
-                Throw New NotImplementedException("IAcadAttributeReference.InsertionPoint")
+                Dim p As Double() = CType(value, Double())
+                CType(DBObject, AttributeReference).Position = New Teigha.Geometry.Point3d(p(0), p(1), p(2))
             End Set
         End Property
 
         Public Property TextAlignmentPoint As Object Implements IAcadAttributeReference.TextAlignmentPoint
             Get
-                Throw New NotImplementedException("IAcadAttributeReference.TextAlignmentPoint")
+                Return CType(DBObject, AttributeReference).AlignmentPoint.ToArray()
             End Get
             Set(value As Object)
-                Throw New NotImplementedException("IAcadAttributeReference.TextAlignmentPoint")
+                Dim p As Double() = CType(value, Double())
+                CType(DBObject, AttributeReference).AlignmentPoint = New Teigha.Geometry.Point3d(p(0), p(1), p(2))
             End Set
         End Property
     End Class
@@ -426,7 +442,7 @@ Namespace BricscadDb
                 Return Reference.ScaleFactors.X
             End Get
             Set(value As Double)
-                Reference.ScaleFactors = New Teigha.Geometry.Scale3d(value, Reference.ScaleFactors.Y, Reference.ScaleFactors.Z)
+                Reference.SetScaleFactors(New Teigha.Geometry.Scale3d(value, Reference.ScaleFactors.Y, Reference.ScaleFactors.Z))
             End Set
         End Property
 
@@ -435,7 +451,7 @@ Namespace BricscadDb
                 Return Reference.ScaleFactors.Y
             End Get
             Set(value As Double)
-                Reference.ScaleFactors = New Teigha.Geometry.Scale3d(Reference.ScaleFactors.X, value, Reference.ScaleFactors.Z)
+                Reference.SetScaleFactors(New Teigha.Geometry.Scale3d(Reference.ScaleFactors.X, value, Reference.ScaleFactors.Z))
             End Set
         End Property
 
@@ -444,7 +460,7 @@ Namespace BricscadDb
                 Return Reference.ScaleFactors.Z
             End Get
             Set(value As Double)
-                Reference.ScaleFactors = New Teigha.Geometry.Scale3d(Reference.ScaleFactors.X, Reference.ScaleFactors.Y, value)
+                Reference.SetScaleFactors(New Teigha.Geometry.Scale3d(Reference.ScaleFactors.X, Reference.ScaleFactors.Y, value))
             End Set
         End Property
     End Class
