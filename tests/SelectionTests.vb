@@ -8,7 +8,7 @@ Public Class SelectionTests
 
     Private Const Plan As String =
         "LAYER name=0" & vbLf & "LAYER name=A1" & vbLf & "LAYER name=A2" & vbLf & "LAYER name=B" & vbLf &
-        "BLOCK name=Door" & vbLf & "  LINE start=0,0 end=1,0" & vbLf &
+        "BLOCK name=Door" & vbLf & "  LINE 300 start=0,0 end=1,0" & vbLf &
         "BLOCK name=Window" & vbLf & "  LINE start=0,0 end=1,0" & vbLf &
         "MODEL" & vbLf &
         "  LINE 100 start=0,0 end=10,0 layer=A1" & vbLf &
@@ -46,17 +46,20 @@ Public Class SelectionTests
 
     <Fact>
     Public Sub Prompts_ReturnTheTypedAnswerAndFalseWhenCancelled()
-        Dim got As String = Run("3,4" & vbLf & "" & vbLf & "-1" & vbLf & "7" & vbLf & "0,0" & vbLf & "5,5,1" & vbLf,
+        Dim got As String = Run("3,4" & vbLf & "" & vbLf & "-1" & vbLf & "7" & vbLf & "0,0" & vbLf & "5,5,1" & vbLf & "90" & vbLf & "1,1" & vbLf & "4,5" & vbLf & "2,2" & vbLf,
             Function(doc)
-                Dim p As Point3d, d1 As Double, d2 As Double, win As Point3dCollection = Nothing
+                Dim p As Point3d, d1 As Double, d2 As Double, win As Point3dCollection = Nothing, v1 As Point3d, v2 As Point3d, ok6 As Boolean
                 Dim ok1 As Boolean = TORTERIOAcTools.getPoint(doc.Editor, "Point", p)
                 Dim ok2 As Boolean = TORTERIOAcTools.getDouble(doc.Editor, "Width", 2.5, False, False, d1)
                 Dim ok3 As Boolean = TORTERIOAcTools.getDistance(doc.Editor, "Depth", -1, False, False, d2)
                 Dim ok4 As Boolean = TORTERIOAcTools.getWindow(doc.Editor, "First corner", "Other corner", win)
-                Dim cancelled As Boolean = TORTERIOAcTools.getPoint(doc.Editor, "More", p)
-                Return String.Join(";", ok1, p, ok2, d1, ok3, d2, ok4, win(1), cancelled)
+                Dim angle As Double = TORTERIOAcTools.getRotAngle(doc.Editor, "Rotation", p, False, -1)
+                Dim ok5 As Boolean = TORTERIOAcTools.getVector(doc.Editor, "From", "To", v1, v2)
+                TORTERIOAcTools.getPoint(doc.Editor, "Snap", p, ok6, 0, True)
+                Dim cancelled As Boolean = TORTERIOAcTools.getPoint(doc.Editor, "More", p, v1)
+                Return String.Join(";", ok1, ok2, d1, ok3, d2, ok4, win(1), Math.Round(angle, 6), ok5, v1.GetVectorTo(v2), ok6, p, cancelled)
             End Function)
-        Assert.Equal("True;(3,4,0);True;2.5;True;7;True;(5,5,1);False", got)
+        Assert.Equal("True;True;2.5;True;7;True;(5,5,1);1.570796;True;(3,4,0);True;(2,2,0);False", got)
     End Sub
 
     <Fact>
@@ -72,10 +75,33 @@ Public Class SelectionTests
     End Sub
 
     <Fact>
-    Public Sub GetSelection_KeepsOnlyPickedBlocksThatPassTheFilter()
-        Dim got As String = Run("104 105 106 100 104" & vbLf,
-            Function(doc) HandlesOf(TORTERIOAcTools.getSelectionSet_ByBlockNames(doc.Editor, "do*.dwg", "A1", True, True, "Blocks")))
-        Assert.Equal("104", got)
+    Public Sub UserSelections_KeepOnlyWhatPassesTheFilter()
+        Dim got As String = Run("104 105 106 100 104" & vbLf & "100 200 101" & vbLf & "102" & vbLf & "103" & vbLf & "104 106 100 105" & vbLf & "100 101 103 104" & vbLf,
+            Function(doc)
+                Using tr As Transaction = doc.TransactionManager.StartTransaction()
+                    Return String.Join(";",
+                        HandlesOf(TORTERIOAcTools.getSelectionSet_ByBlockNames(doc.Editor, "do*.dwg", "A1", True, True, "Blocks")),
+                        HandlesOf(TORTERIOAcTools.getSelectionSet_byUser_asIDs(doc.Editor, "Objects").Cast(Of ObjectId)),
+                        HandlesOf(TORTERIOAcTools.getSelectionSet_byUser_asIDs(doc.Editor, "Sample", True).Cast(Of ObjectId)),
+                        HandlesOf(TORTERIOAcTools.selectMultiple_byLayerShow(tr, doc, "Sample", True, False, "")),
+                        HandlesOf(TORTERIOAcTools.selectMultipleObjectsByDXFName(doc, "Inserts", "INSERT", "A1", True).Cast(Of ObjectId)),
+                        HandlesOf(TORTERIOAcTools.selectMultipleCurves(doc, "Outlines", "", True, True).Cast(Of ObjectId)))
+                End Using
+            End Function)
+        Assert.Equal("104;100 101;102 106;100 103 104 105;104 105;101 103", got)
+    End Sub
+
+    <Fact>
+    Public Sub BlockNameSelections_MatchNamesWithWildcardsAndLayers()
+        Dim got As String = Run("",
+            Function(doc)
+                Using tr As Transaction = doc.TransactionManager.StartTransaction()
+                    Return String.Join(";",
+                        HandlesOf(TORTERIOAcTools.getDBObjIDCol_ByBlockNamesLayoutsOnly(doc, "door,win*", "A1").Cast(Of ObjectId)),
+                        HandlesOf(TORTERIOAcTools.getSelectionSet_ByDynamicBlockNames(doc.Editor, tr, "DOOR", "", True, False, "").Cast(Of ObjectId)))
+                End Using
+            End Function)
+        Assert.Equal("104 105;104 106", got)
     End Sub
 
     <Fact>
@@ -105,16 +131,23 @@ Public Class SelectionTests
 
     <Fact>
     Public Sub SingleSelections_PromptAgainUntilTheRightKindIsPicked()
-        Dim got As String = Run("104" & vbLf & "100" & vbLf & "103" & vbLf & "104" & vbLf & "105" & vbLf & "FF" & vbLf,
+        Dim got As String = Run("104" & vbLf & "100" & vbLf & "103" & vbLf & "104" & vbLf & "105" & vbLf & "FF" & vbLf & vbLf &
+                                "101" & vbLf & "100" & vbLf & "100" & vbLf & "105" & vbLf & "104" & vbLf & "300 0.5,0" & vbLf & "104" & vbLf & "101" & vbLf,
             Function(doc)
                 Using tr As Transaction = doc.TransactionManager.StartTransaction()
+                    Dim picked As Double() = {0, 0}
                     Return String.Join(";",
                         TORTERIOAcTools.selectSingleCurve_asID(tr, doc, "Closed curve", True).Handle,
                         TORTERIOAcTools.selectSingle_byBlockName(tr, doc, "WIN*", "Window").Handle,
-                        TORTERIOAcTools.selectSingle_byGeomName_asID(tr, doc, "Line", "Line").IsNull)
+                        TORTERIOAcTools.selectSingle_byGeomName_asID(tr, doc, "Line", "Line").IsNull,
+                        TORTERIOAcTools.selectSingle_byGeomName(tr, doc, "Line", "Teigha.DatabaseServices.Line", OpenMode.ForRead).Handle,
+                        TORTERIOAcTools.selectSingle_byBlockNames(tr, doc, "DOOR,WIN*", "", OpenMode.ForRead).Handle,
+                        TORTERIOAcTools.selectSingleNested_byGeomName(tr, doc, "Nested", "Teigha.DatabaseServices.Line", OpenMode.ForRead, "", picked).Handle,
+                        picked(0),
+                        TORTERIOAcTools.selectSingleCurve(tr, doc, "Curve", OpenMode.ForRead, False).Handle)
                 End Using
             End Function)
-        Assert.Equal("103;105;True", got)
+        Assert.Equal("103;105;True;100;105;300;0.5;101", got)
     End Sub
 
 End Class
