@@ -104,6 +104,15 @@ Public Class SelectionTests
         Assert.Equal("104 105;104 106", got)
     End Sub
 
+    Private Shared Function ShiftedUcs(Of T)(doc As Document, job As Func(Of T)) As T
+        doc.Editor.CurrentUserCoordinateSystem = Matrix3d.Displacement(New Vector3d(100, 50, 0))
+        Try
+            Return job()
+        Finally
+            doc.Editor.CurrentUserCoordinateSystem = Matrix3d.Identity
+        End Try
+    End Function
+
     <Fact>
     Public Sub FenceWindowAndPoint_SelectByGeometry()
         Dim got As String = Run("",
@@ -112,9 +121,10 @@ Public Class SelectionTests
                 Return String.Join(";",
                     HandlesOf(TORTERIOAcTools.getSelectionSet_Fence(doc.Editor, "A1", True, fence)),
                     HandlesOf(TORTERIOAcTools.getSelectionSet_WindowCrossing(doc.Editor, "", True, New Point3d(9, -1, 0), New Point3d(11, 11, 0))),
-                    HandlesOf(TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(20, 2, 0), 0.5).Cast(Of ObjectId)))
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(20, 2, 0), 0.5).Cast(Of ObjectId)),
+                    HandlesOf(ShiftedUcs(doc, Function() TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(10, 10, 0), 0.5).Cast(Of ObjectId))))
             End Function)
-        Assert.Equal("100 103;100 102 103;101", got)
+        Assert.Equal("100 103;100 102 103;101;103", got)
     End Sub
 
     <Fact>
