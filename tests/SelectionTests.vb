@@ -8,16 +8,18 @@ Public Class SelectionTests
 
     Private Const Plan As String =
         "LAYER name=0" & vbLf & "LAYER name=A1" & vbLf & "LAYER name=A2" & vbLf & "LAYER name=B" & vbLf &
-        "BLOCK name=Door" & vbLf & "  LINE 300 start=0,0 end=1,0" & vbLf &
+        "BLOCK name=Door" & vbLf & "  LINE 300 start=0,0 end=1,0" & vbLf & "  ATTDEF position=0,1 height=0.5 tag=TYPE value=?" & vbLf &
         "BLOCK name=Window" & vbLf & "  LINE start=0,0 end=1,0" & vbLf &
         "MODEL" & vbLf &
         "  LINE 100 start=0,0 end=10,0 layer=A1" & vbLf &
         "  CIRCLE 101 center=20,0 radius=2 layer=A2" & vbLf &
         "  LINE 102 start=0,5 end=10,5 layer=B" & vbLf &
         "  PLINE 103 vertices=0,10;10,10;10,20;0,20 closed=1 layer=A1" & vbLf &
-        "  INSERT 104 block=Door position=2,12 layer=A1" & vbLf &
+        "  INSERT 104 block=Door position=2,12 layer=A1" & vbLf & "    ATTRIB position=2,13 height=0.5 tag=TYPE value=T30" & vbLf &
         "  INSERT 105 block=Window position=5,15 layer=A1" & vbLf &
-        "  INSERT 106 block=Door position=30,30 layer=B" & vbLf &
+        "  INSERT 106 block=Door position=30,30 layer=B" & vbLf & "    ATTRIB position=30,31 height=0.5 tag=TYPE value=T30" & vbLf &
+        "  INSERT 107 block=Door position=8,18 layer=A1" & vbLf & "    ATTRIB position=8,19 height=0.5 tag=TYPE value=T90" & vbLf &
+        "  PLINE 108 vertices=6,16;9,16,0.5;9,19;6,19 closed=1 layer=A2" & vbLf &
         "LAYOUT name=Plan taborder=1" & vbLf &
         "  LINE 200 start=0,0 end=10,0 layer=A1" & vbLf
 
@@ -35,9 +37,9 @@ Public Class SelectionTests
         End Using
     End Function
 
-    Private Shared Function HandlesOf(ids As IEnumerable(Of ObjectId)) As String
+    Private Shared Function HandlesOf(ids As IEnumerable) As String
         If ids Is Nothing Then Return "-"
-        Return String.Join(" ", ids.Select(Function(id) id.Handle.ToString()).OrderBy(Function(h) h))
+        Return String.Join(" ", ids.Cast(Of ObjectId).Select(Function(id) id.Handle.ToString()).OrderBy(Function(h) h))
     End Function
 
     Private Shared Function HandlesOf(ss As Bricscad.EditorInput.SelectionSet) As String
@@ -81,14 +83,14 @@ Public Class SelectionTests
                 Using tr As Transaction = doc.TransactionManager.StartTransaction()
                     Return String.Join(";",
                         HandlesOf(TORTERIOAcTools.getSelectionSet_ByBlockNames(doc.Editor, "do*.dwg", "A1", True, True, "Blocks")),
-                        HandlesOf(TORTERIOAcTools.getSelectionSet_byUser_asIDs(doc.Editor, "Objects").Cast(Of ObjectId)),
-                        HandlesOf(TORTERIOAcTools.getSelectionSet_byUser_asIDs(doc.Editor, "Sample", True).Cast(Of ObjectId)),
+                        HandlesOf(TORTERIOAcTools.getSelectionSet_byUser_asIDs(doc.Editor, "Objects")),
+                        HandlesOf(TORTERIOAcTools.getSelectionSet_byUser_asIDs(doc.Editor, "Sample", True)),
                         HandlesOf(TORTERIOAcTools.selectMultiple_byLayerShow(tr, doc, "Sample", True, False, "")),
-                        HandlesOf(TORTERIOAcTools.selectMultipleObjectsByDXFName(doc, "Inserts", "INSERT", "A1", True).Cast(Of ObjectId)),
-                        HandlesOf(TORTERIOAcTools.selectMultipleCurves(doc, "Outlines", "", True, True).Cast(Of ObjectId)))
+                        HandlesOf(TORTERIOAcTools.selectMultipleObjectsByDXFName(doc, "Inserts", "INSERT", "A1", True)),
+                        HandlesOf(TORTERIOAcTools.selectMultipleCurves(doc, "Outlines", "", True, True)))
                 End Using
             End Function)
-        Assert.Equal("104;100 101;102 106;100 103 104 105;104 105;101 103", got)
+        Assert.Equal("104;100 101;102 106;100 103 104 105 107;104 105;101 103", got)
     End Sub
 
     <Fact>
@@ -97,11 +99,11 @@ Public Class SelectionTests
             Function(doc)
                 Using tr As Transaction = doc.TransactionManager.StartTransaction()
                     Return String.Join(";",
-                        HandlesOf(TORTERIOAcTools.getDBObjIDCol_ByBlockNamesLayoutsOnly(doc, "door,win*", "A1").Cast(Of ObjectId)),
-                        HandlesOf(TORTERIOAcTools.getSelectionSet_ByDynamicBlockNames(doc.Editor, tr, "DOOR", "", True, False, "").Cast(Of ObjectId)))
+                        HandlesOf(TORTERIOAcTools.getDBObjIDCol_ByBlockNamesLayoutsOnly(doc, "door,win*", "A1")),
+                        HandlesOf(TORTERIOAcTools.getSelectionSet_ByDynamicBlockNames(doc.Editor, tr, "DOOR", "", True, False, "")))
                 End Using
             End Function)
-        Assert.Equal("104 105;104 106", got)
+        Assert.Equal("104 105 107;104 106 107", got)
     End Sub
 
     Private Shared Function ShiftedUcs(Of T)(doc As Document, job As Func(Of T)) As T
@@ -121,8 +123,8 @@ Public Class SelectionTests
                 Return String.Join(";",
                     HandlesOf(TORTERIOAcTools.getSelectionSet_Fence(doc.Editor, "A1", True, fence)),
                     HandlesOf(TORTERIOAcTools.getSelectionSet_WindowCrossing(doc.Editor, "", True, New Point3d(9, -1, 0), New Point3d(11, 11, 0))),
-                    HandlesOf(TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(20, 2, 0), 0.5).Cast(Of ObjectId)),
-                    HandlesOf(ShiftedUcs(doc, Function() TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(10, 10, 0), 0.5).Cast(Of ObjectId))))
+                    HandlesOf(TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(20, 2, 0), 0.5)),
+                    HandlesOf(ShiftedUcs(doc, Function() TORTERIOAcTools.getSelectionSet_atPoint(doc.Editor, New Point3d(10, 10, 0), 0.5))))
             End Function)
         Assert.Equal("100 103;100 102 103;101;103", got)
     End Sub
@@ -134,7 +136,7 @@ Public Class SelectionTests
                 For Each h As Long In {&H100, &H102, &H200}
                     doc.Database.ObjectByHandle(h).XData = New ResultBuffer({New TypedValue(1001, If(h = &H102, "OTHER", "APP1")), New TypedValue(1000, "x")})
                 Next
-                Return HandlesOf(TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(doc.Editor, "APP1").Cast(Of ObjectId))
+                Return HandlesOf(TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(doc.Editor, "APP1"))
             End Function)
         Assert.Equal("100", got)
     End Sub
@@ -158,6 +160,35 @@ Public Class SelectionTests
                 End Using
             End Function)
         Assert.Equal("103;105;True;100;105;300;0.5;101", got)
+    End Sub
+
+    <Fact>
+    Public Sub BlockRefsByArea_TakesTheInsertsInsideWhoseAttributesMatch()
+        Dim got As String = Run("",
+            Function(doc)
+                Using tr As Transaction = doc.TransactionManager.StartTransaction()
+                    Dim boundary As Curve = CType(doc.Database.ObjectByHandle(&H103), Curve)
+                    Return String.Join(";",
+                        HandlesOf(TORTERIOAcSelect.selectBlockRefsByArea(doc, tr, boundary, "DOOR,WIN*", "A1", {"type;t*"})),
+                        HandlesOf(TORTERIOAcSelect.selectBlockRefsByArea(doc, tr, boundary, "DOOR,WIN*", "A1", {"TYPE;T30"})),
+                        HandlesOf(TORTERIOAcSelect.selectBlockRefsByArea(doc, tr, boundary, "DOOR,WIN*", "A1", {})),
+                        HandlesOf(TORTERIOAcSelect.selectBlockRefsByArea(doc, tr, boundary, "DOOR", "B", {"TYPE;T30"})))
+                End Using
+            End Function)
+        Assert.Equal("104 107;104;105;-", got)
+    End Sub
+
+    <Fact>
+    Public Sub MPolygon_InsideTheOutlineAndOutsideEveryIsland()
+        Dim got As String = Run("",
+            Function(doc)
+                Dim outline As Curve = CType(doc.Database.ObjectByHandle(&H103), Curve)
+                Dim poly As New MPolygon_TORTERIO(outline)
+                poly.addIsland(CType(doc.Database.ObjectByHandle(&H108), Curve))
+                Dim inside As IEnumerable(Of Boolean) = {New Point3d(5, 15, 0), New Point3d(9.5, 17.5, 0), New Point3d(7, 17, 0), New Point3d(5, 5, 0)}.Select(Function(p) poly.isInside2D(p))
+                Return String.Join(";", String.Join(" ", inside), poly.getOutlinePnts(0).Count, MPolygon_TORTERIO.getArea(outline))
+            End Function)
+        Assert.Equal("True False False False;5;100", got)
     End Sub
 
 End Class

@@ -212,8 +212,8 @@ Public Class MPolygon_TORTERIO
   End Function
 
   ''' <summary>
-  ''' Shoelace sum, not halved, and signed by direction: the counterclockwise unit square
-  ''' (0,0),(1,0),(1,1),(0,1) returns 2. At least one point is needed.
+  ''' Shoelace formula, signed by direction: the counterclockwise unit square
+  ''' (0,0),(1,0),(1,1),(0,1) returns 1. At least one point is needed.
   ''' </summary>
   Public Shared Function getArea(ByRef Pnts As Point3dCollection) As Double
     Dim P1, P2 As Point2d
@@ -230,7 +230,7 @@ Public Class MPolygon_TORTERIO
     P2 = New Point2d(Pnts.Item(0).X, Pnts.Item(0).Y)
     Area += P1.X * P2.Y - P1.Y * P2.X
 
-    Return Area
+    Return Area / 2
   End Function
 
 End Class
