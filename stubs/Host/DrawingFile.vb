@@ -300,8 +300,8 @@ Namespace HostShell
                         s = "PLINE vertices=" & String.Join(";", v) & " closed=" & If(x.Closed, 1, 0) & " elevation=" & Fmt(x.Elevation)
                     Case TypeOf e Is AttributeDefinition OrElse TypeOf e Is AttributeReference
                         Dim x As Object = e
-                        s = If(TypeOf e Is AttributeDefinition, "ATTDEF", "ATTRIB") & " position=" & Fmt(CType(e, DBText).Position) & " height=" & Fmt(x.Height) & " rotation=" & FmtDeg(x.Rotation) &
-                            " tag=" & Quote(x.Tag) & If(TypeOf e Is AttributeDefinition, " prompt=" & Quote(x.Prompt), "") & " value=" & Quote(x.TextString) & " invisible=" & If(x.Invisible, 1, 0)
+                        s = If(TypeOf e Is AttributeDefinition, "ATTDEF", "ATTRIB") & " position=" & Fmt(CType(e, DBText).Position) & " height=" & Fmt(CDbl(x.Height)) & " rotation=" & FmtDeg(CDbl(x.Rotation)) &
+                            " tag=" & Quote(CStr(x.Tag)) & If(TypeOf e Is AttributeDefinition, " prompt=" & Quote(CStr(x.Prompt)), "") & " value=" & Quote(CStr(x.TextString)) & " invisible=" & If(x.Invisible, 1, 0)
                     Case TypeOf e Is DBText
                         Dim x As DBText = CType(e, DBText)
                         s = "TEXT position=" & Fmt(x.Position) & " height=" & Fmt(x.Height) & " rotation=" & FmtDeg(x.Rotation) & " value=" & Quote(x.TextString)
