@@ -299,9 +299,12 @@ Namespace HostShell
                         Next
                         s = "PLINE vertices=" & String.Join(";", v) & " closed=" & If(x.Closed, 1, 0) & " elevation=" & Fmt(x.Elevation)
                     Case TypeOf e Is AttributeDefinition OrElse TypeOf e Is AttributeReference
-                        Dim x As Object = e
-                        s = If(TypeOf e Is AttributeDefinition, "ATTDEF", "ATTRIB") & " position=" & Fmt(CType(e, DBText).Position) & " height=" & Fmt(CDbl(x.Height)) & " rotation=" & FmtDeg(CDbl(x.Rotation)) &
-                            " tag=" & Quote(CStr(x.Tag)) & If(TypeOf e Is AttributeDefinition, " prompt=" & Quote(CStr(x.Prompt)), "") & " value=" & Quote(CStr(x.TextString)) & " invisible=" & If(x.Invisible, 1, 0)
+                        Dim x As DBText = CType(e, DBText)
+                        Dim def As AttributeDefinition = TryCast(e, AttributeDefinition)
+                        Dim att As AttributeReference = TryCast(e, AttributeReference)
+                        s = If(def IsNot Nothing, "ATTDEF", "ATTRIB") & " position=" & Fmt(x.Position) & " height=" & Fmt(x.Height) & " rotation=" & FmtDeg(x.Rotation) &
+                            " tag=" & Quote(If(def IsNot Nothing, def.Tag, att.Tag)) & If(def IsNot Nothing, " prompt=" & Quote(def.Prompt), "") &
+                            " value=" & Quote(x.TextString) & " invisible=" & If(If(def IsNot Nothing, def.Invisible, att.Invisible), 1, 0)
                     Case TypeOf e Is DBText
                         Dim x As DBText = CType(e, DBText)
                         s = "TEXT position=" & Fmt(x.Position) & " height=" & Fmt(x.Height) & " rotation=" & FmtDeg(x.Rotation) & " value=" & Quote(x.TextString)
