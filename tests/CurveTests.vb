@@ -34,6 +34,11 @@ Public Class CurveTests
             If pts(i - 1).X >= 10 AndAlso pts(i).X >= 10 AndAlso mid.X > 10 Then Assert.InRange(5 - mid.DistanceTo(center), 0, 0.01)
         Next
 
+        ' Angle snap: the arc's points at multiples of 30 degrees about its centre, the straight closing segment too.
+        Dim snapped As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly_AngleSnap_dontUse(CType(d, Curve), 30, 0.001)
+        Assert.Equal(10, snapped.Count)
+        Assert.True(Has(snapped, 15, 5) AndAlso snapped(9).IsEqualTo(Point3d.Origin))
+
         Dim byStep As Point3dCollection = TORTERIOAcTools.CurveToPoints_SegArcsOnly(CType(d, Curve), 1.0)
         Assert.True(Has(byStep, 10, 0) AndAlso Has(byStep, 15, 5) = False AndAlso Has(byStep, 0, 10))
         Assert.Equal(byStep(0), byStep(byStep.Count - 1))

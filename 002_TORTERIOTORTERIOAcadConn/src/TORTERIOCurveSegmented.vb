@@ -369,7 +369,7 @@ Public Class TORTERIOCurveSegmented
                             Debug.Print("not handled yet")
                         Case Teigha.DatabaseServices.SegmentType.Line
                             Dim LS As Point3d = CurveCasted.GetPoint3dAt(AA)
-                            Dim LE As Point3d = CurveCasted.GetPoint3dAt(AA + 1)
+                            Dim LE As Point3d = CurveCasted.GetPoint3dAt((AA + 1) Mod CurveCasted.NumberOfVertices)
                             If CurveCasted.Normal <> Teigha.Geometry.Vector3d.ZAxis Then
                                 LS = LS.TransformBy(Mat)
                                 LE = LE.TransformBy(Mat)

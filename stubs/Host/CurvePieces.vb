@@ -18,6 +18,8 @@ Namespace Teigha.Geometry
         Friend Frame As Plane
         Friend A0, Sweep As Double
         Friend T0, T1 As Double
+        ''' <summary>A chord of a smooth curve: sampling may pass over its ends.</summary>
+        Friend Smooth As Boolean
 
         Friend Shared Function Straight(p0 As Point3d, p1 As Point3d, t0 As Double, t1 As Double) As CurvePiece
             Return New CurvePiece With {.P0 = p0, .P1 = p1, .T0 = t0, .T1 = t1}
@@ -275,15 +277,42 @@ Namespace Teigha.Geometry
             fromParam = Math.Max(StartParam, Math.Min(EndParam, fromParam))
             toParam = Math.Max(StartParam, Math.Min(EndParam, toParam))
             Dim result As New List(Of Double) From {fromParam}
+            ' Whether the point before a parameter joins two chords of a smooth curve.
+            Dim joint As New List(Of Boolean) From {False}
+            Dim prev As CurvePiece = Nothing
             For Each c As CurvePiece In Pieces
                 If c.T1 <= fromParam OrElse c.T0 >= toParam Then Continue For
                 Dim f0 As Double = Math.Max(0, c.Fraction(fromParam)), f1 As Double = Math.Min(1, c.Fraction(toParam))
                 For Each f As Double In c.Sample(f0, f1, chordHeight)
                     Dim t As Double = c.Param(f)
-                    If t > result(result.Count - 1) + CurvePiece.Tol Then result.Add(t)
+                    If t > result(result.Count - 1) + CurvePiece.Tol Then
+                        joint(joint.Count - 1) = joint(joint.Count - 1) OrElse (c.Smooth AndAlso prev IsNot Nothing AndAlso prev.Smooth AndAlso f = 0)
+                        result.Add(t)
+                        joint.Add(False)
+                    ElseIf f = 0 AndAlso c.Smooth AndAlso prev IsNot Nothing AndAlso prev.Smooth Then
+                        joint(joint.Count - 1) = True
+                    End If
                 Next
+                prev = c
             Next
-            Return result
+            ' A joint of a smooth curve stays only where the chord past it would leave the curve.
+            Dim kept As New List(Of Double) From {result(0)}
+            Dim last As Integer = 0
+            For i As Integer = 1 To result.Count - 2
+                If joint(i) Then
+                    Dim a As Point3d = PointAt(result(last)), b As Point3d = PointAt(result(i + 1))
+                    Dim fits As Boolean = True
+                    For k As Integer = last + 1 To i
+                        Dim q As Point3d = PointAt(result(k))
+                        If CurvePiece.Straight(a, b, 0, 1).PointAt(CurvePiece.Straight(a, b, 0, 1).ClosestFraction(q, False, False)).DistanceTo(q) > chordHeight Then fits = False
+                    Next
+                    If fits Then Continue For
+                End If
+                kept.Add(result(i))
+                last = i
+            Next
+            If result.Count > 1 Then kept.Add(result(result.Count - 1))
+            Return kept
         End Function
 
         ''' <summary>count parameters evenly spaced from the start to the end.</summary>
