@@ -1,0 +1,78 @@
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports TORTERIO.TORTERIOAcadConn
+Imports TORTERIO.TORTERIOTools
+
+''' <summary>Boundary polylines from a picked point, catenary polylines and a hatch's outlines.</summary>
+Public Class BoundaryTests
+
+    ''' <summary>Two areas side by side sharing the line x=10: a square of lines and a room closed by an arc;
+    ''' a closed polyline with a circle on its edge stands apart.</summary>
+    Private Const Plan As String =
+        "LAYER name=0" & vbLf & "MODEL" & vbLf &
+        "  LINE start=0,0 end=20,0" & vbLf & "  LINE start=0,10 end=20,10" & vbLf &
+        "  LINE start=0,0 end=0,10" & vbLf & "  LINE start=10,0 end=10,10" & vbLf &
+        "  ARC center=20,5 radius=5 start=-90 end=90" & vbLf &
+        "  PLINE vertices=40,0;50,0;50,10;40,10 closed=1" & vbLf &
+        "  CIRCLE center=50,5 radius=2" & vbLf
+
+    Private Shared Function Run(Of T)(answers As String, job As Func(Of Document, T)) As T
+        Using d As New TestDrawing(Plan)
+            HostShell.Console.Input = New StringReader(answers)
+            HostShell.Console.Output = New StringWriter()
+            Dim doc As Document = Application.DocumentManager.Open(d.Name)
+            Try
+                Return job(doc)
+            Finally
+                Application.DocumentManager.Close(doc)
+            End Try
+        End Using
+    End Function
+
+    Private Shared Function ModelPolylines(doc As Document) As List(Of Polyline)
+        Using tr As Transaction = doc.TransactionManager.StartTransaction()
+            Dim ms As BlockTableRecord = tr.GetObject(TORTERIOAcTools.getModelSpaceID(doc.Database), OpenMode.ForRead)
+            Return (From id As ObjectId In ms Select tr.GetObject(id, OpenMode.ForRead)).OfType(Of Polyline).Skip(1).ToList()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub GetHatchOutlines_GivesTheLoopsAsCurves_AndAsPolylinesByArea()
+        Dim got As String = Run("",
+            Function(doc)
+                Using tr As Transaction = doc.TransactionManager.StartTransaction()
+                    Dim ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(tr, doc.Database, OpenMode.ForWrite)
+                    Dim add = Function(e As Entity) As ObjectId
+                                  ms.AppendEntity(e)
+                                  tr.AddNewlyCreatedDBObject(e, True)
+                                  Return e.ObjectId
+                              End Function
+                    Dim square As New Polyline()
+                    For Each v As Point2d In {New Point2d(5, 3), New Point2d(10, 3), New Point2d(10, 7), New Point2d(5, 7)}
+                        square.AddVertexAt(square.NumberOfVertices, v, 0, 0, 0)
+                    Next
+                    square.Closed = True
+                    Dim knots As New DoubleCollection()
+                    For Each k As Double In {0, 0, 0, 1, 1, 1}
+                        knots.Add(k)
+                    Next
+                    Dim outer As New ObjectIdCollection({add(New Line(New Point3d(0, 0, 0), New Point3d(20, 0, 0))),
+                        add(New Arc(New Point3d(20, 5, 0), Vector3d.ZAxis, 5, -Math.PI / 2, Math.PI / 2)),
+                        add(New Line(New Point3d(20, 10, 0), New Point3d(0, 10, 0))),
+                        add(New Spline(2, False, False, False, New Point3dCollection({New Point3d(0, 10, 0), New Point3d(-5, 5, 0), New Point3d(0, 0, 0)}), knots, New DoubleCollection(), 0, 0))})
+                    Dim h As New Hatch()
+                    h.AppendLoop(HatchLoopTypes.External, outer)
+                    h.AppendLoop(HatchLoopTypes.Default, New ObjectIdCollection({add(square)}))
+                    h.AppendLoop(HatchLoopTypes.Default, New ObjectIdCollection({add(New Circle(New Point3d(15, 5, 0), Vector3d.ZAxis, 2))}))
+                    add(h)
+                    Dim curves As DBObjectCollection = TORTERIOAcHatch.getHatchOutlines(tr, h)
+                    Dim polys As DBObjectCollection = TORTERIOAcHatch.getHatchOutlines(tr, h, 0.5)
+                    Return String.Join(" ", curves.Cast(Of Curve).Select(Function(c) c.GetType().Name)) & ";" &
+                           String.Join(";", polys.Cast(Of Polyline).Select(Function(p) p.Closed & " " & p.Area.ToString("0")))
+                End Using
+            End Function)
+        Assert.Equal("Polyline Arc Polyline Spline Polyline Circle;True 256;True 20;True 12", got)
+    End Sub
+
+End Class
