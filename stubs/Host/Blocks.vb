@@ -1,10 +1,11 @@
 ' Stand-in for the CAD host's blocks (Teigha.DatabaseServices): attribute definitions and
 ' references, the attribute collection of a block reference, explode, the references of a block
-' definition, dynamic block properties and copying objects between databases (Database.Insert,
-' WblockCloneObjects; the IdMapping is in Layouts.vb), and the spatial filter that clips a reference. A dynamic block is a definition with named property values;
-' changing a value of a reference gives the reference its own anonymous definition "*Un" that
-' keeps the values and points back to the dynamic one. No parametric engine is rebuilt: the
-' values are stored, the geometry stays as it is.
+' definition, dynamic block properties, copying objects between databases (Database.Insert,
+' WblockCloneObjects; the IdMapping is in Layouts.vb) and the spatial filter that clips a
+' reference. A dynamic block is a definition with named property values; changing a value of a
+' reference gives the reference its own anonymous definition "*Un" that keeps the values and
+' points back to the dynamic one. No parametric engine is rebuilt: the values are stored, the
+' geometry stays as it is.
 Imports Teigha.Geometry
 Imports Teigha.Runtime
 
