@@ -14,7 +14,7 @@
 '   PLINE vertices=x,y[,bulge];x,y[,bulge];... closed=0|1 elevation=
 '   TEXT position= height= rotation= value=                   POINT position=
 '   VIEWPORT center= width= height= [frozen=layer;layer...]   INSERT block= position= scale= rotation=
-'   ATTDEF position= height= rotation= tag= prompt= value= invisible=0|1   (in a block)
+'   ATTDEF position= height= rotation= tag= value= invisible=0|1   (in a block)
 '   ATTRIB position= height= rotation= tag= value= invisible=0|1   (an attribute of the INSERT before it)
 ' A dynamic block lists its property values on its BLOCK line as dynamic="Name=value;Name=value";
 ' an anonymous copy "*Un" that holds a reference's values names its dynamic block as source=.
@@ -195,7 +195,7 @@ Namespace HostShell
                                             .Rotation = Deg(Prop(props, "rotation", "0")), .TextString = Prop(props, "value", "")}
                 Case "ATTDEF"
                     Return New AttributeDefinition With {.Position = ParsePoint(props("position")), .Height = Num(Prop(props, "height", "2.5")), .Rotation = Deg(Prop(props, "rotation", "0")),
-                                                         .Tag = props("tag"), .Prompt = Prop(props, "prompt", ""), .TextString = Prop(props, "value", ""), .Invisible = Flag(props, "invisible", False)}
+                                                         .Tag = props("tag"), .TextString = Prop(props, "value", ""), .Invisible = Flag(props, "invisible", False)}
                 Case "ATTRIB"
                     Return New AttributeReference With {.Position = ParsePoint(props("position")), .Height = Num(Prop(props, "height", "2.5")), .Rotation = Deg(Prop(props, "rotation", "0")),
                                                         .Tag = props("tag"), .TextString = Prop(props, "value", ""), .Invisible = Flag(props, "invisible", False)}
@@ -303,7 +303,7 @@ Namespace HostShell
                         Dim def As AttributeDefinition = TryCast(e, AttributeDefinition)
                         Dim att As AttributeReference = TryCast(e, AttributeReference)
                         s = If(def IsNot Nothing, "ATTDEF", "ATTRIB") & " position=" & Fmt(x.Position) & " height=" & Fmt(x.Height) & " rotation=" & FmtDeg(x.Rotation) &
-                            " tag=" & Quote(If(def IsNot Nothing, def.Tag, att.Tag)) & If(def IsNot Nothing, " prompt=" & Quote(def.Prompt), "") &
+                            " tag=" & Quote(If(def IsNot Nothing, def.Tag, att.Tag)) &
                             " value=" & Quote(x.TextString) & " invisible=" & If(If(def IsNot Nothing, def.Invisible, att.Invisible), 1, 0)
                     Case TypeOf e Is DBText
                         Dim x As DBText = CType(e, DBText)
