@@ -144,10 +144,10 @@ Public Class SelectionTests
     <Fact>
     Public Sub SingleSelections_PromptAgainUntilTheRightKindIsPicked()
         Dim got As String = Run("104" & vbLf & "100" & vbLf & "103" & vbLf & "104" & vbLf & "105" & vbLf & "FF" & vbLf & vbLf &
-                                "101" & vbLf & "100" & vbLf & "100" & vbLf & "105" & vbLf & "104" & vbLf & "300 0.5,0" & vbLf & "104" & vbLf & "101" & vbLf,
+                                "101" & vbLf & "100" & vbLf & "100" & vbLf & "105" & vbLf & "104" & vbLf & "300 0.5,0" & vbLf & "104" & vbLf & "101" & vbLf & "100" & vbLf & "103 5,20" & vbLf,
             Function(doc)
                 Using tr As Transaction = doc.TransactionManager.StartTransaction()
-                    Dim picked As Double() = {0, 0}
+                    Dim picked As Double() = {0, 0}, at As Point3d
                     Return String.Join(";",
                         TORTERIOAcTools.selectSingleCurve_asID(tr, doc, "Closed curve", True).Handle,
                         TORTERIOAcTools.selectSingle_byBlockName(tr, doc, "WIN*", "Window").Handle,
@@ -156,10 +156,11 @@ Public Class SelectionTests
                         TORTERIOAcTools.selectSingle_byBlockNames(tr, doc, "DOOR,WIN*", "", OpenMode.ForRead).Handle,
                         TORTERIOAcTools.selectSingleNested_byGeomName(tr, doc, "Nested", "Teigha.DatabaseServices.Line", OpenMode.ForRead, "", picked).Handle,
                         picked(0),
-                        TORTERIOAcTools.selectSingleCurve(tr, doc, "Curve", OpenMode.ForRead, False).Handle)
+                        TORTERIOAcTools.selectSingleCurve(tr, doc, "Curve", OpenMode.ForRead, False).Handle,
+                        TORTERIOAcTools.selectSingle_byGeomName(tr, doc, "Polyline", "ACDB*POLYLINE", OpenMode.ForRead, 0, at).Handle, at)
                 End Using
             End Function)
-        Assert.Equal("103;105;True;100;105;300;0.5;101", got)
+        Assert.Equal("103;105;True;100;105;300;0.5;101;103;(5,20,0)", got)
     End Sub
 
     <Fact>

@@ -320,10 +320,18 @@ Namespace BricscadDb
             End Get
         End Property
 
-        ''' <summary>The class name of the object, "AcDb" and its type.</summary>
+        ''' <summary>The class name of the object, "AcDb" and its type, under the host's name where that differs.</summary>
         Public ReadOnly Property ObjectName As String Implements IAcadObject.ObjectName
             Get
-                Return "AcDb" & DBObject.GetType().Name
+                Select Case DBObject.GetType().Name
+                    Case "DBText" : Return "AcDbText"
+                    Case "DBPoint" : Return "AcDbPoint"
+                    Case "Polyline2d" : Return "AcDb2dPolyline"
+                    Case "Polyline3d" : Return "AcDb3dPolyline"
+                    Case "AttributeReference" : Return "AcDbAttribute"
+                    Case "DBDictionary" : Return "AcDbDictionary"
+                    Case Else : Return "AcDb" & DBObject.GetType().Name
+                End Select
             End Get
         End Property
     End Class
