@@ -100,6 +100,7 @@ Public Class LayerTextTests
             Dim copy As ObjectId = TORTERIOAcTools.createLayerCopy(tr, pDb, "Roof2", ent.LayerId, True)
             Assert.Equal(2, CType(tr.GetObject(copy, OpenMode.ForRead), LayerTableRecord).Color.ColorIndex)
             Assert.Equal(copy, TORTERIOAcTools.createLayerCopy(tr, pDb, "ROOF2", ent.LayerId, True))
+            Assert.Equal(copy, TORTERIOAcTools.createLayerCopy(tr, pDb, CType(tr.GetObject(copy, OpenMode.ForRead), LayerTableRecord), True))
             Dim walls As LayerTableRecord = TORTERIOAcTools.getLayerDef(tr, pDb, "Walls", OpenMode.ForWrite)
             walls.IsFrozen = True
             Assert.True(TORTERIOAcTools.setActiveLayer(tr, pDb, "walls", True, True))
@@ -179,6 +180,10 @@ Public Class LayerTextTests
             text.Rotation = 3
             Assert.True(TORTERIOAcTools.TextLesbarWCS(text, 0))
             Assert.Equal(3, text.Rotation)
+            ' An attribute turns about the centre of its border.
+            Dim att As New AttributeReference With {.Position = New Point3d(10, 10, 0), .Height = 2, .Rotation = Math.PI, .TextString = "ABCD"}
+            Assert.True(TORTERIOAcTools.TextLesbarWCS(att, 1, Point3d.Origin))
+            AssertPoint(5.2, 8, att.Position)
         End Using
     End Sub
 
