@@ -179,7 +179,7 @@ Public Class BlockTests
     End Sub
 
     <Fact>
-    Public Sub BlockRefExplode2_GivesTheEntitiesAndTheAttributesAsText()
+    Public Sub Explode_GivesTheEntitiesWithTheAttributesAsTextAndTheEdgesOfAHatch()
         WithDrawing(Sub(doc, tr, folder)
                         Dim id As ObjectId = TORTERIOAcTools.BlockRefInsert(tr, doc, Nothing, folder & "\Door.DWG", New Point3d(100, 0, 0), ObjectId.Null, 1.0, 0)
                         TORTERIOAcTools.BlockRefSetAttValue(tr, Ref(tr, id).AttributeCollection, "NAME", "D-1")
@@ -189,6 +189,17 @@ Public Class BlockTests
                         Assert.IsNotType(Of AttributeReference)(name)
                         Assert.True(name.Position.IsEqualTo(New Point3d(101, 1, 0)))
                         Assert.True(parts.OfType(Of Line)().Any(Function(l) l.EndPoint.IsEqualTo(New Point3d(100, 20, 0)) AndAlso l.Database Is doc.Database))
+                        Dim square As New Polyline()
+                        For Each p As Point2d In {New Point2d(0, 0), New Point2d(4, 0), New Point2d(4, 4), New Point2d(0, 4)}
+                            square.AddVertexAt(square.NumberOfVertices, p, 0, 0, 0)
+                        Next
+                        square.Closed = True
+                        Dim ms As BlockTableRecord = tr.GetObject(doc.Database.CurrentSpaceId, OpenMode.ForWrite)
+                        Dim hatch As New Hatch()
+                        hatch.AppendLoop(HatchLoopTypes.Outermost, New ObjectIdCollection({ms.AppendEntity(square)}))
+                        ms.AppendEntity(hatch)
+                        Dim edges As DBObjectCollection = TORTERIOAcTools.HatchExplode(tr, doc.Database, hatch)
+                        Assert.Equal(4, edges.OfType(Of Line)().Count(Function(l) l.OwnerId = hatch.OwnerId))
                     End Sub)
     End Sub
 
