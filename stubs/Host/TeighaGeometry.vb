@@ -66,7 +66,7 @@ Namespace Teigha.Geometry
             Return p._x = _x AndAlso p._y = _y
         End Function
         Public Overrides Function GetHashCode() As Integer
-            Return _x.GetHashCode() Xor (_y.GetHashCode() * 397)
+            Return _x.GetHashCode() Xor (_y.GetHashCode() << 5)
         End Function
         Public Overrides Function ToString() As String
             Return "(" & _x.ToString(Globalization.CultureInfo.InvariantCulture) & "," & _y.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
@@ -191,7 +191,7 @@ Namespace Teigha.Geometry
             Return p._x = _x AndAlso p._y = _y AndAlso p._z = _z
         End Function
         Public Overrides Function GetHashCode() As Integer
-            Return _x.GetHashCode() Xor (_y.GetHashCode() * 397) Xor (_z.GetHashCode() * 7919)
+            Return _x.GetHashCode() Xor (_y.GetHashCode() << 5) Xor (_z.GetHashCode() << 11)
         End Function
         Public Overrides Function ToString() As String
             Dim c = Globalization.CultureInfo.InvariantCulture
@@ -287,7 +287,7 @@ Namespace Teigha.Geometry
             Return v._x = _x AndAlso v._y = _y AndAlso v._z = _z
         End Function
         Public Overrides Function GetHashCode() As Integer
-            Return _x.GetHashCode() Xor (_y.GetHashCode() * 397) Xor (_z.GetHashCode() * 7919)
+            Return _x.GetHashCode() Xor (_y.GetHashCode() << 5) Xor (_z.GetHashCode() << 11)
         End Function
         Public Overrides Function ToString() As String
             Dim c = Globalization.CultureInfo.InvariantCulture
