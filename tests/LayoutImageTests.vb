@@ -12,6 +12,7 @@ Public Class LayoutImageTests
         "BLOCK name=Site xref=site.dwg" & vbLf & "  LINE start=0,0 end=10,10" & vbLf &
         "BLOCK name=Base xref=C:\refs\base.dwg" & vbLf & "  LINE start=0,0 end=5,5" & vbLf &
         "BLOCK name=Door" & vbLf & "  LINE start=0,0 end=1,2" & vbLf &
+        "BLOCK name=Tag" & vbLf & "  LINE start=0,0 end=10,0" & vbLf & "  ATTDEF position=1,1 height=2 tag=NAME value=?" & vbLf & "  ATTDEF position=1,5 height=2 tag=NR value=""""" & vbLf &
         "MODEL" & vbLf & "  LINE start=0,0 end=100,50" & vbLf & "  CIRCLE center=300,300 radius=20" & vbLf &
         "  INSERT block=Site position=0,0" & vbLf & "  INSERT block=Door position=5,5" & vbLf &
         "LAYOUT name=Plan taborder=1 limits=0,0,420,297" & vbLf & "  VIEWPORT center=200,150 width=380 height=260" & vbLf
@@ -230,14 +231,16 @@ Public Class LayoutImageTests
     End Sub
 
     <Fact>
-    Public Sub DwgToBMP_WritesTheBitmapOnceUnlessItMayOverwrite()
+    Public Sub DwgToBMP_WritesTheBitmapOnceUnlessItMayOverwriteAndTurnsAttributeDefinitionsIntoText()
         Using d As New TestDrawing(Drawing)
-            Dim bmpFile As String = Path.Combine(d.Root, "door.bmp")
+            Dim bmpFile As String = Path.Combine(d.Root, "tag.bmp")
             WithDocument(d, Sub(doc)
-                                Dim door As ObjectId = doc.Database.BlockTable("Door")
+                                Dim tag As ObjectId = doc.Database.BlockTable("Tag")
                                 For Each overwrite As Boolean In {True, False}
-                                    Assert.Equal(overwrite, TORTERIOAcadTools_DwgToImage.DwgToBMP(door, bmpFile, overwrite, New Size(120, 80), New Extents3d(), 1, Vector3d.YAxis, False, False, True, False))
+                                    Assert.Equal(overwrite, TORTERIOAcadTools_DwgToImage.DwgToBMP(tag, bmpFile, overwrite, New Size(120, 80), New Extents3d(), 1, Vector3d.YAxis, False, False, True, False))
                                 Next
+                                Dim texts = From id As ObjectId In CType(tag.GetObject(OpenMode.ForRead), BlockTableRecord) Select If(TypeOf id.GetObject(OpenMode.ForRead) Is DBText, CType(id.GetObject(OpenMode.ForRead), DBText).TextString, id.ObjectClass.DxfName)
+                                Assert.Equal({"LINE", "?", "NR"}, texts.ToArray())
                             End Sub)
             Using bmp As New Bitmap(bmpFile)
                 Assert.Equal(New Size(120, 80), bmp.Size)
