@@ -17,10 +17,12 @@ Public Class BoundaryTests
         "  PLINE vertices=40,0;50,0;50,10;40,10 closed=1" & vbLf &
         "  CIRCLE center=50,5 radius=2" & vbLf
 
+    Private Shared ReadOnly Output As New StringWriter()
+
     Private Shared Function Run(Of T)(answers As String, job As Func(Of Document, T)) As T
         Using d As New TestDrawing(Plan)
             HostShell.Console.Input = New StringReader(answers)
-            HostShell.Console.Output = New StringWriter()
+            HostShell.Console.Output = Output
             Dim doc As Document = Application.DocumentManager.Open(d.Name)
             Try
                 Return job(doc)
@@ -36,6 +38,40 @@ Public Class BoundaryTests
             Return (From id As ObjectId In ms Select tr.GetObject(id, OpenMode.ForRead)).OfType(Of Polyline).Skip(1).ToList()
         End Using
     End Function
+
+    <Fact>
+    Public Sub CreateBPoly_AddsTheOutlineAroundEachPickAndNothingOutside()
+        Dim got As String = Run("5,5" & vbLf & "15,5" & vbLf & "45,5" & vbLf & "-5,5" & vbLf,
+            Function(doc)
+                For i As Integer = 1 To 3
+                    TORTERIOAcBPoly.createBPoly(doc)
+                Next
+                Dim lastId As Long = TORTERIOMessaging.MessagesLastID()
+                TORTERIOAcBPoly.createBPoly(doc)
+                TORTERIOMessaging.MessagesShow(lastId)
+                Return String.Join(";", ModelPolylines(doc).Select(Function(p) p.Closed & " " & p.Area.ToString("0.00"))) & ";" & Output.ToString().Contains("Grenzpolylinie nicht erstellbar")
+            End Function)
+        Assert.Equal("True 100.00;True 139.27;True 93.72;True", got)
+    End Sub
+
+    <Fact>
+    Public Sub CreateKPoly_JoinsTwoSaggingSpans_AndTheFunctionsGiveLengthAndSag()
+        Dim got As String = Run("20" & vbLf & "0,0" & vbLf & "10,0" & vbLf & "12.5" & vbLf & "20,0" & vbLf & "12.5" & vbLf & vbLf,
+            Function(doc)
+                TORTERIOAcKPoly.createKPoly(doc)
+                Dim run As Polyline = ModelPolylines(doc).Last()
+                Dim pts As List(Of Point2d) = Enumerable.Range(0, run.NumberOfVertices).Select(Function(i) run.GetPoint2dAt(i)).ToList()
+                Dim lowLeft As Double = pts.Where(Function(p) p.X < 10).Min(Function(p) p.Y)
+                Dim lowRight As Double = pts.Where(Function(p) p.X > 10).Min(Function(p) p.Y)
+                Dim chain3d As Point3dCollection = TORTERIOAcKPoly.getKettenLinie(New Point3d(0, 0, 5), New Point3d(30, 40, 5), 60, 1)
+                Dim sag As Point2dCollection = TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(20, 0), 3, 1)
+                Dim sagMid As Double = sag.Cast(Of Point2d).Min(Function(p) p.Y)
+                Return String.Join(";", pts.First(), pts.Last(), lowLeft.ToString("0.0"), lowRight.ToString("0.0"),
+                                   chain3d(chain3d.Count - 1).DistanceTo(New Point3d(30, 40, 5)) < 0.000001, chain3d.Cast(Of Point3d).Min(Function(p) p.Z).ToString("0.0"),
+                                   Math.Abs(sagMid + 3) < 0.05)
+            End Function)
+        Assert.Equal("(0,0);(20,0);-3.3;-3.3;True;-9.6;True", got)
+    End Sub
 
     <Fact>
     Public Sub GetHatchOutlines_GivesTheLoopsAsCurves_AndAsPolylinesByArea()

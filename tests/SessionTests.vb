@@ -175,9 +175,9 @@ Public Class SessionTests
     <Fact>
     Public Sub ScreenAndWorldCoordinates_MapTheViewOntoTheWindow()
         OnDrawing(Sub(doc)
-                      ' The sample's model space spans 0,0 to 5000,3000: the view is 3000 high on 768 pixels.
+                      ' The sample's model space spans 0,0 to 5000,3000: the view is 5000 wide on 1024 pixels.
                       Assert.Equal(New Drawing.Point(512, 384), TORTERIOAcConn.getScreenCoordsFromWorldCoords(New Point3d(2500, 1500, 0)))
-                      Assert.Equal(New Point3d(500, 3000, 0), TORTERIOAcConn.getWorldCoordsFromScreenCoords(0, 0))
+                      Assert.Equal(New Point3d(0, 3375, 0), TORTERIOAcConn.getWorldCoordsFromScreenCoords(0, 0))
                       Dim p As Point3d = AcadVersionSpecific.acedCoordFromPixelToWorld(doc.Editor, New Drawing.Point(100, 700), 0)
                       Assert.Equal(New Drawing.Point(100, 700), AcadVersionSpecific.acedCoordFromWorldToPixel(doc.Editor, p, 0))
                       doc.Editor.CurrentUserCoordinateSystem = Matrix3d.Displacement(New Vector3d(10, 0, 0))
