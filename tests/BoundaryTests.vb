@@ -111,4 +111,70 @@ Public Class BoundaryTests
         Assert.Equal("Polyline Arc Polyline Spline Polyline Circle;True 256;True 20;True 12", got)
     End Sub
 
+    ''' <summary>Two areas side by side: a rectangle polyline with a circle in it, and lines with an arc on top.</summary>
+    Private Const TwoAreas As String =
+        "LAYER name=0" & vbLf & "MODEL" & vbLf &
+        "  PLINE vertices=0,0;10,0;10,20;0,20 closed=1" & vbLf &
+        "  CIRCLE center=5,5 radius=2" & vbLf &
+        "  LINE start=10,0 end=20,0" & vbLf &
+        "  LINE start=20,0 end=20,20" & vbLf &
+        "  ARC center=15,20 radius=5 start=0 end=180" & vbLf
+
+    ''' <summary>Runs the job on the drawing with the typed answers; returns the polylines it added and its messages.</summary>
+    Private Shared Function RunJob(job As Action(Of Document), answers As String, ByRef messages As String) As Polyline()
+        Using d As New TestDrawing(TwoAreas)
+            Dim doc As Document = Application.DocumentManager.Open(d.Name)
+            Try
+                Dim output As New StringWriter()
+                HostShell.Console.Output = output
+                HostShell.Console.Input = New StringReader(answers)
+                Dim before As Long = TORTERIOMessaging.MessagesLastID()
+                job(doc)
+                TORTERIOMessaging.MessagesShow(before, TORTERIOMessaging.MsgTypes.All, Nothing, False, False, False)
+                messages = output.ToString()
+                Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                    Dim ms As BlockTableRecord = CType(tr.GetObject(doc.Database.CurrentSpaceId, OpenMode.ForRead), BlockTableRecord)
+                    Return ms.Cast(Of ObjectId).Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Polyline).Skip(1).ToArray()
+                End Using
+            Finally
+                Application.DocumentManager.Close(doc)
+            End Try
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub CreateBPoly_AddsTheBoundaryAroundThePickedPointOnly()
+        Dim messages As String = Nothing
+        Dim added As Polyline() = RunJob(Sub(doc) TORTERIOAcBPoly.createBPoly(doc), "15,10" & vbLf, messages)
+        Assert.Equal(1, added.Length)
+        Assert.True(added(0).Closed)
+        Assert.Equal(200 + 12.5 * Math.PI, added(0).Area, 6)
+        added = RunJob(Sub(doc) TORTERIOAcBPoly.createBPoly(doc), "50,50" & vbLf, messages)
+        Assert.Empty(added)
+        Assert.Contains("Grenzpolylinie nicht erstellbar", messages)
+    End Sub
+
+    <Fact>
+    Public Sub CreateKPoly_HangsOnePolylineThroughThePickedPoints()
+        Dim messages As String = Nothing
+        Dim added As Polyline() = RunJob(Sub(doc) TORTERIOAcKPoly.createKPoly(doc), "10" & vbLf & "0,30" & vbLf & "10,30" & vbLf & "12" & vbLf & "20,30" & vbLf & "11" & vbLf & vbLf, messages)
+        Assert.Equal(1, added.Length)
+        Dim pts As Point2d() = Enumerable.Range(0, added(0).NumberOfVertices).Select(Function(i) added(0).GetPoint2dAt(i)).ToArray()
+        ' Both catenaries hang below the line of their picked points; the second starts where the first ends.
+        Assert.Equal(New Point2d(0, 30), pts(0))
+        Assert.True(pts.Any(Function(p) p.X < 9 AndAlso p.Y < 29) AndAlso pts.Any(Function(p) p.X > 11 AndAlso p.Y < 29))
+        Assert.InRange(pts.Last().X, 19, 20)
+    End Sub
+
+    <Fact>
+    Public Sub KettenLinie_HasTheAskedLengthOrSag()
+        Dim chain As Point3dCollection = TORTERIOAcKPoly.getKettenLinie(New Point3d(0, 0, 5), New Point3d(6, 8, 5), 12, 0.5)
+        Assert.True(chain(chain.Count - 1).IsEqualTo(New Point3d(6, 8, 5), New Tolerance(0.000001, 0.000001)))
+        Dim length As Double = Enumerable.Range(1, chain.Count - 1).Sum(Function(i) chain(i - 1).DistanceTo(chain(i)))
+        Assert.InRange(length, 11.9, 12.0)
+        Dim sagging As Point2dCollection = TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(10, 0), 2, 1)
+        Assert.InRange(sagging.Cast(Of Point2d).Min(Function(p) p.Y), -2.02, -1.98)
+        Assert.Equal(0, TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 0), 8, 1).Count)
+    End Sub
+
 End Class
