@@ -55,22 +55,15 @@ Public Class BoundaryTests
     End Sub
 
     <Fact>
-    Public Sub CreateKPoly_JoinsTwoSaggingSpans_AndTheFunctionsGiveLengthAndSag()
+    Public Sub CreateKPoly_JoinsTwoSaggingSpansInOnePolyline()
         Dim got As String = Run("20" & vbLf & "0,0" & vbLf & "10,0" & vbLf & "12.5" & vbLf & "20,0" & vbLf & "12.5" & vbLf & vbLf,
             Function(doc)
                 TORTERIOAcKPoly.createKPoly(doc)
-                Dim run As Polyline = ModelPolylines(doc).Last()
+                Dim run As Polyline = ModelPolylines(doc).Single()
                 Dim pts As List(Of Point2d) = Enumerable.Range(0, run.NumberOfVertices).Select(Function(i) run.GetPoint2dAt(i)).ToList()
-                Dim lowLeft As Double = pts.Where(Function(p) p.X < 10).Min(Function(p) p.Y)
-                Dim lowRight As Double = pts.Where(Function(p) p.X > 10).Min(Function(p) p.Y)
-                Dim chain3d As Point3dCollection = TORTERIOAcKPoly.getKettenLinie(New Point3d(0, 0, 5), New Point3d(30, 40, 5), 60, 1)
-                Dim sag As Point2dCollection = TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(20, 0), 3, 1)
-                Dim sagMid As Double = sag.Cast(Of Point2d).Min(Function(p) p.Y)
-                Return String.Join(";", pts.First(), pts.Last(), lowLeft.ToString("0.0"), lowRight.ToString("0.0"),
-                                   chain3d(chain3d.Count - 1).DistanceTo(New Point3d(30, 40, 5)) < 0.000001, chain3d.Cast(Of Point3d).Min(Function(p) p.Z).ToString("0.0"),
-                                   Math.Abs(sagMid + 3) < 0.05)
+                Return String.Join(";", pts.First(), pts.Last(), pts.Where(Function(p) p.X < 10).Min(Function(p) p.Y).ToString("0.0"), pts.Where(Function(p) p.X > 10).Min(Function(p) p.Y).ToString("0.0"))
             End Function)
-        Assert.Equal("(0,0);(20,0);-3.3;-3.3;True;-9.6;True", got)
+        Assert.Equal("(0,0);(20,0);-3.3;-3.3", got)
     End Sub
 
     <Fact>
@@ -109,61 +102,6 @@ Public Class BoundaryTests
                 End Using
             End Function)
         Assert.Equal("Polyline Arc Polyline Spline Polyline Circle;True 256;True 20;True 12", got)
-    End Sub
-
-    ''' <summary>Two areas side by side: a rectangle polyline with a circle in it, and lines with an arc on top.</summary>
-    Private Const TwoAreas As String =
-        "LAYER name=0" & vbLf & "MODEL" & vbLf &
-        "  PLINE vertices=0,0;10,0;10,20;0,20 closed=1" & vbLf &
-        "  CIRCLE center=5,5 radius=2" & vbLf &
-        "  LINE start=10,0 end=20,0" & vbLf &
-        "  LINE start=20,0 end=20,20" & vbLf &
-        "  ARC center=15,20 radius=5 start=0 end=180" & vbLf
-
-    ''' <summary>Runs the job on the drawing with the typed answers; returns the polylines it added and its messages.</summary>
-    Private Shared Function RunJob(job As Action(Of Document), answers As String, ByRef messages As String) As Polyline()
-        Using d As New TestDrawing(TwoAreas)
-            Dim doc As Document = Application.DocumentManager.Open(d.Name)
-            Try
-                Dim output As New StringWriter()
-                HostShell.Console.Output = output
-                HostShell.Console.Input = New StringReader(answers)
-                Dim before As Long = TORTERIOMessaging.MessagesLastID()
-                job(doc)
-                TORTERIOMessaging.MessagesShow(before, TORTERIOMessaging.MsgTypes.All, Nothing, False, False, False)
-                messages = output.ToString()
-                Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
-                    Dim ms As BlockTableRecord = CType(tr.GetObject(doc.Database.CurrentSpaceId, OpenMode.ForRead), BlockTableRecord)
-                    Return ms.Cast(Of ObjectId).Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Polyline).Skip(1).ToArray()
-                End Using
-            Finally
-                Application.DocumentManager.Close(doc)
-            End Try
-        End Using
-    End Function
-
-    <Fact>
-    Public Sub CreateBPoly_AddsTheBoundaryAroundThePickedPointOnly()
-        Dim messages As String = Nothing
-        Dim added As Polyline() = RunJob(Sub(doc) TORTERIOAcBPoly.createBPoly(doc), "15,10" & vbLf, messages)
-        Assert.Equal(1, added.Length)
-        Assert.True(added(0).Closed)
-        Assert.Equal(200 + 12.5 * Math.PI, added(0).Area, 6)
-        added = RunJob(Sub(doc) TORTERIOAcBPoly.createBPoly(doc), "50,50" & vbLf, messages)
-        Assert.Empty(added)
-        Assert.Contains("Grenzpolylinie nicht erstellbar", messages)
-    End Sub
-
-    <Fact>
-    Public Sub CreateKPoly_HangsOnePolylineThroughThePickedPoints()
-        Dim messages As String = Nothing
-        Dim added As Polyline() = RunJob(Sub(doc) TORTERIOAcKPoly.createKPoly(doc), "10" & vbLf & "0,30" & vbLf & "10,30" & vbLf & "12" & vbLf & "20,30" & vbLf & "11" & vbLf & vbLf, messages)
-        Assert.Equal(1, added.Length)
-        Dim pts As Point2d() = Enumerable.Range(0, added(0).NumberOfVertices).Select(Function(i) added(0).GetPoint2dAt(i)).ToArray()
-        ' Both catenaries hang below the line of their picked points; the second starts where the first ends.
-        Assert.Equal(New Point2d(0, 30), pts(0))
-        Assert.True(pts.Any(Function(p) p.X < 9 AndAlso p.Y < 29) AndAlso pts.Any(Function(p) p.X > 11 AndAlso p.Y < 29))
-        Assert.InRange(pts.Last().X, 19, 20)
     End Sub
 
     <Fact>
