@@ -152,6 +152,27 @@ Public Class LayoutImageTests
     End Sub
 
     <Fact>
+    Public Sub CreateLayoutFromTemplate_CopiesALocalLayoutOrSetsTheLocalOneOfTheSameNameAsideForTheTemplates()
+        Using d As New TestDrawing(Drawing)
+            Dim template As String = Path.Combine(d.Root, "template.dwg")
+            File.WriteAllText(template, "LAYER name=0" & vbLf & "LAYOUT name=Plan taborder=1" & vbLf & "  CIRCLE center=10,10 radius=5" & vbLf)
+            WithDocument(d, Sub(doc)
+                                Dim regen As Boolean = False
+                                Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Plan", "LocalCopy", False, True, regen, False))
+                                Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Plan", "FromTemplate", False, False, regen, False))
+                                Dim db As Database = doc.Database
+                                Using tr As Transaction = db.TransactionManager.StartTransaction()
+                                    For Each pair In {({"Plan", "VIEWPORT"}), ({"LocalCopy", "VIEWPORT"}), ({"FromTemplate", "CIRCLE"})}
+                                        Dim lay As Layout = TORTERIOAcLayout.getLayout(tr, db, pair(0), OpenMode.ForRead)
+                                        Assert.Equal({pair(1)}, (From id As ObjectId In CType(tr.GetObject(lay.BlockTableRecordId, OpenMode.ForRead), BlockTableRecord) Select id.ObjectClass.DxfName).ToArray())
+                                    Next
+                                    Assert.Null(TORTERIOAcLayout.getLayout(tr, db, "Plan001", OpenMode.ForRead))
+                                End Using
+                            End Sub)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ViewportFreezeLayer_FreezesTheExistingLayersOfTheList()
         Using d As New TestDrawing(Drawing)
             WithDocument(d, Sub(doc)
