@@ -543,10 +543,10 @@ Partial Public Class TORTERIODgmRaster
             Parallel.ForEach(AcadFaces, _
                             Sub(Face)
                                 Dim FacePts As Point3dCollection = Face.Vertices()
-                                If Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMinZ) AndAlso _
-                                   Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMaxZ) AndAlso _
-                                   Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMinZ) AndAlso _
-                                   Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMaxZ) Then
+                                If Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMaxZ) AndAlso _
+                                   Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMinZ) AndAlso _
+                                   Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMaxZ) AndAlso _
+                                   Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMinZ) Then
                                     'calculate and draw contours in specific contour intervals
                                     Dim newCollectedContours As DBObjectCollection = calculateContours(Face)
                                     If newCollectedContours IsNot Nothing AndAlso newCollectedContours.Count > 0 Then

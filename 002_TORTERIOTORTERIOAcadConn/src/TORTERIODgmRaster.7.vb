@@ -234,11 +234,11 @@ Partial Public Class TORTERIODgmRaster
 
     Private Function contIntervalValid(MjrInterval As Double, MnrInterval As Double) As Boolean
 
-        ' Both intervals are rounded to 8 digits and scaled by a million before the remainder
-        ' test. Major 2.5 with minor 0.5 gives 2500000 Mod 500000 = 0, which is valid. Major 1
-        ' with minor 0.3 leaves 100000, which is invalid. A minor interval of zero makes the Mod
-        ' NaN, so the result is False.
-        Return ((Math.Round(MjrInterval, 8) * 1000000) Mod (Math.Round(MnrInterval, 8) * 1000000) = 0)
+        ' Both intervals are scaled by a million and rounded to whole numbers before the
+        ' remainder test, so 2.05 and 0.41 compare without binary noise. Major 2.5 with minor 0.5
+        ' gives 2500000 Mod 500000 = 0, which is valid. Major 1 with minor 0.3 leaves 100000,
+        ' which is invalid. A minor interval of zero makes the Mod NaN, so the result is False.
+        Return (Math.Round(MjrInterval * 1000000) Mod Math.Round(MnrInterval * 1000000) = 0)
     End Function
 #End Region
 

@@ -16,6 +16,7 @@
 '   VIEWPORT center= width= height= [frozen=layer;layer...]   INSERT block= position= scale= rotation=
 '   ATTDEF position= height= rotation= tag= value= invisible=0|1   (in a block)
 '   ATTRIB position= height= rotation= tag= value= invisible=0|1   (an attribute of the INSERT before it)
+'   3DFACE corners=x,y,z;x,y,z;x,y,z;x,y,z edges=1111      (the visibility of edges 1 to 4)
 ' A dynamic block lists its property values on its BLOCK line as dynamic="Name=value;Name=value";
 ' an anonymous copy "*Un" that holds a reference's values names its dynamic block as source=.
 Imports Teigha.DatabaseServices
@@ -211,6 +212,10 @@ Namespace HostShell
                     br.ScaleFactors = New Scale3d(s, s, s)
                     br.Rotation = Deg(Prop(props, "rotation", "0"))
                     Return br
+                Case "3DFACE"
+                    Dim c As Point3d() = props("corners").Split(";"c).Select(AddressOf ParsePoint).ToArray()
+                    Dim edges As String = Prop(props, "edges", "1111")
+                    Return New Face(c(0), c(1), c(2), c(3), edges(0) = "1"c, edges(1) = "1"c, edges(2) = "1"c, edges(3) = "1"c)
                 Case Else
                     Throw New FormatException("unknown object type " & kind)
             End Select
@@ -317,6 +322,9 @@ Namespace HostShell
                     Case TypeOf e Is BlockReference
                         Dim x As BlockReference = CType(e, BlockReference)
                         s = "INSERT block=" & Quote(x.Name) & " position=" & Fmt(x.Position) & " scale=" & Fmt(x.ScaleFactors.X) & " rotation=" & FmtDeg(x.Rotation)
+                    Case TypeOf e Is Face
+                        Dim x As Face = CType(e, Face)
+                        s = "3DFACE corners=" & String.Join(";", x.Vertices().Cast(Of Point3d)().Select(Function(p) Fmt(p))) & " edges=" & String.Concat(x.EdgeVisible.Select(Function(v) If(v, "1", "0")))
                     Case Else
                         Continue For
                 End Select
