@@ -1,16 +1,20 @@
 Imports System.Text.RegularExpressions
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports TORTERIO.TORTERIOAcadConn
 
 ''' <summary>The terrain model (TORTERIODgmRaster) built by the command TORTERIODgmRasterCreate02.</summary>
 Public Class TerrainTests
 
     ''' <summary>Eight points on a circle from 100 to 103.5 and a hill top of 110 in the middle.</summary>
+    Private Shared Function HillPoints() As Point3d()
+        Return Enumerable.Range(0, 8).Select(Function(k) New Point3d(Math.Round(20 + 20 * Math.Cos(k * Math.PI / 4 + 0.1), 3), Math.Round(20 + 20 * Math.Sin(k * Math.PI / 4 + 0.1), 3), 100 + k * 0.5)).
+            Concat({New Point3d(20, 20, 110)}).ToArray()
+    End Function
+
     Private Shared Function Hill() As String
-        Dim sb As New Text.StringBuilder("BLOCK name=Pt origin=0,0,0" & vbLf & "  POINT position=0,0,0" & vbLf & "MODEL" & vbLf)
-        For k As Integer = 0 To 7
-            Dim a As Double = k * Math.PI / 4 + 0.1
-            sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "  INSERT {0:X} block=Pt position={1:0.###},{2:0.###},{3}", &HA0 + k, 20 + 20 * Math.Cos(a), 20 + 20 * Math.Sin(a), 100 + k * 0.5))
-        Next
-        Return sb.Append("  INSERT A8 block=Pt position=20,20,110" & vbLf).ToString()
+        Return "BLOCK name=Pt origin=0,0,0" & vbLf & "  POINT position=0,0,0" & vbLf & "MODEL" & vbLf &
+            String.Concat(HillPoints().Select(Function(p, i) String.Format(Globalization.CultureInfo.InvariantCulture, "  INSERT {0:X} block=Pt position={1},{2},{3}" & vbLf, &HA0 + i, p.X, p.Y, p.Z)))
     End Function
 
     Private Shared Function Numbers(text As String, pattern As String) As Double()
@@ -32,6 +36,51 @@ Public Class TerrainTests
             Dim major As Double() = Numbers(text, "elevation=([\d.]+) layer=TORTERIODgm_ContourMjr")
             Assert.Equal({104.0, 106, 108}, major.OrderBy(Function(z) z).ToArray())
             Assert.True(minor.Length > 5 AndAlso minor.All(Function(z) Math.Abs(z / 0.4 - Math.Round(z / 0.4)) < 0.000001 AndAlso z Mod 2 <> 0))
+        End Using
+    End Sub
+
+    Private Shared Function Model(tr As Transaction, db As Database) As BlockTableRecord
+        Return tr.GetObject(CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)("TORTERIODgmRaster_Site"), OpenMode.ForRead)
+    End Function
+
+    ''' <summary>The levels of the model's contours on the layer.</summary>
+    Private Shared Function Levels(tr As Transaction, db As Database, layer As String) As Double()
+        Dim def As BlockTableRecord = Model(tr, db)
+        Return def.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Polyline)().Where(Function(p) p.Layer = layer).Select(Function(p) p.Elevation).OrderBy(Function(z) z).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub SavedModel_LoadsByItsReferenceAndByName_AndRebuildsItsContoursWhenTheIntervalChanges()
+        Using d As New TestDrawing(Hill())
+            Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.Open(d.Name)
+            Try
+                Dim db As Database = doc.Database
+                Using tr As Transaction = db.TransactionManager.StartTransaction()
+                    Dim created As New TORTERIODgmRaster(doc, tr, "Site", Point3d.Origin, "", "", New Point3dCollection(HillPoints()), Nothing)
+                    tr.Commit()
+                End Using
+                Using tr As Transaction = db.TransactionManager.StartTransaction()
+                    Assert.Equal({"Site"}, TORTERIODgmRaster.getDgmNameList(db, tr).ToArray())
+                    Assert.Null(TORTERIODgmRaster.getDgmByName(db, tr, "Other"))
+                    Dim byName As TORTERIODgmRaster = TORTERIODgmRaster.getDgmByName(db, tr, "Site")
+                    Assert.True(byName.isValid)
+                    Assert.Equal(0.4, byName.ContourDistMnr)
+                    Dim loaded As New TORTERIODgmRaster(tr, Model(tr, db).GetBlockReferenceIds(True, False)(0), True)
+                    Assert.Equal("Site", loaded.DgmName)
+                    Assert.Equal({104.0, 106, 108}, Levels(tr, db, "TORTERIODgm_ContourMjr"))
+                    Assert.False(New TORTERIODgmRaster(tr, ObjectId.Null, False).isValid)
+                    ' The setter rebuilds the model in its own transaction.
+                    loaded.ContourDistMnr = 0.5
+                End Using
+                Using tr As Transaction = db.TransactionManager.StartTransaction()
+                    Dim reloaded As TORTERIODgmRaster = TORTERIODgmRaster.getDgmByName(db, tr, "Site")
+                    Assert.Equal(0.5, reloaded.ContourDistMnr)
+                    Assert.True(Levels(tr, db, "TORTERIODgm_ContourMnr").All(Function(z) z * 2 = Math.Round(z * 2) AndAlso z Mod 2 <> 0))
+                    Assert.Contains(109.5, Levels(tr, db, "TORTERIODgm_ContourMnr"))
+                End Using
+            Finally
+                Bricscad.ApplicationServices.Application.DocumentManager.Close(doc)
+            End Try
         End Using
     End Sub
 

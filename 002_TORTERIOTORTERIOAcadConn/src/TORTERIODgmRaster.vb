@@ -189,7 +189,20 @@ Partial Public Class TORTERIODgmRaster
     ''' <remarks></remarks>
     Shared Function getDgmByName(ByRef AcadDocDB As TeighaDb.Database,
                                  ByRef TrAct As TeighaDb.Transaction, ByVal DgmName As String) As TORTERIODgmRaster
-        Throw New Exception("Not implemented yet")
+        ' The model is the block "TORTERIODgmRaster_<name>"; it is loaded from its first reference
+        ' in the current space that reads back as valid.
+        Dim BlockName As String = DgmBlockPrefix & DgmName.Trim
+        Dim bt As TeighaDb.BlockTable = TrAct.GetObject(AcadDocDB.BlockTableId, TeighaDb.OpenMode.ForRead)
+        If bt.Has(BlockName) Then
+            Dim tBlockDef As TeighaDb.BlockTableRecord = TrAct.GetObject(bt(BlockName), TeighaDb.OpenMode.ForRead)
+            For Each BlRefID As TeighaDb.ObjectId In tBlockDef.GetBlockReferenceIds(True, False)
+                If BlRefID.IsValid AndAlso Not BlRefID.IsErased AndAlso TrAct.GetObject(BlRefID, TeighaDb.OpenMode.ForRead).OwnerId = AcadDocDB.CurrentSpaceId Then
+                    Dim tDgm As New TORTERIODgmRaster(TrAct, BlRefID, False)
+                    If tDgm.isValid Then Return tDgm
+                End If
+            Next
+        End If
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -200,7 +213,13 @@ Partial Public Class TORTERIODgmRaster
     ''' <returns>List with Namestrings</returns>
     ''' <remarks></remarks>
     Shared Function getDgmNameList(ByRef AcadDocDB As TeighaDb.Database, ByRef TrAct As TeighaDb.Transaction) As List(Of String)
-        Throw New Exception("Not implemented yet")
+        Dim Names As New List(Of String)
+        Dim bt As TeighaDb.BlockTable = TrAct.GetObject(AcadDocDB.BlockTableId, TeighaDb.OpenMode.ForRead)
+        For Each BlockID As TeighaDb.ObjectId In bt
+            Dim tBlockDef As TeighaDb.BlockTableRecord = TrAct.GetObject(BlockID, TeighaDb.OpenMode.ForRead)
+            If tBlockDef.Name.ToUpper.StartsWith(DgmBlockPrefix.ToUpper) Then Names.Add(tBlockDef.Name.Substring(DgmBlockPrefix.Length))
+        Next
+        Return Names
     End Function
 #Region "General functions, DGM details"
     Function setDefaults(ByVal DgmName As String, ByVal DgmLayerName As String, ByVal DgmOutlineLayerName As String,
