@@ -50,7 +50,7 @@ Public Class TerrainTests
     End Function
 
     <Fact>
-    Public Sub SavedModel_LoadsByItsReferenceAndByName_AndRebuildsItsContoursWhenTheIntervalChanges()
+    Public Sub SavedModel_LoadsByReferenceAndName_RebuildsOnANewInterval_TakesALegendAndIsErased()
         Using d As New TestDrawing(Hill())
             Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.Open(d.Name)
             Try
@@ -77,6 +77,17 @@ Public Class TerrainTests
                     Assert.Equal(0.5, reloaded.ContourDistMnr)
                     Assert.True(Levels(tr, db, "TORTERIODgm_ContourMnr").All(Function(z) z * 2 = Math.Round(z * 2) AndAlso z Mod 2 <> 0))
                     Assert.Contains(109.5, Levels(tr, db, "TORTERIODgm_ContourMnr"))
+                    HostShell.Console.Input = New StringReader("50,0" & vbLf)
+                    HostShell.Console.Output = New StringWriter()
+                    Assert.True(reloaded.addColorKey(doc))
+                End Using
+                Using tr As Transaction = db.TransactionManager.StartTransaction()
+                    Dim legend As BlockTableRecord = tr.GetObject(CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)("TORTERIO_Legende"), OpenMode.ForRead)
+                    Dim hatches As Hatch() = legend.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Hatch)().ToArray()
+                    Assert.Equal(10, hatches.Length)
+                    Assert.True(hatches.All(Function(h) h.NumberOfLoops = 1))
+                    TORTERIODgmRaster.getDgmByName(db, tr, "Site").eraseDGM(tr)
+                    Assert.Empty(TORTERIODgmRaster.getDgmNameList(db, tr))
                 End Using
             Finally
                 Bricscad.ApplicationServices.Application.DocumentManager.Close(doc)
