@@ -35,6 +35,28 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub DocDB_RaisesNothingAfterSharedExit()
+        Using d As New TestDrawing(Drawing)
+            Dim doc As Document = Application.DocumentManager.Open(d.Name)
+            Try
+                Dim log As New List(Of String)
+                Dim handler As TORTERIOAcDocDB = TORTERIOAcDocDB.SharedInit(doc)
+                AddHandler handler.ObjectAppended, Sub(ByRef obj As DBObject) log.Add(obj.GetType().Name)
+                For Each radius As Double In {1.0, 2.0}
+                    Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                        TORTERIOAcTools.getModelSpace(tr, doc.Database, OpenMode.ForWrite).AppendEntity(New Circle(Teigha.Geometry.Point3d.Origin, Teigha.Geometry.Vector3d.ZAxis, radius))
+                        tr.Commit()
+                    End Using
+                    TORTERIOAcDocDB.SharedExit()
+                Next
+                Assert.Equal({"Circle"}, log)
+            Finally
+                Application.DocumentManager.Close(doc)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DocED_RaisesSelectionChangedOnceForTheSelectionOfACommand()
         Using d As New TestDrawing(Drawing)
             Dim log As New List(Of String)

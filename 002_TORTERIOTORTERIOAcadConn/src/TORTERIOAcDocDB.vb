@@ -39,6 +39,7 @@ Public Class TORTERIOAcDocDB
 
             End Try
         End If
+        pAcadDocDB_Event = Nothing
         pRunningInstance = Nothing
         pIsFinalized = True
     End Sub
