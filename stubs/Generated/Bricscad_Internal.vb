@@ -1,6 +1,6 @@
 ' Stand-in for the CAD host's API (namespace Bricscad.Internal): compile stubs generated from the
-' inventory of the members that the project calls. A member whose job is not served yet
-' throws NotImplementedException naming itself; the working members live in stubs/Host.
+' inventory of the members that the project calls: data members that store what is set; the
+' working members live in stubs/Host.
 
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
