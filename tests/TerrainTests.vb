@@ -65,10 +65,13 @@ Public Class TerrainTests
                     Dim byName As TORTERIODgmRaster = TORTERIODgmRaster.getDgmByName(db, tr, "Site")
                     Assert.True(byName.isValid)
                     Assert.Equal(0.4, byName.ContourDistMnr)
-                    Dim loaded As New TORTERIODgmRaster(tr, Model(tr, db).GetBlockReferenceIds(True, False)(0), True)
+                    Dim modelRef As ObjectId = Model(tr, db).GetBlockReferenceIds(True, False)(0)
+                    Dim loaded As New TORTERIODgmRaster(tr, modelRef, True)
                     Assert.Equal("Site", loaded.DgmName)
                     Assert.Equal({104.0, 106, 108}, Levels(tr, db, "TORTERIODgm_ContourMjr"))
                     Assert.False(New TORTERIODgmRaster(tr, ObjectId.Null, False).isValid)
+                    Assert.True(TORTERIODgmRaster.isValidDgm(tr, modelRef))
+                    Assert.False(TORTERIODgmRaster.isValidDgm(tr, ObjectId.Null))
                     ' The setter rebuilds the model in its own transaction.
                     loaded.ContourDistMnr = 0.5
                 End Using

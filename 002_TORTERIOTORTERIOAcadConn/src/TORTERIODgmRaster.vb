@@ -172,7 +172,7 @@ Partial Public Class TORTERIODgmRaster
         Try
             Dim TestDgm As New TORTERIODgmRaster(TrAct, BlRefID, False)
 
-            Erg = Not TestDgm Is Nothing
+            Erg = TestDgm.isValid
         Catch ex As Exception
             Erg = False
         End Try
