@@ -59,6 +59,15 @@ Public Class TerrainTests
                     Dim created As New TORTERIODgmRaster(doc, tr, "Site", Point3d.Origin, "", "", New Point3dCollection(HillPoints()), Nothing)
                     tr.Commit()
                 End Using
+                ' The drawing saved and read again holds the model with its Xrecords.
+                Dim saved As String = Path.Combine(d.Root, "saved.dwg")
+                HostShell.DrawingFile.Write(db, saved)
+                Using copy As New Database(False, True)
+                    copy.ReadDwgFile(saved, FileShare.Read, True, "")
+                    Using tr As Transaction = copy.TransactionManager.StartTransaction()
+                        Assert.Equal(0.4, TORTERIODgmRaster.getDgmByName(copy, tr, "Site").ContourDistMnr)
+                    End Using
+                End Using
                 Using tr As Transaction = db.TransactionManager.StartTransaction()
                     Assert.Equal({"Site"}, TORTERIODgmRaster.getDgmNameList(db, tr).ToArray())
                     Assert.Null(TORTERIODgmRaster.getDgmByName(db, tr, "Other"))

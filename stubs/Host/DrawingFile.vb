@@ -17,6 +17,7 @@
 '   ATTDEF position= height= rotation= tag= value= invisible=0|1   (in a block)
 '   ATTRIB position= height= rotation= tag= value= invisible=0|1   (an attribute of the INSERT before it)
 '   3DFACE corners=x,y,z;x,y,z;x,y,z;x,y,z edges=1111      (the visibility of edges 1 to 4)
+'   XRECORD name= data=code:value;code:value;...   (in a block: an Xrecord of its extension dictionary)
 ' A dynamic block lists its property values on its BLOCK line as dynamic="Name=value;Name=value";
 ' an anonymous copy "*Un" that holds a reference's values names its dynamic block as source=.
 Imports Teigha.DatabaseServices
@@ -138,6 +139,10 @@ Namespace HostShell
                                 lay.LimitsValue = New Extents2d(v(0), v(1), v(2), v(3))
                             End If
                             owner = CType(lay.BlockTableRecordId.Target, BlockTableRecord)
+                        Case "XRECORD"
+                            owner.CreateExtensionDictionary()
+                            Dim data As TypedValue() = Prop(props, "data", "").Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries).Select(AddressOf ParseTypedValue).ToArray()
+                            CType(owner.ExtensionDictionary.Target, DBDictionary).SetAt(Prop(props, "name", ""), New Xrecord With {.Data = New ResultBuffer(data)})
                         Case Else
                             If owner Is Nothing Then owner = CType(db.FindLayout("Model").BlockTableRecordId.Target, BlockTableRecord)
                             Dim ent As Entity = ReadEntity(db, kind, props)
@@ -227,15 +232,18 @@ Namespace HostShell
             Dim code As Integer = CInt(s.Substring(0, colon))
             Dim v As String = s.Substring(colon + 1)
             Select Case code
-                Case 1040 To 1042 : Return New TypedValue(code, Num(v))
-                Case 1070 : Return New TypedValue(code, CShort(v))
-                Case 1071 : Return New TypedValue(code, CInt(v))
+                Case 10 To 18 : Return New TypedValue(code, ParsePoint(v))
+                Case 40 To 59, 1040 To 1042 : Return New TypedValue(code, Num(v))
+                Case 60 To 79, 400 To 409, 1070 : Return New TypedValue(code, CShort(v))
+                Case 90 To 99, 420 To 429, 1071 : Return New TypedValue(code, CInt(v))
+                Case 290 To 299 : Return New TypedValue(code, v = "1")
                 Case Else : Return New TypedValue(code, v)
             End Select
         End Function
 
         Private Shared Function FmtTypedValue(tv As TypedValue) As String
-            Return tv.TypeCode & ":" & If(TypeOf tv.Value Is Double, Fmt(CDbl(tv.Value)), Convert.ToString(tv.Value, Inv))
+            Dim v As Object = tv.Value
+            Return tv.TypeCode & ":" & If(TypeOf v Is Double, Fmt(CDbl(v)), If(TypeOf v Is Point3d, Fmt(CType(v, Point3d)), If(TypeOf v Is Boolean, If(CBool(v), "1", "0"), Convert.ToString(v, Inv))))
         End Function
 
         Private Shared Function Fmt(d As Double) As String
@@ -270,6 +278,11 @@ Namespace HostShell
                               If(b.DynamicValues.Count > 0, " dynamic=" & Quote(String.Join(";", b.DynamicValues.Select(Function(kv) kv.Key & "=" & If(TypeOf kv.Value Is Double, Fmt(CDbl(kv.Value)), kv.Value.ToString())))), "") &
                               If(b.DynamicSourceId.IsNull, "", " source=" & Quote(CType(b.DynamicSourceId.Target, BlockTableRecord).Name)))
                 WriteEntities(sb, b)
+                If b.ExtensionDictionary.IsNull Then Continue For
+                For Each entry As DBDictionaryEntry In CType(b.ExtensionDictionary.Target, DBDictionary)
+                    Dim x As Xrecord = TryCast(entry.Value.Target, Xrecord)
+                    If x IsNot Nothing AndAlso x.Data IsNot Nothing Then sb.AppendLine("  XRECORD name=" & Quote(entry.Key) & " data=" & Quote(String.Join(";", x.Data.AsArray().Select(AddressOf FmtTypedValue))))
+                Next
             Next
             For Each l As Layout In db.Layouts
                 If l.ModelType Then
