@@ -20,16 +20,7 @@ Public Class BoundaryTests
     Private Shared ReadOnly Output As New StringWriter()
 
     Private Shared Function Run(Of T)(answers As String, job As Func(Of Document, T)) As T
-        Using d As New TestDrawing(Plan)
-            HostShell.Console.Input = New StringReader(answers)
-            HostShell.Console.Output = Output
-            Dim doc As Document = Application.DocumentManager.Open(d.Name)
-            Try
-                Return job(doc)
-            Finally
-                Application.DocumentManager.Close(doc)
-            End Try
-        End Using
+        Return TestDrawing.RunJob(Plan, answers, Output, job)
     End Function
 
     Private Shared Function ModelPolylines(doc As Document) As List(Of Polyline)

@@ -25,16 +25,7 @@ Public Class SelectionTests
 
     ''' <summary>Runs the job on the plan as the active document, the answers being the shell's input.</summary>
     Private Shared Function Run(Of T)(answers As String, job As Func(Of Document, T)) As T
-        Using d As New TestDrawing(Plan)
-            HostShell.Console.Input = New StringReader(answers)
-            HostShell.Console.Output = New StringWriter()
-            Dim doc As Document = Application.DocumentManager.Open(d.Name)
-            Try
-                Return job(doc)
-            Finally
-                Application.DocumentManager.Close(doc)
-            End Try
-        End Using
+        Return TestDrawing.RunJob(Plan, answers, New StringWriter(), job)
     End Function
 
     Private Shared Function HandlesOf(ids As IEnumerable) As String

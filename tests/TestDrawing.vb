@@ -71,6 +71,20 @@ Public Class TestDrawing
         End Function
     End Class
 
+    ''' <summary>Runs the job on the drawing opened as the active document, the answers being the shell's input.</summary>
+    Public Shared Function RunJob(Of T)(content As String, answers As String, output As TextWriter, job As Func(Of Bricscad.ApplicationServices.Document, T)) As T
+        Using d As New TestDrawing(content)
+            HostShell.Console.Input = New StringReader(answers)
+            HostShell.Console.Output = output
+            Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.Open(d.Name)
+            Try
+                Return job(doc)
+            Finally
+                Bricscad.ApplicationServices.Application.DocumentManager.Close(doc)
+            End Try
+        End Using
+    End Function
+
     Public ReadOnly Property OutputFolder As String
         Get
             Return Path.Combine(Target, "plans")
