@@ -67,6 +67,9 @@ Public Class BlockTests
                         Assert.True(BlockTools.updateAttributesFromBlockDef(tr, br, "name=Pump 1 |||NR=5"))
                         Assert.Equal("Pump 1", TORTERIOAcTools.BlockRefGetAttValue(tr, br.AttributeCollection, "NAME"))
                         Assert.Equal("5", nr.TextString)
+                        Dim nrDef As AttributeDefinition = TORTERIOAcTools.BlockRefGetAttDef(tr, id, "NR")
+                        Assert.True(BlockTools.updateAttributesFromBlockDef(br, "NR=6", New Dictionary(Of AttributeReference, AttributeDefinition) From {{nr, nrDef}}))
+                        Assert.Equal("6", nr.TextString)
                         ' The drawing file keeps the attributes of the reference.
                         doc.Database.SaveAs(folder & "\saved.dwg")
                         Using saved As New Database(False, True)
@@ -115,15 +118,17 @@ Public Class BlockTests
                         Dim id As ObjectId = TORTERIOAcTools.BlockRefInsert(tr, doc, Nothing, folder & "\Door.DWG", Point3d.Origin, ObjectId.Null, 1.0, 0)
                         Dim br As BlockReference = Ref(tr, id)
                         Dim nr As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(tr, id, "NR")
-                        TORTERIOAcTools.BlockRefMove(tr, br, New Point3d(10, 10, 0))
+                        Assert.True(TORTERIOAcTools.BlockRefMove(tr, br, New Point3d(10, 10, 0)))
                         Assert.True(nr.Position.IsEqualTo(New Point3d(11, 15, 0)), nr.Position.ToString())
-                        TORTERIOAcTools.BlockRefRotation(tr, br, Math.PI)
+                        Assert.True(TORTERIOAcTools.BlockRefRotation(tr, br, Math.PI))
                         Assert.True(nr.Position.IsEqualTo(New Point3d(9, 5, 0)), nr.Position.ToString())
-                        TORTERIOAcTools.BlockRefScale(tr, br, 2)
+                        Assert.True(TORTERIOAcTools.BlockRefScale(tr, br, 2))
                         Assert.True(nr.Position.IsEqualTo(New Point3d(8, 0, 0)), nr.Position.ToString())
+                        Assert.True(TORTERIOAcTools.BlockRefMove_noMatrix(tr, br, New Point3d(20, 10, 0)))
+                        Assert.True(nr.Position.IsEqualTo(New Point3d(18, 0, 0)), nr.Position.ToString())
                         Assert.Equal(4.0, nr.Height, 6)
                         Assert.True(TORTERIOAcTools.BlockRefScaleCOM(br, New Scale3d(3, 3, 3)))
-                        Assert.True(nr.Position.IsEqualTo(New Point3d(7, -5, 0)), nr.Position.ToString())
+                        Assert.True(nr.Position.IsEqualTo(New Point3d(17, -5, 0)), nr.Position.ToString())
                     End Sub)
     End Sub
 
@@ -156,6 +161,8 @@ Public Class BlockTests
                         Assert.True(TORTERIOAcTools.BlockDefConvertToStatic(doc.Database, table, "Table1200", False))
                         Assert.False(br.IsDynamicBlock)
                         Assert.Equal("Table1200", br.Name)
+                        Assert.False(TORTERIOAcTools.BlockDefConvertToStatic(doc.Database, ObjectId.Null, "Nothing", False))
+                        Assert.False(TORTERIOAcTools.BlockDefConvertToStatic(doc.Database, CType(Nothing, BlockReference), "Nothing"))
                     End Sub)
     End Sub
 

@@ -33,7 +33,7 @@ Public Class JigTests
     Public Sub TestMoveRotationScaleJig_ACancelledStageLeavesTheEntities()
         Using d As New TestDrawing(Drawing)
             HostShell.Console.Output = New StringWriter()
-            HostShell.Console.Input = New StringReader("100 101" & vbLf & "0,0" & vbLf & "10,0" & vbLf)
+            HostShell.Console.Input = New StringReader("100 101" & vbLf & "1,1" & vbLf & "11,6" & vbLf & "90" & vbLf)
             Dim doc As Document = Application.DocumentManager.Open(d.Name)
             Try
                 TORTERIOAcJig.TestMoveRotationScaleJig_Method()

@@ -97,6 +97,8 @@ Public Class LayerTextTests
             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesShow(b4, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, Nothing, False, False, False)
             Assert.True(ok, HostShell.Console.Output.ToString())
             Assert.Equal("Roof", TORTERIOAcTools.getLayerNameFromObject(tr, Id("A1")))
+            Assert.False(TORTERIOAcTools.setEntLayer(tr, pDb, ent, "Bad*Name"))
+            Assert.Equal("Roof", TORTERIOAcTools.getLayerNameFromObject(tr, Id("A1")))
             Dim copy As ObjectId = TORTERIOAcTools.createLayerCopy(tr, pDb, "Roof2", ent.LayerId, True)
             Assert.Equal(2, CType(tr.GetObject(copy, OpenMode.ForRead), LayerTableRecord).Color.ColorIndex)
             Assert.Equal(copy, TORTERIOAcTools.createLayerCopy(tr, pDb, "ROOF2", ent.LayerId, True))

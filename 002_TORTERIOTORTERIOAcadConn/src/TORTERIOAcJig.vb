@@ -231,7 +231,7 @@ Public Class TORTERIOAcJig
 
         ''' <summary>
         ''' Each Drag covers one stage: 1 position, 2 rotation, 3 scale. A keyword answer
-        ''' repeats the same stage, and any other status moves to the next. True is returned
+        ''' repeats the same stage, and any other status but Cancel or Error moves to the next. True is returned
         ''' only when all three stages finish, which leaves pJigType at 4. Cancel or Error ends
         ''' the loop early with False.
         ''' </summary>
@@ -242,7 +242,9 @@ Public Class TORTERIOAcJig
                 Do
                     PtRes = TORTERIOAcConn.AcadDocEditor_Current.Drag(Me)
 
-                    If PtRes.Status = Bricscad.EditorInput.PromptStatus.Keyword Then
+                    If PtRes.Status = Bricscad.EditorInput.PromptStatus.Keyword _
+                    OrElse PtRes.Status = Bricscad.EditorInput.PromptStatus.Cancel _
+                    OrElse PtRes.Status = Bricscad.EditorInput.PromptStatus.[Error] Then
                     Else
                         ' => jedesmal zum nächsten flow
                         pJigType += 1

@@ -454,7 +454,7 @@ Partial Public Class TORTERIOAcTools
         Return result
     End Function
     ''' <summary>
-    ''' Always returns True, and failures are only reported through the message log. The conversion
+    ''' Returns False when a step fails; the failure is reported through the message log. The conversion
     ''' runs before the transaction starts, so it is not undone if a later step fails.
     ''' </summary>
     Public Shared Function BlockDefConvertToStatic(ByRef AcadDocDB As Database, ByRef BlRef As BlockReference, ByVal NewBlockName As String) As Boolean
@@ -480,6 +480,7 @@ Partial Public Class TORTERIOAcTools
             bTransActIntern.Commit()
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Konvertierung dynamischem Block zu statischem Block ('" & NewBlockName & "')", ex, TORTERIOMessaging.MsgTypes.ErrLog, False, Nothing)
+            result = False
         Finally
             If bTransActIntern IsNot Nothing Then
                 bTransActIntern.Dispose()
@@ -490,7 +491,7 @@ Partial Public Class TORTERIOAcTools
     End Function
     ''' <summary>
     ''' Everything runs in one internal transaction. On any exception it is disposed without commit,
-    ''' which discards the erasures and the removal of the original reference. Always returns True.
+    ''' which discards the erasures and the removal of the original reference, and False is returned.
     ''' </summary>
     Public Shared Function BlockDefConvertToStatic(ByRef AcadDocDB As Database, ByRef BlRefID As ObjectId, ByVal NewBlockName As String, ByVal deleteOriginalBlRef As Boolean) As Boolean
         Dim result As Boolean = True
@@ -520,6 +521,7 @@ Partial Public Class TORTERIOAcTools
             bTransActIntern.Commit()
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Konvertierung dynamischem Block zu statischem Block ('" & NewBlockName & "')", ex, TORTERIOMessaging.MsgTypes.ErrLog, False, Nothing)
+            result = False
         Finally
             If bTransActIntern IsNot Nothing Then
                 bTransActIntern.Dispose()

@@ -206,6 +206,7 @@ Partial Public Class TORTERIOAcTools
                     Next
                 End If
             End If
+            retVal = True
         End If
         Return retVal
     End Function
@@ -267,6 +268,7 @@ Partial Public Class TORTERIOAcTools
                     attref.TransformBy(attribMatrix)
                 Next
             End If
+            retVal = True
         End If
         Return retVal
     End Function
@@ -297,6 +299,7 @@ Partial Public Class TORTERIOAcTools
                     attref.TransformBy(attribMatrix)
                 Next
             End If
+            retVal = True
         End If
         Return retVal
     End Function
@@ -330,6 +333,7 @@ Partial Public Class TORTERIOAcTools
                     attref.TransformBy(attribMatrix)
                 Next
             End If
+            retVal = True
         End If
         Return retVal
     End Function

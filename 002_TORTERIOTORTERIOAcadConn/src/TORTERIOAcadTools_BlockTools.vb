@@ -380,6 +380,7 @@ Public Class TORTERIOAcadTools_BlockTools
 			'If it's an mtext then update the mtext attribute
 			If attRef.IsMTextAttribute Then attRef.UpdateMTextAttribute()
 		Next
+		success = True
 
 		Return success
 

@@ -45,7 +45,7 @@ Public NotInheritable Class TORTERIOMessaging
     End Enum
 
     ''' <summary>The types that count as an error for MessagesErrOccured.</summary>
-    Private Const ErrorTypes As MsgTypes = MsgTypes.Error Or MsgTypes.Critical Or MsgTypes.Ende Or MsgTypes.Unknown
+    Private Const ErrorTypes As MsgTypes = MsgTypes.Error Or MsgTypes.Critical Or MsgTypes.Internal_Logging Or MsgTypes.Ende Or MsgTypes.Unknown
 
     Private Class MessageEntry
         Public ID As Long
