@@ -57,6 +57,17 @@ Public Class CurveTests
             ' The pieces are joined from the first one on, both ways, so the joined line starts at (0,10).
             Dim lengths As Double() = parts.Cast(Of Curve).Select(Function(c) TORTERIOAcTools.CurveLength(c)).ToArray()
             Assert.Equal({15, Math.Round(10 + 5 * Math.PI, 9), 5}, lengths.Select(Function(l) Math.Round(l, 9)).ToArray())
+            ' A spline (y = -40 + x - x^2/20, length 22.956) is split as its segments 1 long: two halves.
+            Dim knots As New DoubleCollection()
+            For Each k As Double In {0, 0, 0, 1, 1, 1}
+                knots.Add(k)
+            Next
+            Dim sp As New Spline(2, False, False, False, New Point3dCollection({New Point3d(0, -40, 0), New Point3d(10, -30, 0), New Point3d(20, -40, 0)}), knots, New DoubleCollection(), 0, 0)
+            Dim halves As DBObjectCollection = TORTERIOAcTools.getSplitCurves(tr, db, sp, New Point3dCollection({New Point3d(10, -35, 0)}), 0.001, 1)
+            Assert.Equal(2, halves.Count)
+            For Each c As Curve In halves
+                Assert.InRange(TORTERIOAcTools.CurveLength(c), 11.45, 11.5)
+            Next
         End Using
         Dim joined As Polyline2d = TORTERIOAcTools.getPline2DFromCurves(New DBObjectCollection From {New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), New Arc(New Point3d(10, 5, 0), Vector3d.ZAxis, 5, -Math.PI / 2, Math.PI / 2)}, 0.001)
         Assert.Equal(10 + 5 * Math.PI, TORTERIOAcTools.CurveLength(joined), 9)

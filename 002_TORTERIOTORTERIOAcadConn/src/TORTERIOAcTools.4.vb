@@ -538,6 +538,8 @@ Partial Public Class TORTERIOAcTools
 
                 If Curve.GetType.Equals(GetType(Teigha.DatabaseServices.Spline)) Then
                     If SplineSegDist > 0 Then
+                        Dim SplinePline As Polyline = getLwPLineFromSpline(Curve, SplineSegDist)
+                        If Not SplinePline Is Nothing Then SplinePline.Explode(tmpColToSplit) : SplinePline.Dispose()
                     End If
                 Else
                     Try
