@@ -32,10 +32,12 @@ Public Class TORTERIOMathTools
             ' The split line is moved along the vector in steps until the area cut off changes
             ' sides of the destination area; the step where it does is then halved down.
             Dim Ext As Extents3d = BaseCurve.GeometricExtents
+            Dim StepMove As Double = Ext.MinPoint.DistanceTo(Ext.MaxPoint) / MoveVector.Length / 100
+            Ext.AddExtents(BaseSplitLine.GeometricExtents)
             Dim MaxMove As Double = Ext.MinPoint.DistanceTo(Ext.MaxPoint) / MoveVector.Length
             Dim PrevMove As Double = 0.0, PrevDiff As Double = Double.NaN
-            For StepNo As Integer = 0 To 100
-                Dim MoveBy As Double = MaxMove * StepNo / 100
+            For StepNo As Integer = 0 To CInt(Math.Ceiling(MaxMove / StepMove))
+                Dim MoveBy As Double = StepMove * StepNo
                 Dim Diff As Double = getSplitAreaDiff(BaseCurve, BaseSplitLine, DestArea, PntInResultArea, MoveVector, MoveBy)
                 If Not Double.IsNaN(Diff) AndAlso Not Double.IsNaN(PrevDiff) AndAlso Math.Sign(Diff) <> Math.Sign(PrevDiff) Then
                     Dim Lower As Double = PrevMove, Upper As Double = MoveBy
@@ -139,6 +141,8 @@ Public Class TORTERIOMathTools
                             PartArea = TORTERIOAcPLine.createLwPolyWCS(CType(Part, Arc))
                         ElseIf TypeOf Part Is Line Then
                             PartArea = TORTERIOAcPLine.createLwPolyWCS(CType(Part, Line))
+                        ElseIf TypeOf Part Is Polyline2d Then
+                            PartArea = TORTERIOAcPLine.createLwPolyWCS(CType(Part, Polyline2d))
                         End If
                         Part.Dispose()
                         If PartArea Is Nothing Then Continue For
