@@ -67,11 +67,15 @@ Public Class BlockTests
                         Assert.True(BlockTools.updateAttributesFromBlockDef(tr, br, "name=Pump 1 |||NR=5"))
                         Assert.Equal("Pump 1", TORTERIOAcTools.BlockRefGetAttValue(tr, br.AttributeCollection, "NAME"))
                         Assert.Equal("5", nr.TextString)
-                        ' The drawing file keeps the attributes of the reference.
+                        ' Scaled unevenly, the attributes follow each axis.
+                        Dim id4 As ObjectId = TORTERIOAcTools.BlockRefInsert(tr, space, folder & "\Door.DWG", New Point3d(320, 200, 0), ObjectId.Null, New Scale3d(1, 2, 1), 0)
+                        Assert.True(TORTERIOAcTools.BlockRefGetAttRef(tr, id4, "NR").Position.IsEqualTo(New Point3d(321, 210, 0)))
+                        ' The drawing file keeps the attributes and the scales of the references.
                         doc.Database.SaveAs(folder & "\saved.dwg")
                         Using saved As New Database(False, True)
                             saved.ReadDwgFile(folder & "\saved.dwg", FileOpenMode.OpenForReadAndAllShare, True, "")
                             Assert.Equal("Pump 1", TORTERIOAcTools.BlockRefGetAttValue(tr, Ref(tr, TORTERIOAcTools.getBlockRefsByName(tr, saved, "Door")(0)).AttributeCollection, "NAME"))
+                            Assert.Equal(New Scale3d(1, 2, 1), Ref(tr, TORTERIOAcTools.getBlockRefsByName(tr, saved, "Door")(1)).ScaleFactors)
                         End Using
                         ' The second overload copies one named definition out of a drawing that holds it.
                         Dim id2 As ObjectId = TORTERIOAcTools.BlockRefInsert(tr, space, "Door", doc.Name, Point3d.Origin, ObjectId.Null, New Scale3d(1, 1, 1), 0)

@@ -13,7 +13,7 @@
 '   LINE start= end=             CIRCLE center= radius=       ARC center= radius= start= end=
 '   PLINE vertices=x,y[,bulge];x,y[,bulge];... closed=0|1 elevation=
 '   TEXT position= height= rotation= value=                   POINT position=
-'   VIEWPORT center= width= height= [frozen=layer;layer...]   INSERT block= position= scale= rotation=
+'   VIEWPORT center= width= height= [frozen=layer;layer...]   INSERT block= position= scale=s|x,y,z rotation=
 '   ATTDEF position= height= rotation= tag= value= invisible=0|1   (in a block)
 '   ATTRIB position= height= rotation= tag= value= invisible=0|1   (an attribute of the INSERT before it)
 '   3DFACE corners=x,y,z;x,y,z;x,y,z;x,y,z edges=1111      (the visibility of edges 1 to 4)
@@ -213,8 +213,8 @@ Namespace HostShell
                     Return vp
                 Case "INSERT"
                     Dim br As New BlockReference(ParsePoint(props("position")), db.BlockTable(props("block")))
-                    Dim s As Double = Num(Prop(props, "scale", "1"))
-                    br.ScaleFactors = New Scale3d(s, s, s)
+                    Dim s As Double() = Prop(props, "scale", "1").Split(","c).Select(AddressOf Num).ToArray()
+                    br.ScaleFactors = If(s.Length = 3, New Scale3d(s(0), s(1), s(2)), New Scale3d(s(0), s(0), s(0)))
                     br.Rotation = Deg(Prop(props, "rotation", "0"))
                     Return br
                 Case "3DFACE"
@@ -334,7 +334,8 @@ Namespace HostShell
                             If(x.pFrozenLayers.Count > 0, " frozen=" & Quote(String.Join(";", x.pFrozenLayers.Select(Function(id) CType(id.Target, LayerTableRecord).Name))), "")
                     Case TypeOf e Is BlockReference
                         Dim x As BlockReference = CType(e, BlockReference)
-                        s = "INSERT block=" & Quote(x.Name) & " position=" & Fmt(x.Position) & " scale=" & Fmt(x.ScaleFactors.X) & " rotation=" & FmtDeg(x.Rotation)
+                        Dim sc As String() = {Fmt(x.ScaleFactors.X), Fmt(x.ScaleFactors.Y), Fmt(x.ScaleFactors.Z)}
+                        s = "INSERT block=" & Quote(x.Name) & " position=" & Fmt(x.Position) & " scale=" & If(sc.Distinct().Count() = 1, sc(0), String.Join(",", sc)) & " rotation=" & FmtDeg(x.Rotation)
                     Case TypeOf e Is Face
                         Dim x As Face = CType(e, Face)
                         s = "3DFACE corners=" & String.Join(";", x.Vertices().Cast(Of Point3d)().Select(Function(p) Fmt(p))) & " edges=" & String.Concat(x.EdgeVisible.Select(Function(v) If(v, "1", "0")))
