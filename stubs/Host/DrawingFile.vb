@@ -94,7 +94,6 @@ Namespace HostShell
                     handle = Convert.ToInt64(w(1), 16)
                     first = 2
                 End If
-                If handle > 0 AndAlso db.ObjectByHandle(handle) IsNot Nothing Then handle = 0
                 Dim props As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 For i As Integer = first To w.Count - 1
                     Dim eq As Integer = w(i).IndexOf("="c)
@@ -106,6 +105,7 @@ Namespace HostShell
                     EnsureDefaults(db)
                     defaultsDone = True
                 End If
+                If handle > 0 AndAlso db.ObjectByHandle(handle) IsNot Nothing Then handle = 0
                 Try
                     Select Case kind
                         Case "LAYER"
