@@ -197,9 +197,13 @@ Public Class BlockTests
                         Dim ms As BlockTableRecord = tr.GetObject(doc.Database.CurrentSpaceId, OpenMode.ForWrite)
                         Dim hatch As New Hatch()
                         hatch.AppendLoop(HatchLoopTypes.Outermost, New ObjectIdCollection({ms.AppendEntity(square)}))
+                        hatch.AppendLoop(HatchLoopTypes.Default, New ObjectIdCollection({ms.AppendEntity(New Circle(New Point3d(2, 2, 0), Vector3d.ZAxis, 1))}))
                         ms.AppendEntity(hatch)
                         Dim edges As DBObjectCollection = TORTERIOAcTools.HatchExplode(tr, doc.Database, hatch)
                         Assert.Equal(4, edges.OfType(Of Line)().Count(Function(l) l.OwnerId = hatch.OwnerId))
+                        Dim island As Circle = edges.OfType(Of Circle)().Single()
+                        Assert.True(island.Center.IsEqualTo(New Point3d(2, 2, 0)) AndAlso island.Radius = 1)
+                        Assert.Empty(edges.OfType(Of Arc)())
                     End Sub)
     End Sub
 
