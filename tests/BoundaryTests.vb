@@ -8,14 +8,15 @@ Imports TORTERIO.TORTERIOTools
 Public Class BoundaryTests
 
     ''' <summary>Two areas side by side sharing the line x=10: a square of lines and a room closed by an arc;
-    ''' a closed polyline with a circle on its edge stands apart.</summary>
+    ''' a closed polyline with a circle on its edge and a lone circle stand apart.</summary>
     Private Const Plan As String =
         "LAYER name=0" & vbLf & "MODEL" & vbLf &
         "  LINE start=0,0 end=20,0" & vbLf & "  LINE start=0,10 end=20,10" & vbLf &
         "  LINE start=0,0 end=0,10" & vbLf & "  LINE start=10,0 end=10,10" & vbLf &
         "  ARC center=20,5 radius=5 start=-90 end=90" & vbLf &
         "  PLINE vertices=40,0;50,0;50,10;40,10 closed=1" & vbLf &
-        "  CIRCLE center=50,5 radius=2" & vbLf
+        "  CIRCLE center=50,5 radius=2" & vbLf &
+        "  CIRCLE center=70,5 radius=4" & vbLf
 
     Private Shared ReadOnly Output As New StringWriter()
 
@@ -32,17 +33,19 @@ Public Class BoundaryTests
 
     <Fact>
     Public Sub CreateBPoly_AddsTheOutlineAroundEachPickAndNothingOutside()
-        Dim got As String = Run("5,5" & vbLf & "15,5" & vbLf & "45,5" & vbLf & "-5,5" & vbLf,
+        Dim got As String = Run("5,5" & vbLf & "15,5" & vbLf & "45,5" & vbLf & "70,5" & vbLf & "-5,5" & vbLf,
             Function(doc)
-                For i As Integer = 1 To 3
+                For i As Integer = 1 To 4
                     TORTERIOAcBPoly.createBPoly(doc)
                 Next
                 Dim lastId As Long = TORTERIOMessaging.MessagesLastID()
                 TORTERIOAcBPoly.createBPoly(doc)
                 TORTERIOMessaging.MessagesShow(lastId)
-                Return String.Join(";", ModelPolylines(doc).Select(Function(p) p.Closed & " " & p.Area.ToString("0.00"))) & ";" & Output.ToString().Contains("Grenzpolylinie nicht erstellbar")
+                Dim lone As Polyline = ModelPolylines(doc).Last()
+                Return String.Join(";", ModelPolylines(doc).Select(Function(p) p.Closed & " " & p.Area.ToString("0.00"))) & ";" & Output.ToString().Contains("Grenzpolylinie nicht erstellbar") & ";" &
+                       String.Join(" ", Enumerable.Range(0, lone.NumberOfVertices).Select(Function(i) lone.GetPoint2dAt(i).ToString() & Math.Abs(lone.GetBulgeAt(i))).OrderBy(Function(v) v))
             End Function)
-        Assert.Equal("True 100.00;True 139.27;True 93.72;True", got)
+        Assert.Equal("True 100.00;True 139.27;True 93.72;True 50.27;True;(66,5)1 (74,5)1", got)
     End Sub
 
     <Fact>

@@ -183,6 +183,8 @@ Namespace Teigha.Geometry
             ElseIf a.IsArc AndAlso b.IsArc Then
                 Dim c1 As Point2d = a.Center.Convert2d(plane), c2 As Point2d = b.Center.Convert2d(plane)
                 Dim d As Double = c1.GetDistanceTo(c2)
+                ' Two arcs of one circle meet where one of them ends on the other.
+                If d <= Tol AndAlso Math.Abs(a.Radius - b.Radius) <= Tol Then candidates.AddRange({a.P0, a.P1, b.P0, b.P1}.Select(Function(e) e.Convert2d(plane)))
                 If d > Tol AndAlso d <= a.Radius + b.Radius + Tol AndAlso d >= Math.Abs(a.Radius - b.Radius) - Tol Then
                     Dim x As Double = (d * d + a.Radius * a.Radius - b.Radius * b.Radius) / (2 * d)
                     Dim h As Double = Math.Sqrt(Math.Max(0, a.Radius * a.Radius - x * x))
