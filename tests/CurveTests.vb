@@ -96,6 +96,22 @@ Public Class CurveTests
         Dim reverse As Polyline = TORTERIOAcPLine.revertLwPoly(d)
         Assert.Equal(-1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(Nothing, reverse, 1.0))
         Assert.Equal(d.Area, reverse.Area, 9)
+        ' A "D" of a 20 x 10 box on a half circle of radius 10 is too narrow for an offset of 12 inwards.
+        Dim narrow As New Polyline()
+        For Each v As Point2d In {New Point2d(0, 40), New Point2d(0, 50), New Point2d(20, 50), New Point2d(20, 40)}
+            narrow.AddVertexAt(narrow.NumberOfVertices, v, 0, 0, 0)
+        Next
+        narrow.SetBulgeAt(3, -1)
+        narrow.Closed = True
+        Dim log As New StringWriter()
+        Assert.Null(TestDrawing.RunJob(TestDrawing.Sample, "", log,
+            Function(doc)
+                Dim lastId As Long = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID()
+                Dim r As DBObjectCollection = TORTERIOAcPLine.offsetCurve(doc, narrow, 12, True)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesShow(lastId)
+                Return r
+            End Function))
+        Assert.Contains("zu eng für Offset", log.ToString())
     End Sub
 
     <Fact>
