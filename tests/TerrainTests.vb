@@ -37,6 +37,15 @@ Public Class TerrainTests
             Assert.Equal({104.0, 106, 108}, major.OrderBy(Function(z) z).ToArray())
             Assert.True(minor.Length > 5 AndAlso minor.All(Function(z) Math.Abs(z / 0.4 - Math.Round(z / 0.4)) < 0.000001 AndAlso z Mod 2 <> 0))
         End Using
+        ' A plane z = 100 + 0.1x on a 9 x 7 grid with (40,30) raised to 108: every run closes the ring round it at the same levels.
+        Using d As New TestDrawing("BLOCK name=Pt origin=0,0,0" & vbLf & "  POINT position=0,0,0" & vbLf & "MODEL" & vbLf & "  PLINE vertices=0,0;80,0;80,60;0,60 closed=1" & vbLf &
+                String.Concat(Enumerable.Range(0, 63).Select(Function(k) String.Format("  INSERT {0:X} block=Pt position={1},{2},{3}" & vbLf, &HA0 + k, (k Mod 9) * 10, (k \ 9) * 10, If(k = 31, 108, 100 + k Mod 9)))))
+            Dim saved As String = Path.Combine(d.Root, "plane.dwg")
+            For run As Integer = 1 To 3
+                d.RunShell("TORTERIODgmRasterCreate02", String.Join(" ", Enumerable.Range(&HA0, 63).Select(Function(h) h.ToString("X"))), "SAVEAS " & saved)
+                Assert.Equal({104.12, 105.26, 105.64, 106.02, 106.4, 106.78, 107.16, 107.54, 107.92}, Numbers(File.ReadAllText(saved), "closed=1 elevation=([\d.]+) layer=TORTERIODgm_Contour").OrderBy(Function(z) z).ToArray())
+            Next
+        End Using
     End Sub
 
     Private Shared Function Model(tr As Transaction, db As Database) As BlockTableRecord

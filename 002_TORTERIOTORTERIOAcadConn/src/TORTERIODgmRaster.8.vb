@@ -697,7 +697,8 @@ Partial Public Class TORTERIODgmRaster
             ''' Joins the unused segments whose end meets the start or end of Target (within
             ''' DgmPntTolerance), in one pass over Segments, and lists them in addContours. An
             ''' empty Target starts with the first unused segment. A pass that joins nothing to an
-            ''' open line makes it invalid.
+            ''' open line drops its points, so the next pass starts again from an unused segment;
+            ''' with none left the line is invalid.
             ''' </summary>
             Friend Sub addMyContourLines(ByVal Segments As List(Of MyContourLine), ByVal addContours As List(Of MyContourLine), ByVal Target As MyContourLine)
                 Dim Tol As New Tolerance(DgmPntTolerance, DgmPntTolerance)
@@ -723,7 +724,10 @@ Partial Public Class TORTERIODgmRaster
                     addContours.Add(Seg)
                     If Target.IsClosed Then Exit For
                 Next
-                If addContours.Count = 0 AndAlso Not Target.IsClosed Then Target.pIsValid = False
+                If addContours.Count = 0 AndAlso Not Target.IsClosed Then
+                    Target.pIsValid = Segments.Exists(Function(S) Not S.isUsed)
+                    Target.pPnts.Clear()
+                End If
             End Sub
 
             ''' <summary>True when the joined points end where they start.</summary>
@@ -733,7 +737,7 @@ Partial Public Class TORTERIODgmRaster
                 End Get
             End Property
 
-            ''' <summary>False once a join found no segment to add.</summary>
+            ''' <summary>False once no unused segment was left to start a line from.</summary>
             Friend ReadOnly Property IsValid As Boolean
                 Get
                     Return pIsValid
