@@ -107,6 +107,9 @@ Public Class TerrainTests
                     Dim hatches As Hatch() = legend.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Hatch)().ToArray()
                     Assert.Equal(10, hatches.Length)
                     Assert.True(hatches.All(Function(h) h.NumberOfLoops = 1))
+                    ' The box beside Max_Depth (bottom) has the model's max colour, the one beside Min_Depth (top) its min colour.
+                    Dim colours As String() = hatches.OrderBy(Function(h) h.GeometricExtents.MinPoint.Y).Select(Function(h) h.Color.Red & "," & h.Color.Green & "," & h.Color.Blue).ToArray()
+                    Assert.Equal({"255,255,0", "255,142,0", "255,0,0"}, {colours(0), colours(4), colours(9)})
                     TORTERIODgmRaster.getDgmByName(db, tr, "Site").eraseDGM(tr)
                     Assert.Empty(TORTERIODgmRaster.getDgmNameList(db, tr))
                 End Using

@@ -302,27 +302,37 @@ Partial Public Class TORTERIODgmRaster
 
                 End If
 
-                ' Extremes come only from grid points inside the model, and the colours stored
-                ' with the lowest and highest point become the legend's end colours. If no point
-                ' is inside, both colours keep their default value.
+                ' Extremes come only from grid points inside the model, and the colours that
+                ' getColor gives the lowest and highest point over that range become the legend's
+                ' end colours. getColor runs from its ColMax at ZMin to its ColMin at ZMax, so the
+                ' model's min colour goes in as ColMax, as the faces have it. If no point is
+                ' inside, both colours keep their default value.
                 Dim zMin As Double = Double.MaxValue
                 Dim zMax As Double = Double.MinValue
                 Dim colorMinZ As System.Drawing.Color
                 Dim colorMaxZ As System.Drawing.Color
+                Dim pntMinZ As myArrayPnt = Nothing
+                Dim pntMaxZ As myArrayPnt = Nothing
                 For Each row As myArrayPnt In myDgmArray
                     If Not row Is Nothing Then
                         If row.IsInside Then
                             If row.Pnt.Z < zMin Then
                                 zMin = row.Pnt.Z
-                                colorMinZ = row.Color
+                                pntMinZ = row
                             End If
                             If row.Pnt.Z > zMax Then
                                 zMax = row.Pnt.Z
-                                colorMaxZ = row.Color
+                                pntMaxZ = row
                             End If
                         End If
                     End If
                 Next
+                If Not pntMinZ Is Nothing Then
+                    pntMinZ.getColor(zMin, zMax, pGridColMax, pGridColMin)
+                    pntMaxZ.getColor(zMin, zMax, pGridColMax, pGridColMin)
+                    colorMinZ = pntMinZ.Color
+                    colorMaxZ = pntMaxZ.Color
+                End If
 
                 'Create Block for insert
                 Dim btrLegende As New BlockTableRecord
