@@ -10,6 +10,15 @@ Public Class LayoutExportTests
             Assert.Equal("/MediaBox [-10 -10 1213 854]", TestDrawing.MediaBox(Path.Combine(d.OutputFolder, "house_000_Plan.pdf")))
             ' Detail reaches 287,200; the line on the non-plotting layer is left out.
             Assert.Equal("/MediaBox [-10 -10 836 579]", TestDrawing.MediaBox(Path.Combine(d.OutputFolder, "house_001_Detail.pdf")))
+            ' The new box is shorter than the layout's own: the cross-reference offsets and startxref follow it.
+            Dim pdf As String = File.ReadAllText(Path.Combine(d.OutputFolder, "house_000_Plan.pdf"))
+            Assert.Equal("xref", pdf.Substring(CInt(Text.RegularExpressions.Regex.Match(pdf, "startxref\s+(\d+)").Groups(1).Value), 4))
+            For Each entry As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(pdf, "(\d{10}) \d{5} n")
+                Assert.Matches("^\d+ 0 obj", pdf.Substring(CInt(entry.Groups(1).Value)))
+            Next
+            ' A source path with a trailing "\" that holds the drawing itself: the files go straight into the target.
+            d.RunShell("TORTERIO_Layouts2PDF", d.Source & "\plans\", d.Target)
+            Assert.True(File.Exists(Path.Combine(d.Target, "house_000_Plan.pdf")))
         End Using
     End Sub
 

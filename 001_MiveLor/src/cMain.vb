@@ -154,9 +154,10 @@ Public Class cMain
 
 			' Builds the subfolder relative to the source path. Source "c:\proj" and drawing
 			' "C:\Proj\A\B\x.dwg" give "a\b". The result is lower-case, and tdestpath must end
-			' with "\" because it is joined by plain concatenation.
+			' with "\" because it is joined by plain concatenation. A drawing directly in the source
+			' path gives "".
 			Dim tpath As String = doc.Name.ToLower.Replace(tSourcepath.ToLower, "")
-			tpath = tpath.Substring(0, tpath.LastIndexOf("\"))
+			tpath = tpath.Substring(0, Math.Max(0, tpath.LastIndexOf("\")))
 			If tpath.StartsWith("\") Then tpath = tpath.Substring(1)
 
 			Dim finalpath As String
@@ -298,9 +299,10 @@ Public Class cMain
 								Next
 
 								' Writes the bytes before "/MediaBox", then the new box, then
-								' everything after the closing "]". CreateNew throws if the target
-								' exists, which the earlier deletion of the drawing's files
-								' prevents.
+								' everything after the closing "]", whose cross-reference offsets
+								' and startxref move by the change in the box's length. CreateNew
+								' throws if the target exists, which the earlier deletion of the
+								' drawing's files prevents.
 								Using fs1 As New FileStream(tFilNamePDF, System.IO.FileMode.CreateNew, System.IO.FileAccess.ReadWrite)
 									fs.Position = 0
 									Dim tout(tmbfirst - 1) As Byte
@@ -309,8 +311,13 @@ Public Class cMain
 									fs1.Write(data, 0, data.Length)
 									fs.Position = tmblast + 1
 									Dim tanz As Integer = fs.Length - fs.Position
-									Dim tout1(tanz) As Byte
+									Dim tout1(tanz - 1) As Byte
 									fs.Read(tout1, 0, tanz)
+									Dim tshift As Integer = data.Length - (tmblast + 1 - tmbfirst)
+									Dim ttail As String = Encoding.GetEncoding(28591).GetString(tout1)
+									ttail = RegularExpressions.Regex.Replace(ttail, "(\d{10})( \d{5} n)", Function(m) (CLng(m.Groups(1).Value) + If(CLng(m.Groups(1).Value) > tmbfirst, tshift, 0)).ToString("0000000000") & m.Groups(2).Value)
+									ttail = RegularExpressions.Regex.Replace(ttail, "(startxref\s+)(\d+)", Function(m) m.Groups(1).Value & (CLng(m.Groups(2).Value) + tshift).ToString())
+									tout1 = Encoding.GetEncoding(28591).GetBytes(ttail)
 									fs1.Write(tout1, 0, tout1.Length)
 									fs1.Flush()
 								End Using
