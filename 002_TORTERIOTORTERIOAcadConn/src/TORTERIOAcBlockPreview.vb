@@ -91,6 +91,8 @@ Public Class TORTERIOAcBlockPreview
         ' A leftover file at this path is deleted first, because the later FileExists check is
         ' what decides whether the export succeeded. If it can't be removed, nothing is rendered.
         strFileName = My.Computer.FileSystem.GetTempFileName.Replace(".tmp", ".bmp")
+        ' The empty .tmp file that the name request created is not needed.
+        My.Computer.FileSystem.DeleteFile(IO.Path.ChangeExtension(strFileName, ".tmp"))
         If My.Computer.FileSystem.FileExists(strFileName) Then
           My.Computer.FileSystem.DeleteFile(strFileName)
         End If

@@ -70,7 +70,7 @@ Public Class TORTERIOAcImage
             ' gives factor 0.05.
             Dim factor As Double = Width / ImgWidth
             RastImg.Orientation = New CoordinateSystem3d(InsetionPoint, _
-                                                          Vector3d.XAxis * RastImg.Width * factor, _
+                                                          Vector3d.XAxis * ImgWidth * factor, _
                                                           Vector3d.YAxis * ImgHeight * factor)
 
             ' The rotation pivots on the bottom-center point, not the lower-left corner.

@@ -353,7 +353,7 @@ Public Class TORTERIOAcLayout
 
                             'now check to see if we need to add the Plot Settings
                             If Not String.IsNullOrEmpty(acNewLayout.PlotSettingsName) Then
-                                If acLayoutDic.Contains(acNewLayout.PlotSettingsName) = True Then
+                                If acLayoutDic.Contains(acNewLayout.PlotSettingsName) = False Then
                                     acLayoutDic.UpgradeOpen()
                                     Dim acDestPlotSettings As New Teigha.DatabaseServices.PlotSettings(acNewLayout.ModelType)
 
@@ -388,8 +388,7 @@ Public Class TORTERIOAcLayout
                             bRetVal = True
                         End If
                     Catch es As System.Exception
-                        'Is there any exception information here that I 
-                        'might want to trap and handle?
+                        TORTERIOMessaging.MessageAdd2("Fehler beim Erstellen des Layouts '" & DestLayoutName & "'", es)
                     Finally
                         'Ensure that any open transactions are aborted 
                         If (acSrcTrans Is Nothing = False) Then

@@ -74,6 +74,7 @@ Partial Public Class TORTERIOAcTools
             End If
         Catch ex As Exception
             RetVal = False
+            If AcadDocDB IsNot Nothing Then AcadDocDB.Dispose()
             TORTERIOMessaging.MessageAdd2("unknown Error", ex, TORTERIOMessaging.MsgTypes.Fehler, False, Nothing)
         End Try
         ' False only for a missing file, a failed scan or an exception. True when no xrefs were
