@@ -133,6 +133,11 @@ Public Class BlockTests
                         Assert.Equal(4.0, nr.Height, 6)
                         Assert.True(TORTERIOAcTools.BlockRefScaleCOM(br, New Scale3d(3, 3, 3)))
                         Assert.True(nr.Position.IsEqualTo(New Point3d(17, -5, 0)), nr.Position.ToString())
+                        ' A mirrored reference stays mirrored when scaled, and its attributes stay in place on it.
+                        Assert.True(TORTERIOAcTools.BlockRefScaleCOM(br, New Scale3d(-3, 3, 3)))
+                        Assert.True(TORTERIOAcTools.BlockRefScale(tr, br, 2))
+                        Assert.Equal(-2.0, br.ScaleFactors.X, 6)
+                        Assert.True(nr.Position.IsEqualTo(New Point3d(22, 0, 0)), nr.Position.ToString())
                     End Sub)
     End Sub
 

@@ -288,6 +288,9 @@ Public Class LayerTextTests
         Assert.Equal({"A2", "A1", "A3", "A0"}, order())
         Assert.True(TORTERIOAcTools.setObjectDrawOrder(pDoc, TORTERIOAcTools.getModelSpaceID(pDb), New ObjectIdCollection({Id("A3")}), True, True))
         Assert.Equal({"A3", "A2", "A1", "A0"}, order())
+        ' A space that cannot be opened leaves no transaction open.
+        Assert.True(TORTERIOAcTools.setObjectDrawOrder(pDoc, ObjectId.Null, New ObjectIdCollection({Id("A3")}), True, True))
+        Assert.Equal(0, pDb.TransactionManager.NumberOfActiveTransactions)
     End Sub
 
     <Fact>

@@ -102,7 +102,7 @@ Partial Public Class TORTERIOAcTools
                                     End If
                                     If AttRef.VerticalMode <> TextVerticalMode.TextBottom Then
                                         Select Case AttRef.VerticalMode
-                                            Case TextVerticalMode.TextBase
+                                            Case TextVerticalMode.TextVerticalMid
                                                 Dim yLen As Double = AttRef.GeometricExtents.MaxPoint.Y - AttRef.GeometricExtents.MinPoint.Y
                                                 AttPos = New Point3d(AttPos.X, AttPos.Y - yLen / 2, AttPos.Z)
                                                 doMove = True
@@ -110,7 +110,7 @@ Partial Public Class TORTERIOAcTools
                                                 Debug.Print("TODO")
                                             Case TextVerticalMode.TextTop
                                                 Debug.Print("TODO")
-                                            Case TextVerticalMode.TextVerticalMid
+                                            Case TextVerticalMode.TextBase
                                                 Debug.Print("TODO")
                                         End Select
                                     End If
@@ -378,7 +378,8 @@ Partial Public Class TORTERIOAcTools
             If Not dynPropColl Is Nothing AndAlso dynPropColl.Count > 0 Then
                 Dim blTR As BlockReference = BlRef
                 ' With createTransAction, the reference is reopened for write in its own
-                ' transaction, which is committed after the loop.
+                ' transaction, which is committed after the loop. If it cannot be reopened, the
+                ' given reference is used without a transaction of its own.
                 If createTransAction Then
                     Try
                         bTransActIntern = BlRef.Database.TransactionManager.StartTransaction
@@ -386,6 +387,7 @@ Partial Public Class TORTERIOAcTools
                     Catch exInner As Exception
                         If Not bTransActIntern Is Nothing Then
                             bTransActIntern.Dispose()
+                            bTransActIntern = Nothing
                         End If
                     End Try
                 End If

@@ -354,8 +354,8 @@ Partial Public Class TORTERIOAcTools
 
     End If
 
-    ' With DoNow set, the queues are cleared even if nothing could be applied. The next call
-    ' starts a fresh batch.
+    ' With DoNow set, the queues are cleared even if nothing could be applied, and the handler
+    ' of the batch is detached. The next call starts a fresh batch.
     If DoNow Then
       pDrawOrderMoveDown_EntColl.Dispose()
       pDrawOrderMoveDown_EntColl = Nothing
@@ -363,6 +363,9 @@ Partial Public Class TORTERIOAcTools
       pDrawOrderMoveUp_EntColl.Dispose()
       pDrawOrderMoveUp_EntColl = Nothing
 
+      If Not IsNothing(pAcadDoc) Then
+        RemoveHandler pAcadDoc.Editor.EnteringQuiescentState, AddressOf DrawOrder_DoNow
+      End If
       pAcadDoc = Nothing
     End If
 
@@ -440,6 +443,14 @@ Partial Public Class TORTERIOAcTools
       End If
     Catch ex As Exception
       Call TORTERIOMessaging.MessageAdd2("Unknown error running DrawOrder", ex, TORTERIOMessaging.MsgTypes.MT_Error, False, Nothing)
+    Finally
+      ' After an error the transaction is ended without commit and the lock is released.
+      If Not IsNothing(CurTransAction) Then
+        CurTransAction.Dispose()
+      End If
+      If Not IsNothing(DocLock) Then
+        DocLock.Dispose()
+      End If
     End Try
 
     Return retBool

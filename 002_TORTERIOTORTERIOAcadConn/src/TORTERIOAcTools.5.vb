@@ -425,7 +425,7 @@ Partial Public Class TORTERIOAcTools
              End If
              If PromptSelectionResult IsNot Nothing AndAlso PromptSelectionResult.Status = PromptStatus.OK Then
                  If PromptSelectionResult.Value IsNot Nothing AndAlso PromptSelectionResult.Value.GetObjectIds.Length > 0 Then
-                     ' Any failure while reading the references is swallowed, and the IDs
+                     ' A failure while reading the references is reported, and the IDs
                      ' collected up to that point are returned.
                      Dim myTr As Transaction = Nothing
                      Try
@@ -467,6 +467,7 @@ Partial Public Class TORTERIOAcTools
                              End If
                          Next
                      Catch ex As System.Exception
+                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Auswerten der gewählten Blöcke", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                      Finally
                          If TrAct Is Nothing AndAlso myTr IsNot Nothing Then
                              myTr.Dispose()

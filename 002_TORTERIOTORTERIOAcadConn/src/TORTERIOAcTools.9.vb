@@ -180,9 +180,10 @@ Partial Public Class TORTERIOAcTools
         ' Zero or negative factors are rejected. Zero would make the attribute ratio zero, and
         ' a negative factor would mirror the insert.
         If TrAct IsNot Nothing AndAlso BlRef IsNot Nothing AndAlso NewScaleFactor > 0 Then
-            ' Only X is read as the current scale, so uniform scaling is assumed.
+            ' Only X is read as the current scale, so uniform scaling is assumed. Each axis keeps
+            ' its sign, so a mirrored insert stays mirrored.
             Dim oldscalefactor As Double = BlRef.ScaleFactors.X
-            Dim newscale As New Teigha.Geometry.Scale3d(NewScaleFactor, NewScaleFactor, NewScaleFactor)
+            Dim newscale As New Teigha.Geometry.Scale3d(Math.Sign(BlRef.ScaleFactors.X) * NewScaleFactor, Math.Sign(BlRef.ScaleFactors.Y) * NewScaleFactor, Math.Sign(BlRef.ScaleFactors.Z) * NewScaleFactor)
             ' Nothing is written when X already equals the new factor, so a non-uniform insert
             ' whose X already matches stays unchanged.
             If oldscalefactor <> newscale.X Then
@@ -199,7 +200,7 @@ Partial Public Class TORTERIOAcTools
                     ' ScaleFactors, so they are scaled about the insertion point by the ratio.
                     ' Example: old 2, new 3 gives 1.5; an attribute 4 units from the insertion
                     ' point moves to 6 units and its height grows by 1.5.
-                    attribMatrix = Teigha.Geometry.Matrix3d.Scaling(NewScaleFactor / oldscalefactor, BlRef.Position)
+                    attribMatrix = Teigha.Geometry.Matrix3d.Scaling(NewScaleFactor / Math.Abs(oldscalefactor), BlRef.Position)
                     For Each AttID As Teigha.DatabaseServices.ObjectId In BlRef.AttributeCollection
                         Dim attref As Teigha.DatabaseServices.Entity = TrAct.GetObject(AttID, Teigha.DatabaseServices.OpenMode.ForWrite)
                         attref.TransformBy(attribMatrix)
@@ -463,7 +464,7 @@ Partial Public Class TORTERIOAcTools
     ''' <param name="AcadDocDB">Database with block Definition = active Drawing</param>
     ''' <param name="BlDefID"> ID of Blockdefinition</param>
     ''' <returns>extents of Blockdefinition
-    ''' - 2 points: lower left and upper right
+    ''' - 2 points: lower left and upper right; none when they cannot be read
     ''' </returns>
     ''' <remarks></remarks>
     Public Shared Function BlockDefExtents(ByRef AcadDocDB As Teigha.DatabaseServices.Database,
@@ -485,6 +486,7 @@ Partial Public Class TORTERIOAcTools
                 ' extents come out in block-definition coordinates.
                 blref = New Teigha.DatabaseServices.BlockReference(New Teigha.Geometry.Point3d, BlDefID)
                 MsSpaceBlDef.AppendEntity(blref)
+                TrAct.AddNewlyCreatedDBObject(blref, True)
                 blref.ConvertToStaticBlock()
                 'Get Extents
                 ReDim retVal(1)
@@ -494,6 +496,8 @@ Partial Public Class TORTERIOAcTools
                 blref.Erase()
                 blref.Dispose()
             Catch ex As Exception
+                ReDim retVal(-1)
+                TORTERIOMessaging.MessageAdd2("Error getting BlockDefinitionExtents", ex, TORTERIOMessaging.MsgTypes.Unknown, False, Nothing)
             End Try
         Finally
             If TrAct IsNot Nothing Then
