@@ -46,7 +46,7 @@ Public Class JigTests
     End Sub
 
     <Fact>
-    Public Sub TestRectangDrawJig_AddsTheDraggedRectanglesInTheCurrentUcs()
+    Public Sub TestRectangDrawJig_AddsTheDraggedRectanglesInTheCurrentUcs_NoneWhenTheDragIsCancelled()
         Using d As New TestDrawing(Drawing)
             Dim saved As String = Path.Combine(d.Root, "rectangles.dwg")
             d.RunShell(Sub() Application.DocumentManager.MdiActiveDocument.Editor.CurrentUserCoordinateSystem = Matrix3d.Displacement(New Vector3d(100, 0, 0)),
@@ -54,6 +54,18 @@ Public Class JigTests
             Dim text As String = File.ReadAllText(saved)
             Assert.Contains("vertices=101,1;101,4;105,4;105,1 closed=1", text)
             Assert.Contains("vertices=98,0;98,3;100,3;100,0 closed=1", text)
+
+            HostShell.Console.Output = New StringWriter()
+            HostShell.Console.Input = New StringReader("1,1" & vbLf)
+            Dim doc As Document = Application.DocumentManager.Open(d.Name)
+            Try
+                TORTERIOAcJig.TestRectangDrawJig_Method()
+                Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                    Assert.Equal(2, TORTERIOAcTools.getModelSpace(tr, doc.Database, OpenMode.ForRead).Cast(Of ObjectId)().Count())
+                End Using
+            Finally
+                Application.DocumentManager.Close(doc)
+            End Try
         End Using
     End Sub
 

@@ -50,9 +50,10 @@ Public Class SelectionTests
                 Dim ok5 As Boolean = TORTERIOAcTools.getVector(doc.Editor, "From", "To", v1, v2)
                 TORTERIOAcTools.getPoint(doc.Editor, "Snap", p, ok6, 0, True)
                 Dim cancelled As Boolean = TORTERIOAcTools.getPoint(doc.Editor, "More", p, v1)
-                Return String.Join(";", ok1, ok2, d1, ok3, d2, ok4, win(1), Math.Round(angle, 6), ok5, v1.GetVectorTo(v2), ok6, p, cancelled)
+                Dim noAngle As Double = TORTERIOAcTools.getRotAngle(doc.Editor, "Rotation", p, False, -1)
+                Return String.Join(";", ok1, ok2, d1, ok3, d2, ok4, win(1), Math.Round(angle, 6), ok5, v1.GetVectorTo(v2), ok6, p, cancelled, noAngle)
             End Function)
-        Assert.Equal("True;True;2.5;True;7;True;(5,5,1);1.570796;True;(3,4,0);True;(2,2,0);False", got)
+        Assert.Equal("True;True;2.5;True;7;True;(5,5,1);1.570796;True;(3,4,0);True;(2,2,0);False;NaN", got)
     End Sub
 
     <Fact>

@@ -138,7 +138,7 @@ Public Class TORTERIOAcConn
                     RB.Add(New Teigha.DatabaseServices.TypedValue(Teigha.Runtime.LispDataType.Text, Command))
                 Next
                 'neusetzen zur Sicherheit, da bei fehlerhaftem Kommando die Pause hängen bleibt
-                TORTERIOAcConn.AcSendCommandSync(RB)
+                If Not TORTERIOAcConn.AcSendCommandSync(RB) Then Throw New System.Exception("Editor.Command failed")
 
                 'Durchgeführte Bezeichnung rückmelden
                 AcResult = CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("LASTPROMPT"))
@@ -155,8 +155,8 @@ Public Class TORTERIOAcConn
     End Function
 
     ''' <summary>
-    ''' The private overload reports an exception only as False, and the callers in this class
-    ''' ignore that result.
+    ''' The private overload reports an exception only as False. AcSendCommandSync(String) reports
+    ''' that as an error and returns an empty string; the other callers in this class ignore it.
     ''' </summary>
     Private Shared Function AcSendCommandSync(ByRef RB As Teigha.DatabaseServices.ResultBuffer) As Boolean
         Dim AcResult As Boolean = True

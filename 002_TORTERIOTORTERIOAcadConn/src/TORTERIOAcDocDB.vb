@@ -40,6 +40,7 @@ Public Class TORTERIOAcDocDB
             End Try
         End If
         pAcadDocDB_Event = Nothing
+        pAcadDocED_State = Nothing
         pRunningInstance = Nothing
         pIsFinalized = True
     End Sub

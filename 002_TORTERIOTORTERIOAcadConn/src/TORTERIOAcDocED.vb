@@ -21,10 +21,11 @@ Public Class TORTERIOAcDocED
     End Sub
 
     ''' <summary>
-    ''' The editor fields stay set, so the handlers still run, but pIsFinalized stops them from
-    ''' raising anything.
+    ''' Detaches both editor fields, so the editor keeps no handler of this instance, and
+    ''' pIsFinalized stops it from raising anything.
     ''' </summary>
     Public Sub myFinalize()
+        AcadDocED = Nothing
         pRunningInstance = Nothing
         pIsFinalized = True
     End Sub

@@ -171,7 +171,7 @@ Public Class TORTERIOAcJig
                 Return pNewScale
             End Get
             Set(ByVal value As Double)
-                If value >= 0 Then
+                If value > 0 Then
                     pNewScale = value
                 Else
                     Throw New System.Exception("Scaling of <= 0 is not allowed")
@@ -513,10 +513,11 @@ Public Class TORTERIOAcJig
 
                 If ptRes.Status = Bricscad.EditorInput.PromptStatus.OK Then
                     Dim MovRotScale As New MovRotScaleJig(ptRes.Value)
-                    Dim tr As Teigha.DatabaseServices.Transaction = doc.Database.TransactionManager.StartTransaction()
+                    Using tr As Teigha.DatabaseServices.Transaction = doc.Database.TransactionManager.StartTransaction()
                     Dim id As Teigha.DatabaseServices.ObjectId
                     ' The entities are opened for write before the jig. Their changes are
-                    ' committed only after all three stages succeed, and aborted otherwise.
+                    ' committed only after all three stages succeed, and aborted otherwise (also
+                    ' when an exception leaves the Using block).
                     For Each id In selRes.Value.GetObjectIds()
                         Dim ent As Teigha.DatabaseServices.Entity = _
                             tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite)
@@ -530,6 +531,7 @@ Public Class TORTERIOAcJig
                     Else
                         tr.Abort()
                     End If
+                    End Using
                 End If
             End If
         Catch ex As System.Exception
@@ -553,7 +555,7 @@ Public Class TORTERIOAcJig
 
             Dim PntBase As Teigha.Geometry.Point3d = pPr.Value
             Dim RecJig As New RectangleJig(doc, PntBase, "Punkt 2: ")
-            ed.Drag(RecJig)
+            If ed.Drag(RecJig).Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
 
             ' Add the results to the drawing database
             Using tr As Teigha.DatabaseServices.Transaction = doc.Database.TransactionManager.StartTransaction()

@@ -731,9 +731,8 @@ Partial Public Class TORTERIOAcTools
         PromptDAngleRes = Editor.GetAngle(FktPara)
 
         ' ANGBASE is added to the prompted value. For example, an input of 0.5 rad with ANGBASE
-        ' 0.25 gives 0.75. The prompt status is not read, so callers cannot tell an empty or
-        ' cancelled input from an entered angle.
-        Retval = PromptDAngleRes.Value + Editor.Document.Database.Angbase
+        ' 0.25 gives 0.75. An empty or cancelled input gives Double.NaN.
+        Retval = If(PromptDAngleRes.Status = Bricscad.EditorInput.PromptStatus.OK, PromptDAngleRes.Value + Editor.Document.Database.Angbase, Double.NaN)
 
         'get absolute WCS Angle
         If ReturnWCSAbsolutAngle Then

@@ -122,9 +122,9 @@ Partial Public Class TORTERIODwgQuery
                         If newName.Contains("*") OrElse newName.Contains("?") Then
                             pLayerNamesContainsWildChar = True
                             pLayerNames.Add(newName.ToUpper.Trim)
-                        Else
+                        ElseIf Not pLayerNames.Contains(newName.ToUpper.Trim) Then
                             ' The key is what Collection.Contains looks up for an exact name.
-                            pLayerNames.Add(newName.ToUpper, Key:=newName.ToUpper)
+                            pLayerNames.Add(newName.ToUpper.Trim, Key:=newName.ToUpper.Trim)
                         End If
                     End If
                 Next
@@ -247,7 +247,7 @@ Partial Public Class TORTERIODwgQuery
                     If rescaleUnits Then
                         ' Each value is the unit's length per meter, and the factor is DestLen /
                         ' SourceLen. E.g. source Meters (1) into Millimeters (1000) scales by
-                        ' 1000, and Feet into Meters by 1 / 3.280948 ≈ 0.3048. Units not listed
+                        ' 1000, and Feet into Meters by 1 / 3.280839895 ≈ 0.3048. Units not listed
                         ' count as meters.
                         If Not DestDB.Insunits = pUnits Then
                             Dim DestLen As Double
@@ -257,7 +257,7 @@ Partial Public Class TORTERIODwgQuery
                                 Case UnitsValue.Decimeters : DestLen = 10
                                 Case UnitsValue.Meters : DestLen = 1
                                 Case UnitsValue.Kilometers : DestLen = 0.001
-                                Case UnitsValue.Feet : DestLen = 3.280948
+                                Case UnitsValue.Feet : DestLen = 3.280839895
                                 Case UnitsValue.Inches : DestLen = 39.370079
                                 Case Else : DestLen = 1 ' Legen Sie eine Standardgröße fest, wenn keine Maßeinheit festgelegt wurde.
                             End Select
@@ -269,7 +269,7 @@ Partial Public Class TORTERIODwgQuery
                                 Case UnitsValue.Decimeters : SourceLen = 10
                                 Case UnitsValue.Meters : SourceLen = 1
                                 Case UnitsValue.Kilometers : SourceLen = 0.001
-                                Case UnitsValue.Feet : SourceLen = 3.280948
+                                Case UnitsValue.Feet : SourceLen = 3.280839895
                                 Case UnitsValue.Inches : SourceLen = 39.370079
                                 Case Else : SourceLen = 1 ' Legen Sie eine Standardgröße fest, wenn keine Maßeinheit festgelegt wurde.
                             End Select
@@ -400,6 +400,8 @@ Partial Public Class TORTERIODwgQuery
                 entPos = DirectCast(Ent, Teigha.DatabaseServices.BlockReference).Position
                 entExts = New Extents3d(entPos, entPos)
             Else
+                ' An entity without extents, such as a construction line, is left out.
+                If Not Ent.Bounds.HasValue Then Exit Function
                 entExts = Ent.GeometricExtents
             End If
             If entExts.MinPoint.X < pQueryBorderExtents.MaxPoint.X AndAlso entExts.MaxPoint.X > pQueryBorderExtents.MinPoint.X Then
