@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices.Marshal
 Imports TORTERIO.TORTERIOTools
 ''' <summary>
 ''' Raises SelectionChanged once per selection change, when the editor becomes idle.
-''' pAcadDocED_SelSet stays hooked; pAcadDocED_State is hooked only while a notification is pending.
+''' pAcadDocED_SelSet stays hooked until myFinalize; pAcadDocED_State is hooked only while a notification is pending.
 ''' </summary>
 Public Class TORTERIOAcDocED
 
