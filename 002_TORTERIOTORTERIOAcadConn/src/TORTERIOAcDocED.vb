@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices.Marshal
 Imports TORTERIO.TORTERIOTools
 ''' <summary>
 ''' Raises SelectionChanged once per selection change, when the editor becomes idle.
-''' pAcadDocED_SelSet stays hooked; pAcadDocED_State is hooked only while a notification is pending.
+''' pAcadDocED_SelSet stays hooked until myFinalize; pAcadDocED_State is hooked only while a notification is pending.
 ''' </summary>
 Public Class TORTERIOAcDocED
 
@@ -21,10 +21,11 @@ Public Class TORTERIOAcDocED
     End Sub
 
     ''' <summary>
-    ''' The editor fields stay set, so the handlers still run, but pIsFinalized stops them from
-    ''' raising anything.
+    ''' Detaches both editor fields, so the editor keeps no handler of this instance, and
+    ''' pIsFinalized stops it from raising anything.
     ''' </summary>
     Public Sub myFinalize()
+        AcadDocED = Nothing
         pRunningInstance = Nothing
         pIsFinalized = True
     End Sub
