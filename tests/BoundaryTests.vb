@@ -8,7 +8,8 @@ Imports TORTERIO.TORTERIOTools
 Public Class BoundaryTests
 
     ''' <summary>Two areas side by side sharing the line x=10: a square of lines and a room closed by an arc;
-    ''' a closed polyline with a circle on its edge and a lone circle stand apart.</summary>
+    ''' a closed polyline with a circle on its edge and a lone circle stand apart; so does a square of lines
+    ''' whose bottom runs on 0.05 past the corner.</summary>
     Private Const Plan As String =
         "LAYER name=0" & vbLf & "MODEL" & vbLf &
         "  LINE start=0,0 end=20,0" & vbLf & "  LINE start=0,10 end=20,10" & vbLf &
@@ -16,7 +17,9 @@ Public Class BoundaryTests
         "  ARC center=20,5 radius=5 start=-90 end=90" & vbLf &
         "  PLINE vertices=40,0;50,0;50,10;40,10 closed=1" & vbLf &
         "  CIRCLE center=50,5 radius=2" & vbLf &
-        "  CIRCLE center=70,5 radius=4" & vbLf
+        "  CIRCLE center=70,5 radius=4" & vbLf &
+        "  LINE start=100,0 end=110.05,0" & vbLf & "  LINE start=100,0 end=100,10" & vbLf &
+        "  LINE start=100,10 end=110,10" & vbLf & "  LINE start=110,0 end=110,10" & vbLf
 
     Private Shared ReadOnly Output As New StringWriter()
 
@@ -33,7 +36,7 @@ Public Class BoundaryTests
 
     <Fact>
     Public Sub CreateBPoly_AddsTheOutlineAroundEachPickAndNothingOutside()
-        Dim got As String = Run("5,5" & vbLf & "15,5" & vbLf & "45,5" & vbLf & "70,5" & vbLf & "-5,5" & vbLf,
+        Dim got As String = Run("5,5" & vbLf & "15,5" & vbLf & "45,5" & vbLf & "70,5" & vbLf & "-5,5" & vbLf & "105,5" & vbLf,
             Function(doc)
                 For i As Integer = 1 To 4
                     TORTERIOAcBPoly.createBPoly(doc)
@@ -42,10 +45,12 @@ Public Class BoundaryTests
                 TORTERIOAcBPoly.createBPoly(doc)
                 TORTERIOMessaging.MessagesShow(lastId)
                 Dim lone As Polyline = ModelPolylines(doc).Last()
+                ' The corner 0.05 before the bottom line's end splits that line as well.
+                TORTERIOAcBPoly.createBPoly(doc)
                 Return String.Join(";", ModelPolylines(doc).Select(Function(p) p.Closed & " " & p.Area.ToString("0.00"))) & ";" & Output.ToString().Contains("Grenzpolylinie nicht erstellbar") & ";" &
                        String.Join(" ", Enumerable.Range(0, lone.NumberOfVertices).Select(Function(i) lone.GetPoint2dAt(i).ToString() & Math.Abs(lone.GetBulgeAt(i))).OrderBy(Function(v) v))
             End Function)
-        Assert.Equal("True 100.00;True 139.27;True 93.72;True 50.27;True;(66,5)1 (74,5)1", got)
+        Assert.Equal("True 100.00;True 139.27;True 93.72;True 50.27;True 100.00;True;(66,5)1 (74,5)1", got)
     End Sub
 
     <Fact>
@@ -58,6 +63,15 @@ Public Class BoundaryTests
                 Return String.Join(";", pts.First(), pts.Last(), pts.Where(Function(p) p.X < 10).Min(Function(p) p.Y).ToString("0.0"), pts.Where(Function(p) p.X > 10).Min(Function(p) p.Y).ToString("0.0"))
             End Function)
         Assert.Equal("(0,0);(20,0);-3.3;-3.3", got)
+        ' Picked from right to left, the span sags as far.
+        Dim back As String = Run("20" & vbLf & "10,0" & vbLf & "0,0" & vbLf & "12.5" & vbLf & vbLf,
+            Function(doc)
+                TORTERIOAcKPoly.createKPoly(doc)
+                Dim run As Polyline = ModelPolylines(doc).Single()
+                Dim pts As List(Of Point2d) = Enumerable.Range(0, run.NumberOfVertices).Select(Function(i) run.GetPoint2dAt(i)).ToList()
+                Return String.Join(";", pts.First(), pts.Last(), pts.Min(Function(p) p.Y).ToString("0.0"))
+            End Function)
+        Assert.Equal("(10,0);(0,0);-3.3", back)
     End Sub
 
     <Fact>

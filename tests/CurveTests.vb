@@ -43,6 +43,15 @@ Public Class CurveTests
         Assert.True(Has(byStep, 10, 0) AndAlso Has(byStep, 15, 5) = False AndAlso Has(byStep, 0, 10))
         Assert.Equal(byStep(0), byStep(byStep.Count - 1))
         Assert.Equal(21, byStep.Count)
+        ' A first arc shorter than the step gives its start and end before the next vertices.
+        Dim hook As New Polyline()
+        hook.AddVertexAt(0, New Point2d(0, 0), 1, 0, 0)
+        hook.AddVertexAt(1, New Point2d(1, 0), 0, 0, 0)
+        hook.AddVertexAt(2, New Point2d(1, 5), 0, 0, 0)
+        hook.AddVertexAt(3, New Point2d(0, 5), 0, 0, 0)
+        Dim hookPts As Point3dCollection = TORTERIOAcTools.CurveToPoints_SegArcsOnly_noExplode(CType(hook, Curve), 2.0)
+        Assert.Equal({New Point3d(0, 0, 0), New Point3d(1, 0, 0), New Point3d(1, 5, 0), New Point3d(0, 5, 0)},
+                     hookPts.Cast(Of Point3d).Select(Function(p) New Point3d(Math.Round(p.X, 9), Math.Round(p.Y, 9), 0)).Distinct().ToArray())
     End Sub
 
     <Fact>
@@ -57,6 +66,10 @@ Public Class CurveTests
             ' The pieces are joined from the first one on, both ways, so the joined line starts at (0,10).
             Dim lengths As Double() = parts.Cast(Of Curve).Select(Function(c) TORTERIOAcTools.CurveLength(c)).ToArray()
             Assert.Equal({15, Math.Round(10 + 5 * Math.PI, 9), 5}, lengths.Select(Function(l) Math.Round(l, 9)).ToArray())
+            ' A circle cannot be exploded; it is split as a copy, and the caller's circle stays usable.
+            Dim ring As New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 5)
+            TORTERIOAcTools.getSplitCurves(tr, db, ring, New Point3dCollection({New Point3d(5, 0, 0), New Point3d(-5, 0, 0)}), 0.001, 0)
+            Assert.False(ring.IsDisposed)
             ' A spline (y = -40 + x - x^2/20, length 22.956) is split as its segments 1 long: two halves.
             Dim knots As New DoubleCollection()
             For Each k As Double In {0, 0, 0, 1, 1, 1}
@@ -163,6 +176,10 @@ Public Class CurveTests
         Assert.Equal(3.0, TORTERIOAcTools.TORTERIOMath_ZfromPlane(New Point3d(0, 0, 0), New Point3d(1, 0, 0), New Point3d(0, 1, 1), New Point3d(2, 3, 10)), 9)
         Dim pts As New Point3dCollection({New Point3d(5, 5, 0), New Point3d(1, 1, 0), New Point3d(-1, -1, 0)})
         Assert.Equal(New Point3d(1, 1, 0), TORTERIOAcTools.getNearestPointInCollection(New Point3d(0, 0, 0), pts))
+        ' A line of length 0 has no direction to lengthen along: it is left as it is.
+        Dim dot As New Line(New Point3d(2, 2, 0), New Point3d(2, 2, 0))
+        Assert.False(TORTERIOAcTools.LineSetLength(dot, 5))
+        Assert.Equal(New Point3d(2, 2, 0), dot.EndPoint)
     End Sub
 
 End Class

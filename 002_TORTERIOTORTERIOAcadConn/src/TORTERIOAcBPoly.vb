@@ -60,8 +60,8 @@ Public Class TORTERIOAcBPoly
             MessageAdd2("Unbekannter Fehler aufgetreten", ex, MsgTypes.All, False, Nothing)
         Finally
             If BaseData IsNot Nothing Then
-                ' Disposes the temporary curves built from circles and exploded objects before
-                ' the transaction goes away.
+                ' Disposes the segment pieces and the temporary curves built from circles and
+                ' exploded objects before the transaction goes away.
                 BaseData.myFinalize()
                 BaseData = Nothing
             End If
@@ -198,6 +198,12 @@ Public Class TORTERIOAcBPoly
 
         End Sub
         Public Sub myFinalize()
+            ' The pieces built for the segments are disposed first, then the curves.
+            If pInterSectionPntColl IsNot Nothing Then
+                For Each Bpnt As BPolyPoint In pInterSectionPntColl
+                    Bpnt.myFinalize()
+                Next
+            End If
             If pInterSectionEntColl IsNot Nothing AndAlso pInterSectionEntColl.Count > 0 Then
                 For Each Bent As BPolyEnt In pInterSectionEntColl
                     Bent.myFinalize()
@@ -577,9 +583,9 @@ Public Class TORTERIOAcBPoly
             Try
                 ' The distance along the curve is the sort key for splitting. A point whose
                 ' projection falls within 0.00001 of the start but lies off the curve gets
-                ' minus its distance to the start point, so it sorts before the start. Near
-                ' the end (within 0.1 of the length) the gap to the end point is added, so it
-                ' sorts after. Example: on a line of length 10, a point 0.3 past the end
+                ' minus its distance to the start point, so it sorts before the start. Likewise
+                ' within 0.00001 of the end the gap to the end point is added, so it sorts
+                ' after. Example: on a line of length 10, a point 0.3 past the end
                 ' projects to 10 and gets 10.3; a point 0.2 before the start gets -0.2.
                 pDistOnEnt = BaseEnt.pCurve.GetDistAtPoint(BaseEnt.pCurve.GetClosestPointTo(pPnt, False))
                 If pDistOnEnt < 0.00001 Then
@@ -587,7 +593,7 @@ Public Class TORTERIOAcBPoly
                     If Not D2Start = pDistOnEnt Then
                         pDistOnEnt = -1 * D2Start
                     End If
-                ElseIf pDistOnEnt > TORTERIOAcTools.CurveLength(BaseEnt.pCurve) - 0.1 Then
+                ElseIf pDistOnEnt > TORTERIOAcTools.CurveLength(BaseEnt.pCurve) - 0.00001 Then
                     Dim D2End As Double = BaseEnt.pCurve.EndPoint.DistanceTo(pPnt)
                     If Not D2End = pDistOnEnt Then
                         pDistOnEnt = pDistOnEnt + D2End
@@ -638,7 +644,8 @@ Public Class TORTERIOAcBPoly
             pMidPoint = pSegEnt.GetPointAtParameter((pSegEnt.StartParam + pSegEnt.EndParam) / 2)
         End Sub
         Friend Sub myFinalize()
-            If Not pSegEnt.IsTransactionResident Then pSegEnt.Dispose()
+            ' A piece is registered at both of its end points, so it may come here twice.
+            If Not pSegEnt.IsDisposed AndAlso Not pSegEnt.IsTransactionResident Then pSegEnt.Dispose()
         End Sub
         Friend ReadOnly Property SegDistStart As Double
             Get
@@ -815,8 +822,10 @@ Public Class TORTERIOAcBPoly
 
                             For Each explEnt As Entity In resObjColl
                                 'marker cleanup wenn nicht schon im document vorhanden dann lescheen
-                                If explodeEnts(explEnt, DestExplodedEnts) = True Then
-                                    If Not explEnt.IsTransactionResident Then explEnt.Dispose()
+                                ' A piece that was itself exploded, or that is not kept (text,
+                                ' points, a circle already split), is disposed here.
+                                If explodeEnts(explEnt, DestExplodedEnts) = True OrElse Not DestExplodedEnts.Contains(explEnt) Then
+                                    If Not explEnt.IsDisposed AndAlso Not explEnt.IsTransactionResident Then explEnt.Dispose()
                                 End If
 
                             Next

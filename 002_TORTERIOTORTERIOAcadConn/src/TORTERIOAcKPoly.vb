@@ -389,15 +389,16 @@ Public Class TORTERIOAcKPoly
             Return (a + CDbl(System.Math.Cosh(k * (x - b))) / k)
         End Function
         ''' <summary>
-        ''' Works in normalised coordinates x' = (x - mid) / dx, with the ends at -1 and 1.
+        ''' Works in normalised coordinates x' = (x - mid) / dx, dx = |X2 - X1| / 2, with the ends at
+        ''' -1 and 1 (X1 at 1 when it lies right of X2); m is the height change from -1 to 1 over dx.
         ''' Alternates solving b for the height difference and k for the arc length until both
         ''' change less than Tolerance or NMax rounds pass, then maps back: normalised b 0.5 with
         ''' mid 5 and dx 4 gives pb 7.
         ''' </summary>
         Private Shared Sub preCompute()
 
-            Dim dx As Double = (X2 - X1) / 2
-            Dim m As Double = (Y2 - Y1) / dx
+            Dim dx As Double = Math.Abs(X2 - X1) / 2
+            Dim m As Double = (Y2 - Y1) / ((X2 - X1) / 2)
             Dim n As Double
             Dim knew As Double
             Dim Count As Long

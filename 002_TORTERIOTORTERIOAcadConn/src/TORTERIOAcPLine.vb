@@ -127,11 +127,11 @@ Public Class TORTERIOAcPLine
             result = New Polyline
 
             ' Vertex data comes through COM. Coordinates is a flat x, y, z array, so each vertex
-            ' takes three entries and i / 3 is its vertex index for GetBulge.
+            ' takes three entries and i / 3 is its vertex index for AddVertexAt and GetBulge.
             With CType(PLine2D.AcadObject, BricscadDb.AcadPolyline)
                 Dim ACoords As Double() = CType(.Coordinates, Double())
                 For i As Integer = 0 To ACoords.GetUpperBound(0) Step 3
-                    result.AddVertexAt(i, _
+                    result.AddVertexAt(CInt(i / 3), _
                                        New Point2d(ACoords(i), ACoords(i + 1)), _
                                        .GetBulge(CInt(i / 3)), _
                                        0, 0)
@@ -145,6 +145,7 @@ Public Class TORTERIOAcPLine
             createLwPolyWCS = result
         Catch ex As System.Exception
             MessageAdd2("Fehler bei Erstellung von Polylinie aus 2D-Polylinie", ex, MsgTypes.Err, False, Nothing)
+            If result IsNot Nothing Then result.Dispose()
         End Try
     End Function
     'Ausgangswerte = Achsrichtung von gegeben bis neu

@@ -109,13 +109,13 @@ Partial Public Class TORTERIOAcTools
     ''' <summary>
     ''' Keeps the start point and scales the end point about it by NewLength / current length,
     ''' so the direction is kept. Example: start (0,0,0), end (3,4,0) and NewLength 10 give
-    ''' factor 2 and end (6,8,0). A length that is not positive leaves the line unchanged and
-    ''' returns False.
+    ''' factor 2 and end (6,8,0). A length that is not positive, or a line of length 0, leaves
+    ''' the line unchanged and returns False.
     ''' </summary>
     Public Shared Function LineSetLength(ByRef Line As Teigha.DatabaseServices.Line, ByVal NewLength As Double) As Boolean
         LineSetLength = False
 
-        If (Line IsNot Nothing) AndAlso (NewLength > 0) Then
+        If (Line IsNot Nothing) AndAlso (NewLength > 0) AndAlso (LineGetLength(Line) > 0) Then
             Try
                 Line.EndPoint = Line.EndPoint.ScaleBy(NewLength / LineGetLength(Line), Line.StartPoint)
                 LineSetLength = True

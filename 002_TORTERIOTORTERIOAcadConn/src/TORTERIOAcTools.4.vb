@@ -268,8 +268,9 @@ Partial Public Class TORTERIOAcTools
                     dStart += Dist
                 Loop
 
+                ' A first arc shorter than Dist gives only its start, so its end is added.
                 If retArcCol.Count = 1 Then
-                    retArcCol.Add(ptCol(ptCol.Count - 1))
+                    retArcCol.Add(Curve.GetPointAtDist(dEnd))
                 End If
             Else
                 ' A straight segment contributes only its start vertex. Arc segments are sampled
@@ -544,8 +545,8 @@ Partial Public Class TORTERIOAcTools
                 Else
                     Try
                         If Curve.GetType.Equals(GetType(Teigha.DatabaseServices.Line)) Then
-                            ' Lines and arcs are cloned because everything in tmpColToSplit is
-                            ' disposed at the end.
+                            ' Lines and arcs are cloned, as is a curve that cannot be exploded,
+                            ' because everything in tmpColToSplit is disposed at the end.
                             tmpColToSplit.Add(DirectCast(Curve.Clone, Teigha.DatabaseServices.Line))
                         ElseIf Curve.GetType.Equals(GetType(Teigha.DatabaseServices.Arc)) Then
                             tmpColToSplit.Add(DirectCast(Curve.Clone, Teigha.DatabaseServices.Arc))
@@ -554,7 +555,7 @@ Partial Public Class TORTERIOAcTools
                         End If
 
                     Catch ex As Exception
-                        tmpColToSplit.Add(Curve)
+                        tmpColToSplit.Add(Curve.Clone)
                     End Try
 
                 End If
