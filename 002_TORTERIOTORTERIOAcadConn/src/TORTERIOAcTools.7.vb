@@ -133,6 +133,10 @@ Partial Public Class TORTERIOAcTools
                         Else
                             selectMultipleCurves.Add(SelCurveObjID)
                         End If
+                    ElseIf SelCurveObjID.ObjectClass.DxfName = "REGION" Then
+                        ' A region, which only includeRegions lets through, is no curve; it
+                        ' is always closed.
+                        selectMultipleCurves.Add(SelCurveObjID)
                     End If
                 End If
             Next
@@ -174,13 +178,13 @@ Partial Public Class TORTERIOAcTools
                 If SelCurveObjID.IsValid AndAlso SelCurveObjID.IsErased = False Then
                     If CheckClosed Then
                         Dim SelCurve As TgDb.Curve = TryCast(myTrans.GetObject(SelCurveObjID, TgDb.OpenMode.ForRead), TgDb.Curve)
-                        If SelCurve IsNot Nothing AndAlso SelCurve.Closed Then
+                        If (SelCurve IsNot Nothing AndAlso SelCurve.Closed) OrElse SelCurveObjID.ObjectClass.DxfName = "REGION" Then
                             selectMultipleCurves.Add(SelCurveObjID)
                         End If
                     Else
                         ' Without CheckClosed, ids are added unopened, so every type in the
                         ' filter list passes. With it, only ids that cast to Curve and are
-                        ' closed remain.
+                        ' closed remain, and regions, which are always closed.
                         selectMultipleCurves.Add(SelCurveObjID)
                     End If
                 End If
@@ -428,6 +432,8 @@ Partial Public Class TORTERIOAcTools
             myTrans = TrAct
         End If
         If myTrans IsNot Nothing Then
+            ' Finally releases an own transaction and the document lock also when an error escapes.
+            Try
 
             Dim bt As TgDb.BlockTable = myTrans.GetObject(AcadDoc.Database.BlockTableId, TgDb.OpenMode.ForRead, False, True)
 
@@ -469,11 +475,11 @@ Partial Public Class TORTERIOAcTools
                         End Try
 
                         If acNewBlkRef IsNot Nothing Then
-                            myid = bt(NewBlkName)
-                            ' If the name lookup gives an erased record, the definition is
-                            ' taken from the temporary reference, found by its handle,
-                            ' instead.
-                            If myid.IsErased Then myid = DirectCast(getObjectByHandle(myTrans, AcadDoc.Database, acNewBlkRef.Handle, TgDb.OpenMode.ForRead), TgDb.BlockReference).BlockTableRecord
+                            If bt.Has(NewBlkName) Then myid = bt(NewBlkName)
+                            ' If the name lookup gives no or an erased record (the file's
+                            ' own name differs from NewBlkName), the definition is taken from
+                            ' the temporary reference, found by its handle, instead.
+                            If Not myid.IsValid OrElse myid.IsErased Then myid = DirectCast(getObjectByHandle(myTrans, AcadDoc.Database, acNewBlkRef.Handle, TgDb.OpenMode.ForRead), TgDb.BlockReference).BlockTableRecord
                             ' Only the temporary reference is deleted. The block definition it
                             ' brought in stays in the block table.
                             acNewBlkRef.Delete()
@@ -532,6 +538,7 @@ Partial Public Class TORTERIOAcTools
                 If TrAct Is Nothing Then myTrans.Commit()
 
             End If
+            Finally
             If TrAct Is Nothing AndAlso Not myTrans Is Nothing Then
                 myTrans.Dispose()
                 myTrans = Nothing
@@ -541,6 +548,7 @@ Partial Public Class TORTERIOAcTools
                 AcDocLock.Dispose()
                 AcDocLock = Nothing
             End If
+            End Try
 
         Else
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not initiate TransAction", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)

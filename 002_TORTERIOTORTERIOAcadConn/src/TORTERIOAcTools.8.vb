@@ -298,7 +298,7 @@ Partial Public Class TORTERIOAcTools
                             'clone the blockreference to the Blocktable
                             Dim btIdArray As New BrxDb.ObjectIdCollection
                             ' A separate transaction on tempdwg is needed to read its block table.
-                            Dim AcTransTemp As BrxDb.Transaction = tempdwg.TransactionManager.StartTransaction
+                            Using AcTransTemp As BrxDb.Transaction = tempdwg.TransactionManager.StartTransaction
                             Dim tempBlockTable As BrxDb.BlockTable = AcTransTemp.GetObject(tempdwg.BlockTableId, BrxDb.OpenMode.ForRead)
 
                             ' If the file does not contain Blockname, nothing is cloned, the
@@ -310,7 +310,7 @@ Partial Public Class TORTERIOAcTools
                                 Dim IDMap As New BrxDb.IdMapping()
                                 ' DuplicateRecordCloning.Ignore keeps records already present in
                                 ' ActDB with the same names instead of overwriting them.
-                                ActDB.WblockCloneObjects(btIdArray, ActDB.BlockTableId, IDMap, BrxDb.DuplicateRecordCloning.Ignore, False)
+                                tempdwg.WblockCloneObjects(btIdArray, ActDB.BlockTableId, IDMap, BrxDb.DuplicateRecordCloning.Ignore, False)
 
                                 If IDMap IsNot Nothing Then
                                     IDMap.Dispose()
@@ -319,8 +319,8 @@ Partial Public Class TORTERIOAcTools
                                 ' The cloned record is looked up again by name in ActDB instead of
                                 ' being read from IDMap.
                                 ActDBBlockTableRecordID = BlockRecTableID(TrAct, ActDB, Blockname, False)
-                                AcTransTemp.Dispose()
                             End If
+                            End Using
                             tempdwg.CloseInput(True)
 
                         Catch ex As Exception
@@ -435,10 +435,10 @@ Partial Public Class TORTERIOAcTools
                                 ' Position the text and draw it.
                                 AcText.HorizontalMode = AttRefSrc.HorizontalMode
                                 AcText.VerticalMode = AttRefSrc.VerticalMode
-                                ' For Left, Align and Fit on the baseline only Position is used.
-                                ' Other justifications need AlignmentPoint, which is set before
-                                ' Position.
-                                If AcText.VerticalMode = BrxDb.TextVerticalMode.TextBase AndAlso (AcText.HorizontalMode = BrxDb.TextHorizontalMode.TextLeft Or AcText.HorizontalMode = BrxDb.TextHorizontalMode.TextAlign Or AcText.HorizontalMode = BrxDb.TextHorizontalMode.TextFit) Then
+                                ' For Left on the baseline only Position is used. Other
+                                ' justifications, Align and Fit too, need AlignmentPoint, which is
+                                ' set before Position.
+                                If AcText.VerticalMode = BrxDb.TextVerticalMode.TextBase AndAlso AcText.HorizontalMode = BrxDb.TextHorizontalMode.TextLeft Then
                                     AcText.Position = AttRefSrc.Position
                                 Else
                                     AcText.AlignmentPoint = AttRefSrc.AlignmentPoint

@@ -81,6 +81,11 @@ Public Class TORTERIOAcadTools_BlockTools
 		Dim dbSource As Database = Nothing
 		Dim TrSource As Transaction = Nothing
 		Try
+			'Get entities from file in new database
+			' Read first, so a file that cannot be read leaves the definition as it is.
+			dbSource = New Database(False, True)
+			dbSource.ReadDwgFile(SourceFileName, FileOpenMode.OpenTryForReadShare, True, Nothing)
+
 			'Erase all the entities in the block-table-record
 			For Each idEnt As ObjectId In BlTabRec
 				If idEnt.IsValid AndAlso Not idEnt.IsErased Then
@@ -89,9 +94,6 @@ Public Class TORTERIOAcadTools_BlockTools
 				End If
 			Next idEnt
 
-			'Get entities from file in new database
-			dbSource = New Database(False, True)
-			dbSource.ReadDwgFile(SourceFileName, FileOpenMode.OpenTryForReadShare, True, Nothing)
 			TrSource = dbSource.TransactionManager.StartTransaction()
 			Dim BtRecSource As BlockTableRecord = TORTERIOAcTools.getModelSpace(TrSource, dbSource, OpenMode.ForRead)
 
@@ -374,7 +376,7 @@ Public Class TORTERIOAcadTools_BlockTools
 
 			If attRef.Justify <> AttachmentPoint.BaseLeft Then
 				attRef.AdjustAlignment(BlRef.Database)
-				attRef.AlignmentPoint = attRef.AlignmentPoint.TransformBy(BlRef.BlockTransform)
+				attRef.AlignmentPoint = pair.Value.AlignmentPoint.TransformBy(BlRef.BlockTransform)
 			End If
 
 			'If it's an mtext then update the mtext attribute
@@ -688,8 +690,9 @@ Public Class TORTERIOAcadTools_BlockTools
 				Dim BRefJIG As New BlockRefJIG(BlRef, PntShowMsg, RotShowMsg, ScaleShowMsg, AttValuesStr, AttList)
 				Dim pRes As Bricscad.EditorInput.PromptResult = Nothing
 				Do
-					' Each Drag call runs one stage. OK and Other move on to the next stage;
-					' Error, Keyword, None and Cancel end the jig with False.
+					' Each Drag call runs one stage. OK and Other move on to the next stage, and
+					' so does None (Enter) at the rotation prompt, which keeps the default;
+					' Error, Keyword, None elsewhere and Cancel end the jig with False.
 					pRes = AcadDocED.Drag(BRefJIG)
 					Select Case pRes.Status
 						Case Bricscad.EditorInput.PromptStatus.Error
@@ -699,8 +702,10 @@ Public Class TORTERIOAcadTools_BlockTools
 							success = False
 							Exit Do
 						Case Bricscad.EditorInput.PromptStatus.None
-							success = False
-							Exit Do
+							If BRefJIG.pJigMode <> 2 Then
+								success = False
+								Exit Do
+							End If
 						Case Bricscad.EditorInput.PromptStatus.Other
 						Case Bricscad.EditorInput.PromptStatus.OK
 							success = True

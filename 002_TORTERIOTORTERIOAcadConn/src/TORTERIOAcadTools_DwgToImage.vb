@@ -181,7 +181,7 @@ Public Class TORTERIOAcadTools_DwgToImage
                 myView.ViewportBorderProperties = New Teigha.GraphicsSystem.ViewportBorderProperties(Drawing.Color.Blue, 2)
 
                 'Generate the image
-                myT.Commit()
+                ' myT stays uncommitted: disposing it in Finally undoes the erasures and texts made for the image only.
                 myDev.Add(myView)
                 myDev.Update()
                 Teigha.Export_Import.Export_Import.ExportBitmap(myDev, FileName)
