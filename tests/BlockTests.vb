@@ -83,8 +83,16 @@ Public Class BlockTests
                         ' The second overload copies one named definition out of a drawing that holds it.
                         Dim id2 As ObjectId = TORTERIOAcTools.BlockRefInsert(tr, space, "Door", doc.Name, Point3d.Origin, ObjectId.Null, New Scale3d(1, 1, 1), 0)
                         Assert.Equal(br.BlockTableRecord, Ref(tr, id2).BlockTableRecord)
+                        ' A definition that the drawing lacks is copied in from the file.
+                        File.WriteAllText(folder & "\Lib.dwg", "BLOCK name=Frame" & vbLf & "  LINE start=0,0 end=5,5" & vbLf & "MODEL" & vbLf)
+                        Assert.Equal("Frame", Ref(tr, TORTERIOAcTools.BlockRefInsert(tr, space, "Frame", folder & "\Lib.dwg", Point3d.Origin, ObjectId.Null, New Scale3d(1, 1, 1), 0)).Name)
                         Dim id3 As ObjectId = TORTERIOAcTools.BlockRefInsertNewName(tr, doc, space, folder & "\Door.DWG", "Door2", Point3d.Origin, ObjectId.Null, New Scale3d(1, 1, 1), 0)
                         Assert.Equal("Doors", CType(tr.GetObject(CType(tr.GetObject(Ref(tr, id3).BlockTableRecord, OpenMode.ForRead), BlockTableRecord).Cast(Of ObjectId)().First(), OpenMode.ForRead), Entity).Layer)
+                        ' With the file open elsewhere the side read fails; the fallback brings in the file's own block, and no transaction stays open.
+                        Using open As FileStream = File.Open(folder & "\Door.DWG", FileMode.Open, FileAccess.Read, FileShare.Read)
+                            Assert.Equal("Door", Ref(tr, TORTERIOAcTools.BlockRefInsertNewName(Nothing, doc, space, folder & "\Door.DWG", "Door3", Point3d.Origin, ObjectId.Null, New Scale3d(1, 1, 1), 0)).Name)
+                        End Using
+                        Assert.Equal(1, doc.Database.TransactionManager.NumberOfActiveTransactions)
                     End Sub)
     End Sub
 
@@ -175,7 +183,7 @@ Public Class BlockTests
         WithDrawing(Sub(doc, tr, folder)
                         Dim door As ObjectId = Ref(tr, TORTERIOAcTools.BlockRefInsert(tr, doc, Nothing, folder & "\Door.DWG", Point3d.Origin, ObjectId.Null, 1.0, 0)).BlockTableRecord
                         Dim table As ObjectId = CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForRead), BlockTable)("Table")
-                        HostShell.Console.Input = New StringReader("10,20" & vbLf & "90" & vbLf & "5,5" & vbLf)
+                        HostShell.Console.Input = New StringReader("10,20" & vbLf & "90" & vbLf & "5,5" & vbLf & "7,7" & vbLf & vbLf)
                         Dim id As ObjectId = BlockTools.insertBlockJig(doc.Editor, tr, door, 0, True, New Scale3d(1, 1, 1), False, ObjectId.Null, AttValuesStr:="NAME=D-7")
                         Dim br As BlockReference = Ref(tr, id)
                         Assert.True(br.Position.IsEqualTo(New Point3d(10, 20, 0)))
@@ -186,6 +194,8 @@ Public Class BlockTests
                         Dim id2 As ObjectId = BlockTools.insertBlockJig(doc.Editor, tr, table, 0, False, New Scale3d(1, 1, 1), False, ObjectId.Null, DynBlockValuesStr:="Width=1500")
                         Assert.Equal(1500.0, TORTERIOAcTools.BlockRefGetDynamicPropValue(Ref(tr, id2), "Width"))
                         Assert.True(Ref(tr, id2).Position.IsEqualTo(New Point3d(5, 5, 0)))
+                        ' Enter at the rotation prompt keeps the given rotation.
+                        Assert.Equal(0.5, Ref(tr, BlockTools.insertBlockJig(doc.Editor, tr, door, 0.5, True, New Scale3d(1, 1, 1), False, ObjectId.Null)).Rotation, 6)
                     End Sub)
     End Sub
 
@@ -215,6 +225,12 @@ Public Class BlockTests
                         Dim island As Circle = edges.OfType(Of Circle)().Single()
                         Assert.True(island.Center.IsEqualTo(New Point3d(2, 2, 0)) AndAlso island.Radius = 1)
                         Assert.Empty(edges.OfType(Of Arc)())
+                        ' An attribute aligned between two points keeps both of them as text.
+                        Dim nr As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(tr, id, "NR")
+                        nr.HorizontalMode = TextHorizontalMode.TextAlign
+                        nr.AlignmentPoint = New Point3d(121, 5, 0)
+                        Dim aligned As DBText = TORTERIOAcTools.BlockRefExplode(tr, doc.Database, Ref(tr, id)).OfType(Of DBText)().Single(Function(t) t.TextString = "0")
+                        Assert.Equal(New Point3d(121, 5, 0), aligned.AlignmentPoint)
                     End Sub)
     End Sub
 
@@ -226,9 +242,15 @@ Public Class BlockTests
                         Dim door As BlockTableRecord = TORTERIOAcTools.getBlockDef(tr, doc.Database, "Door", OpenMode.ForRead)
                         Assert.Equal(10.0, CType(tr.GetObject(door.Cast(Of ObjectId)().Single(), OpenMode.ForRead), Line).EndPoint.X)
                         Assert.Equal("DOOR", TORTERIOAcTools.BlockNameToFullName(tr, doc, "blocks\Door", {folder}, False))
+                        ' A file of the folder that cannot be read leaves its definition as it is.
+                        File.WriteAllText(folder & "\Table.DWG", "no drawing")
+                        Dim table As BlockTableRecord = TORTERIOAcTools.getBlockDef(tr, doc.Database, "Table", OpenMode.ForRead)
+                        Dim tableCount As Integer = table.Cast(Of ObjectId)().Count()
                         tr.Commit()
                         BlockTools.BlockDefUpdate(doc.Database, folder, False, True)
                         Assert.Equal(4, door.Cast(Of ObjectId)().Count())
+                        Assert.NotEqual(0, tableCount)
+                        Assert.Equal(tableCount, table.Cast(Of ObjectId)().Count())
                     End Sub)
     End Sub
 

@@ -252,7 +252,7 @@ Public Class LayoutImageTests
     End Sub
 
     <Fact>
-    Public Sub DwgToBMP_WritesTheBitmapOnceUnlessItMayOverwriteAndTurnsAttributeDefinitionsIntoText()
+    Public Sub DwgToBMP_WritesTheBitmapOnceUnlessItMayOverwriteAndLeavesTheAttributeDefinitionsInTheBlock()
         Using d As New TestDrawing(Drawing)
             Dim bmpFile As String = Path.Combine(d.Root, "tag.bmp")
             WithDocument(d, Sub(doc)
@@ -260,8 +260,8 @@ Public Class LayoutImageTests
                                 For Each overwrite As Boolean In {True, False}
                                     Assert.Equal(overwrite, TORTERIOAcadTools_DwgToImage.DwgToBMP(tag, bmpFile, overwrite, New Size(120, 80), New Extents3d(), 1, Vector3d.YAxis, False, False, True, False))
                                 Next
-                                Dim texts = From id As ObjectId In CType(tag.GetObject(OpenMode.ForRead), BlockTableRecord) Select If(TypeOf id.GetObject(OpenMode.ForRead) Is DBText, CType(id.GetObject(OpenMode.ForRead), DBText).TextString, id.ObjectClass.DxfName)
-                                Assert.Equal({"LINE", "?", "NR"}, texts.ToArray())
+                                Dim texts = From id As ObjectId In CType(tag.GetObject(OpenMode.ForRead), BlockTableRecord) Select id.ObjectClass.DxfName
+                                Assert.Equal({"LINE", "ATTDEF", "ATTDEF"}, texts.ToArray())
                             End Sub)
             Using bmp As New Bitmap(bmpFile)
                 Assert.Equal(New Size(120, 80), bmp.Size)
