@@ -38,6 +38,35 @@ Public Class CurveTests
         Dim snapped As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly_AngleSnap_dontUse(CType(d, Curve), 30, 0.001)
         Assert.Equal(10, snapped.Count)
         Assert.True(Has(snapped, 15, 5) AndAlso snapped(9).IsEqualTo(Point3d.Origin))
+        ' A clockwise arc segment (bulge -1) runs from its start vertex (0,0) through (-5,5) to (0,10), then on to (5,10).
+        Dim cw As New Polyline()
+        cw.AddVertexAt(0, New Point2d(0, 0), -1, 0, 0)
+        cw.AddVertexAt(1, New Point2d(0, 10), 0, 0, 0)
+        cw.AddVertexAt(2, New Point2d(5, 10), 0, 0, 0)
+        Dim cwSnapped As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly_AngleSnap_dontUse(CType(cw, Curve), 30, 0.001)
+        Assert.Equal(8, cwSnapped.Count)
+        Assert.True(cwSnapped(0).IsEqualTo(Point3d.Origin) AndAlso cwSnapped(3).IsEqualTo(New Point3d(-5, 5, 0)) AndAlso cwSnapped(7).IsEqualTo(New Point3d(5, 10, 0)))
+        ' A polyline seen from below (normal -Z): its own x axis is the world's -X, so (10,0) lies at world (-10,0).
+        Dim below As New Polyline() With {.Normal = Vector3d.ZAxis.Negate()}
+        below.AddVertexAt(0, New Point2d(0, 0), 0, 0, 0)
+        below.AddVertexAt(1, New Point2d(10, 0), 0, 0, 0)
+        Dim belowSnapped As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly_AngleSnap_dontUse(CType(below, Curve), 30, 0.001)
+        Assert.True(belowSnapped(1).IsEqualTo(New Point3d(-10, 0, 0)))
+        ' A line and a circle of a drawing, opened for read as geometry is read: the line's ends, the circle's 12 points.
+        Dim db As New Database(True, True)
+        Dim ids As New List(Of ObjectId)
+        Using tr As Transaction = db.TransactionManager.StartTransaction()
+            Dim ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(tr, db, OpenMode.ForWrite)
+            For Each e As Entity In {New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), New Circle(New Point3d(5, 5, 0), Vector3d.ZAxis, 2)}
+                ids.Add(ms.AppendEntity(e))
+                tr.AddNewlyCreatedDBObject(e, True)
+            Next
+            tr.Commit()
+        End Using
+        Using tr As Transaction = db.TransactionManager.StartTransaction()
+            Assert.Equal(2, TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly_AngleSnap_dontUse(CType(tr.GetObject(ids(0), OpenMode.ForRead), Curve), 30, 0.001).Count)
+            Assert.Equal(12, TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly_AngleSnap_dontUse(CType(tr.GetObject(ids(1), OpenMode.ForRead), Curve), 30, 0.001).Count)
+        End Using
 
         Dim byStep As Point3dCollection = TORTERIOAcTools.CurveToPoints_SegArcsOnly(CType(d, Curve), 1.0)
         Assert.True(Has(byStep, 10, 0) AndAlso Has(byStep, 15, 5) = False AndAlso Has(byStep, 0, 10))

@@ -75,6 +75,7 @@ Public Class TORTERIOCurveSegmented
                             rPt = SPt.Point
                             addToPntToColl(rPt, stP, 0.0)
                         End If
+                        i = i + 1
                     Next
                 Else
                     TORTERIOMessaging.MessageAdd2("Error during segmentation of curve (A)")
@@ -295,11 +296,9 @@ Public Class TORTERIOCurveSegmented
                 With CurveCasted
                     Dim pt As Point3d = .StartPoint
                     addToPntToColl(pt, StP, Tolerance)
-                    .StartPoint = pt
 
                     pt = .EndPoint
                     addToPntToColl(pt, StP, Tolerance)
-                    .EndPoint = pt
                 End With
 
             ElseIf CurveNameType = GetType(TD.DatabaseServices.Arc).FullName Then
@@ -318,7 +317,6 @@ Public Class TORTERIOCurveSegmented
 
                     Dim ctr As Point3d = CurveCasted.Center
                     Dim pt As Point3d = getPolarPoint(ctr, CurveCasted.Radius, i)
-                    CurveCasted.Center = ctr
 
                     addToPntToColl(pt, StP, Tolerance)
 
@@ -351,11 +349,11 @@ Public Class TORTERIOCurveSegmented
                                 Cen3D = Cen3D.TransformBy(Mat)
                             End If
                             ' An Arc entity always runs counter-clockwise around its normal. A
-                            ' clockwise segment is therefore built with its angles swapped, so its
-                            ' points are emitted from the segment's end vertex toward its start
-                            ' vertex.
+                            ' clockwise segment is therefore built around the opposite normal, whose
+                            ' own angles are PI minus these, so its points still run from the
+                            ' segment's start vertex toward its end vertex.
                             If CA2D.IsClockWise Then
-                                Dim Ar As New TD.DatabaseServices.Arc(Cen3D, CurveCasted.Normal, CA2D.Radius, Endang, StAng)
+                                Dim Ar As New TD.DatabaseServices.Arc(Cen3D, CurveCasted.Normal.Negate, CA2D.Radius, PI - StAng, PI - Endang)
                                 CurveToPoints_SegArcsOnly_AngleSnap(Ar, AngleSnapDegree, StP, Tolerance)
                                 Ar.Dispose()
                             Else
@@ -368,8 +366,8 @@ Public Class TORTERIOCurveSegmented
                         Case Teigha.DatabaseServices.SegmentType.Empty
                             Debug.Print("not handled yet")
                         Case Teigha.DatabaseServices.SegmentType.Line
-                            Dim LS As Point3d = CurveCasted.GetPoint3dAt(AA)
-                            Dim LE As Point3d = CurveCasted.GetPoint3dAt((AA + 1) Mod CurveCasted.NumberOfVertices)
+                            Dim LS As New Teigha.Geometry.Point3d(CurveCasted.GetPoint2dAt(AA).X, CurveCasted.GetPoint2dAt(AA).Y, CurveCasted.Elevation)
+                            Dim LE As New Teigha.Geometry.Point3d(CurveCasted.GetPoint2dAt((AA + 1) Mod CurveCasted.NumberOfVertices).X, CurveCasted.GetPoint2dAt((AA + 1) Mod CurveCasted.NumberOfVertices).Y, CurveCasted.Elevation)
                             If CurveCasted.Normal <> Teigha.Geometry.Vector3d.ZAxis Then
                                 LS = LS.TransformBy(Mat)
                                 LE = LE.TransformBy(Mat)

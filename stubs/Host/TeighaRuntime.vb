@@ -163,6 +163,7 @@ Namespace Teigha.Runtime
         DuplicateKey = 7
         FileNotFound = 8
         NotInDatabase = 9
+        NotOpenForWrite = 10
     End Enum
 
     Partial Public Class Exception
