@@ -119,8 +119,10 @@ Partial Public Class TORTERIODgmRaster
                 Dim Ms As BlockTableRecord = getModelSpace(TrAct, DB, OpenMode.ForWrite)
                 Dim MinZ As Double = Double.MaxValue
                 Dim MaxZ As Double = Double.MinValue
+                ' The grid is read twice: averages take the unsmoothed heights of KopieArray, and
+                ' only the cells of GridPnts get the new heights.
                 Dim KopieArray As myArrayPnt(,) = readDgmGrid(TrAct, DB)
-                Dim GridPnts As myArrayPnt(,) = KopieArray
+                Dim GridPnts As myArrayPnt(,) = readDgmGrid(TrAct, DB)
                 Dim WeightMatrix(,) As Double = getWeightMatrix()
                 If pMultithreading Then
                     Dim Options As ParallelOptions = New ParallelOptions()
@@ -136,7 +138,8 @@ Partial Public Class TORTERIODgmRaster
                                      Sub(Y)
                                          ' Rows run one after another on the calling thread,
                                          ' and the columns of one row run in parallel. Each
-                                         ' iteration writes only its own cell.
+                                         ' iteration writes only its own cell of GridPnts and
+                                         ' reads only KopieArray.
                                          Dim TempPnt As Point3d = GridPnts(X, Y).Pnt
                                          ' Cells at the origin hold no data and keep their
                                          ' point unchanged.

@@ -292,12 +292,15 @@ Partial Public Class TORTERIODgmRaster
             'Get Insert Point for Entities
             If getPoint(AcadEd, PntMsg, LegendInsLocation) = True Then
 
-                'remove Block if exists
+                'empty Block if exists
                 If AcadBt.Has(legendNameDefault) = True Then
-                    ' The old definition is erased before the new one is added under the same
-                    ' name.
+                    ' The old definition keeps its name and is emptied, and is filled again below,
+                    ' so legends that earlier calls inserted keep their definition and show the new
+                    ' one.
                     Dim btrRemove As BlockTableRecord = AcadTr.GetObject(AcadBt.Item(legendNameDefault), OpenMode.ForWrite)
-                    btrRemove.Erase()
+                    For Each entRemove As ObjectId In btrRemove
+                        AcadTr.GetObject(entRemove, OpenMode.ForWrite).Erase()
+                    Next
 
 
                 End If
@@ -338,9 +341,15 @@ Partial Public Class TORTERIODgmRaster
                 Dim btrLegende As New BlockTableRecord
                 'block definition name
                 btrLegende.Name = legendNameDefault
-                'register block definition
-                Dim Legende_ID As ObjectId = AcadBt.Add(btrLegende)
-                AcadTr.AddNewlyCreatedDBObject(btrLegende, True)
+                'register block definition, or take the emptied one of an earlier call
+                Dim Legende_ID As ObjectId
+                If AcadBt.Has(legendNameDefault) = True Then
+                    Legende_ID = AcadBt.Item(legendNameDefault)
+                    btrLegende = AcadTr.GetObject(Legende_ID, OpenMode.ForWrite)
+                Else
+                    Legende_ID = AcadBt.Add(btrLegende)
+                    AcadTr.AddNewlyCreatedDBObject(btrLegende, True)
+                End If
 
                 ' With heightStep 1, cntSteps 10 and lengthStep 10, the boxes fill 0..10 in X and
                 ' Y. The title sits at (0, 11), the min label at (11, 9) beside the top box, and
@@ -382,8 +391,11 @@ Partial Public Class TORTERIODgmRaster
                 attDefMin.LayerId = idLayerLegendeAttrib
                 attDefMax.LayerId = idLayerLegendeAttrib
                 btrLegende.AppendEntity(attDefMin)
+                AcadTr.AddNewlyCreatedDBObject(attDefMin, True)
                 btrLegende.AppendEntity(attDefMax)
+                AcadTr.AddNewlyCreatedDBObject(attDefMax, True)
                 btrLegende.AppendEntity(attDefLegende)
+                AcadTr.AddNewlyCreatedDBObject(attDefLegende, True)
 
 
                 For i As Integer = 0 To cntSteps - 1
@@ -455,6 +467,14 @@ Partial Public Class TORTERIODgmRaster
                 Legende_Ref.LayerId = idLayerLegendeRef
                 acadMs.AppendEntity(Legende_Ref)
                 AcadTr.AddNewlyCreatedDBObject(Legende_Ref, True)
+                ' The reference gets an attribute for each of the three definitions, so the title
+                ' and the min/max labels show on the legend.
+                For Each attDefRef As AttributeDefinition In {attDefMin, attDefMax, attDefLegende}
+                    Dim attRef As New AttributeReference
+                    attRef.SetAttributeFromBlock(attDefRef, Legende_Ref.BlockTransform)
+                    Legende_Ref.AttributeCollection.AppendAttribute(attRef)
+                    AcadTr.AddNewlyCreatedDBObject(attRef, True)
+                Next
 
             Else
                 success = False

@@ -147,7 +147,12 @@ Partial Public Class TORTERIODgmRaster
                 ElseIf pOrientation = 1 Then
                     oFace = New Face(pPnt2.Pnt, pPnt3.Pnt, pPnt4.Pnt, pPnt1.Pnt, True, True, True, True)
                 End If
-                oFace.Color = pColor
+                ' Any other orientation gives no face, as in generateFaces. The colour is the mean
+                ' of the corners' colours.
+                If oFace IsNot Nothing Then
+                    pColor = getFaceColor()
+                    oFace.Color = pColor
+                End If
 
                 Return oFace
             End Function
@@ -223,7 +228,8 @@ Partial Public Class TORTERIODgmRaster
                 Dim oEdge3 As my3DEdge = Nothing
                 Dim oEdge4 As my3DEdge = Nothing
                 ' Edge lookups only run when the collection is non-empty; a Nothing or empty
-                ' collection skips them.
+                ' collection skips them. An edge found there is shared with the neighbouring face,
+                ' and only a missing one is created.
                 If Not EdgeColl Is Nothing AndAlso EdgeColl.Count > 0 Then
                     '' Check First Two Points for an existing long edge
                     If pPnt1.Connections.ContainsKey(pPnt2) Then
@@ -248,19 +254,23 @@ Partial Public Class TORTERIODgmRaster
                     End If
                 End If
 
+                nEdge1 = oEdge1
                 If nEdge1 Is Nothing Then
                     nEdge1 = New my3DEdge(pPnt1, pPnt2)
                     pPnt1.addConnection(pPnt2, nEdge1.ID)
                 End If
+                nEdge2 = oEdge2
                 If nEdge2 Is Nothing Then
                     nEdge2 = New my3DEdge(pPnt2, pPnt3)
                     pPnt2.addConnection(pPnt3, nEdge2.ID)
                 End If
 
+                nEdge3 = oEdge3
                 If nEdge3 Is Nothing Then
                     nEdge3 = New my3DEdge(pPnt3, pPnt4)
                     pPnt3.addConnection(pPnt4, nEdge3.ID)
                 End If
+                nEdge4 = oEdge4
                 If nEdge4 Is Nothing Then
                     nEdge4 = New my3DEdge(pPnt4, pPnt1)
                     pPnt4.addConnection(pPnt1, nEdge4.ID)
@@ -318,7 +328,7 @@ Partial Public Class TORTERIODgmRaster
                 Dim tR As Double = 0
                 Dim tG As Double = 0
                 Dim tB As Double = 0
-                For Each oCorner As myArrayPnt In Corners
+                For Each oCorner As myArrayPnt In {pPnt1, pPnt2, pPnt3, pPnt4}
                     tR += oCorner.Color.R
                     tG += oCorner.Color.G
                     tB += oCorner.Color.B
