@@ -98,8 +98,10 @@ Public Class TerrainTests
                     Assert.Equal(0.5, reloaded.ContourDistMnr)
                     Assert.True(Levels(tr, db, "TORTERIODgm_ContourMnr").All(Function(z) z * 2 = Math.Round(z * 2) AndAlso z Mod 2 <> 0))
                     Assert.Contains(109.5, Levels(tr, db, "TORTERIODgm_ContourMnr"))
-                    HostShell.Console.Input = New StringReader("50,0" & vbLf)
+                    HostShell.Console.Input = New StringReader("50,0" & vbLf & "80,0" & vbLf)
                     HostShell.Console.Output = New StringWriter()
+                    Assert.True(reloaded.addColorKey(doc))
+                    ' A second legend leaves the first one its definition.
                     Assert.True(reloaded.addColorKey(doc))
                 End Using
                 Using tr As Transaction = db.TransactionManager.StartTransaction()
@@ -110,6 +112,37 @@ Public Class TerrainTests
                     ' The box beside Max_Depth (bottom) has the model's max colour, the one beside Min_Depth (top) its min colour.
                     Dim colours As String() = hatches.OrderBy(Function(h) h.GeometricExtents.MinPoint.Y).Select(Function(h) h.Color.Red & "," & h.Color.Green & "," & h.Color.Blue).ToArray()
                     Assert.Equal({"255,255,0", "255,142,0", "255,0,0"}, {colours(0), colours(4), colours(9)})
+                    ' Both legends show the definition with its title and min/max labels.
+                    Dim legendRefs As ObjectId() = legend.GetBlockReferenceIds(True, False).Cast(Of ObjectId)().ToArray()
+                    Assert.Equal(2, legendRefs.Length)
+                    For Each legendRef As ObjectId In legendRefs
+                        Dim tags = CType(tr.GetObject(legendRef, OpenMode.ForRead), BlockReference).AttributeCollection.Cast(Of ObjectId)().Select(Function(id) CType(tr.GetObject(id, OpenMode.ForRead), AttributeReference).Tag)
+                        Assert.Equal({"Min_Depth", "Max_Depth", "Legende"}, tags.ToArray())
+                    Next
+                    ' Smoothing gives each grid node the weighted mean (default weights) of the unsmoothed heights within three nodes.
+                    Dim site As TORTERIODgmRaster = TORTERIODgmRaster.getDgmByName(db, tr, "Site")
+                    Dim gridNodes As Func(Of Point3d()) = Function() CType(tr.GetObject(CType(tr.GetObject(Model(tr, db).ExtensionDictionary, OpenMode.ForRead), DBDictionary).GetAt("TORTERIODgmRaster_GridPoints"), OpenMode.ForRead), Xrecord).Data.AsArray().Select(Function(v) CType(v.Value, Point3d)).ToArray()
+                    Dim unsmoothed As Point3d() = gridNodes()
+                    site.DGMSmoothing = True
+                    Dim smoothed As Point3d() = gridNodes()
+                    Dim n As Integer = site.ArrLeny
+                    Dim weights As Double() = {16, 8, 6, 4, 2, 0}
+                    For i As Integer = 0 To site.ArrLenX - 1
+                        For j As Integer = 0 To n - 1
+                            If unsmoothed(i * n + j).IsEqualTo(Point3d.Origin) Then Continue For
+                            Dim sum As Double = 0, total As Double = 0
+                            For a As Integer = -3 To 3
+                                For b As Integer = -3 To 3
+                                    If i + a < 0 OrElse i + a >= site.ArrLenX OrElse j + b < 0 OrElse j + b >= n OrElse unsmoothed((i + a) * n + j + b).IsEqualTo(Point3d.Origin) Then Continue For
+                                    Dim r As Integer = Math.Max(Math.Abs(a), Math.Abs(b))
+                                    Dim w As Double = If(r = 3, weights(5), If(r = 0, weights(0), If(r = 1, If(a = 0 OrElse b = 0, weights(1), weights(2)), If(a = 0 OrElse b = 0, weights(3), weights(4)))))
+                                    sum += w * unsmoothed((i + a) * n + j + b).Z
+                                    total += w
+                                Next
+                            Next
+                            Assert.Equal(sum / total, smoothed(i * n + j).Z, 6)
+                        Next
+                    Next
                     TORTERIODgmRaster.getDgmByName(db, tr, "Site").eraseDGM(tr)
                     Assert.Empty(TORTERIODgmRaster.getDgmNameList(db, tr))
                 End Using
