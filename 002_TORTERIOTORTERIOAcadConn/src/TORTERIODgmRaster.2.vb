@@ -189,7 +189,7 @@ Partial Public Class TORTERIODgmRaster
     ''' <summary>
     ''' This stores points and optional radii on the block definition, optionally rebuilds the
     ''' outline, and then updates the model. Returns False when the radii count does not match the
-    ''' point count or when an exception occurs.
+    ''' point count, when the points cannot be saved, or when an exception occurs.
     ''' </summary>
     Public Function setPoints(ByRef AcadDocDB As Teigha.DatabaseServices.Database, _
                     ByRef TrAct As Teigha.DatabaseServices.Transaction, _
@@ -221,7 +221,6 @@ Partial Public Class TORTERIODgmRaster
                 ' The grid flag is cleared because the stored points have changed.
                 Me.IsValid_GridXY = False
                 Me.updateDgm_ALL(TrAct)
-                res = True
             Else
                 MessageAdd2("Different number of points and radii: " & PntColl.Count & " points, " & RadiusColl.Count & " radii.", Nothing, MsgTypes.Err, False, Nothing)
                 res = False
@@ -280,9 +279,9 @@ Partial Public Class TORTERIODgmRaster
                         If Not checkCollection.Contains(pnt2d) Then
                             checkCollection.Add(pnt2d)
                             ' Assigning Nothing to a Double gives 0, so each point gets radius 0
-                            ' when no radius collection is given.
+                            ' when no radius collection, or an empty one, is given.
                             Dim myRadius As Double = Nothing
-                            If Not RadiusColl Is Nothing Then
+                            If Not RadiusColl Is Nothing AndAlso RadiusColl.Count > 0 Then
                                 myRadius = Val(RadiusColl.Item(jj))
                                 ' Negative radii are stored as 0. Example: -2.5 becomes 0.
                                 If myRadius < 0 Then myRadius = 0
@@ -462,12 +461,14 @@ Partial Public Class TORTERIODgmRaster
                     Next
 
                     'Adjust the Grid-Properties
-                    Dim xrec_Props As Xrecord = TrAct.GetObject(pBTRXDict.GetAt(XRecName_Properties), OpenMode.ForRead)
+                    Dim xrec_Props As Xrecord = TrAct.GetObject(pBTRXDict.GetAt(XRecName_Properties), OpenMode.ForWrite)
                     If Not xrec_Props Is Nothing Then
                         If Not xrec_Props.Data Is Nothing Then
                             Dim TypeVals() As Teigha.DatabaseServices.TypedValue = xrec_Props.Data.AsArray()
                             TypeVals.SetValue(New Teigha.DatabaseServices.TypedValue(400, dbx), 1)
                             TypeVals.SetValue(New Teigha.DatabaseServices.TypedValue(400, dby), 2)
+                            Dim rb2 As New ResultBuffer(TypeVals)
+                            xrec_Props.Data = rb2
                         End If
                     End If
 

@@ -175,14 +175,17 @@ Partial Public Class TORTERIODgmRaster
     Private Function hasDifferentZLevels(PntGrid As myArrayPnt(,)) As Boolean
         Dim aRetVal As Boolean = False          'unterschiedliche Z-Levels
         Dim aFirstZ As Double = 0
+        Dim aFirstFound As Boolean = False
 
-        ' Entries that are Nothing are skipped. An empty grid, or one with a single Z value,
-        ' returns False. PntGrid itself must not be Nothing, since For Each over Nothing throws.
+        ' Entries that are Nothing or mark a missing point are skipped. An empty grid, or one with
+        ' a single Z value, returns False. PntGrid itself must not be Nothing, since For Each over
+        ' Nothing throws.
         For Each aPntHolder As myArrayPnt In PntGrid
-            If aPntHolder Is Nothing Then Continue For
+            If aPntHolder Is Nothing OrElse Not aPntHolder.IsInside Then Continue For
             Dim aThisZ As Double = aPntHolder.Pnt.Z
-            If aFirstZ = 0 Then
+            If Not aFirstFound Then
                 aFirstZ = aThisZ
+                aFirstFound = True
             Else
                 If Not aThisZ = aFirstZ Then
                     aRetVal = True

@@ -321,7 +321,7 @@ Partial Public Class TORTERIODgmRaster
         Set(value As Teigha.DatabaseServices.Handle)
             ' Compared by Handle.Value. Resetting to Nothing (value 0) counts as a change. Each
             ' assignment through this property starts a rebuild, with its own lock and
-            ' transaction, even when it happens inside getDgmOutline.
+            ' transaction. getDgmOutline sets the field, so it starts none inside a rebuild.
             If value.Value <> pOutlineObjHandle.Value Then
                 pOutlineObjHandle = value
                 Call PropertyValueChanged("DGMOUTLINE")
@@ -522,6 +522,8 @@ Partial Public Class TORTERIODgmRaster
             Else
                 IsValid_Contours = True
             End If
+            ' A newly selected outline makes the stored grid invalid, as a change of DGMOUTLINE does.
+            If Not BorderId.IsValid OrElse BorderId.IsErased Then IsValid_GridXY = False
         End If
         Return updSuccess
     End Function
@@ -560,9 +562,9 @@ Partial Public Class TORTERIODgmRaster
         '##8Contours
         If blnOK Then blnOK = updateDgm_Contour(TrAct)
 
-        ' Overwrites blnOK. The returned value is the save result alone, even if an earlier step
-        ' failed.
-        blnOK = saveDgmDetails_GeneralProps(TrAct)
+        ' The properties are saved even after a failed step. The result is False when any step or
+        ' the save failed.
+        blnOK = saveDgmDetails_GeneralProps(TrAct) AndAlso blnOK
 
         Return blnOK
     End Function
@@ -578,14 +580,14 @@ Partial Public Class TORTERIODgmRaster
         If Not IsValid_Outline OrElse reset Then
             ' Cleared first, so the checks below can tell whether a curve was found. Clearing the
             ' grid flag forces the XY grid to be rebuilt for the new outline.
-            OutlineObjHandle = Nothing
+            pOutlineObjHandle = Nothing
             IsValid_GridXY = False
             Dim AcadDoc As Document = getAcadDoc()
             If AcadDoc IsNot Nothing Then
                 'Database ist vorhanden
                 If selectManual Then
                     Dim BorderId As Teigha.DatabaseServices.ObjectId = TORTERIOAcTools.selectSingleCurve_asID(TrAct, getAcadDoc(), MsgText, True)
-                    If BorderId.IsValid AndAlso Not BorderId.IsErased Then OutlineObjHandle = BorderId.Handle
+                    If BorderId.IsValid AndAlso Not BorderId.IsErased Then pOutlineObjHandle = BorderId.Handle
                 Else
                     Dim LayerFilter As String = OutlineLayerFilter.Trim
                     If String.IsNullOrWhiteSpace(LayerFilter) Then
@@ -605,7 +607,7 @@ Partial Public Class TORTERIODgmRaster
                             'exakt 1 Id vorhanden
                             Dim BorderId As Teigha.DatabaseServices.ObjectId = BorderIds(0)
                             If BorderId.IsValid AndAlso Not BorderId.IsErased Then
-                                OutlineObjHandle = BorderId.Handle
+                                pOutlineObjHandle = BorderId.Handle
                             Else
                                 TORTERIOMessaging.MessageAdd2("No valid curve found In model-space matching layer-filter '" & LayerFilter & "'", Nothing, TORTERIOMessaging.MsgTypes.Info, False, Nothing)
                             End If
@@ -622,7 +624,7 @@ Partial Public Class TORTERIODgmRaster
                         If createAutomaticallyIfNeeded Then
                             Dim newOutlineId As Teigha.DatabaseServices.ObjectId = getOutlineAutomatically(TrAct, AcadDoc.Database)
                             If newOutlineId.IsValid AndAlso Not newOutlineId.IsErased Then
-                                OutlineObjHandle = newOutlineId.Handle
+                                pOutlineObjHandle = newOutlineId.Handle
                                 TORTERIOMessaging.MessageAdd2("Outline has been created automatically", Nothing, TORTERIOMessaging.MsgTypes.Info, False, Nothing)
                             Else
                                 TORTERIOMessaging.MessageAdd2("Outline could not be created automatically", Nothing, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
@@ -654,12 +656,12 @@ Partial Public Class TORTERIODgmRaster
                     ' A handle that does not lead to a usable polyline is dropped, so the outline
                     ' stays invalid.
                     TORTERIOMessaging.MessageAdd2("Border on layer '" & OutlineLayerFilter & "was invalid", Nothing, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
-                    OutlineObjHandle = Nothing
+                    pOutlineObjHandle = Nothing
                 End If
 
             Else
                 TORTERIOMessaging.MessageAdd2("No active AcadDocument/No current drawing loaded/active in AutoCAD", Nothing, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
-                OutlineObjHandle = Nothing
+                pOutlineObjHandle = Nothing
             End If
         End If
         Return IsValid_Outline

@@ -122,15 +122,15 @@ Partial Public Class TORTERIODgmRaster
                                 End If
                             End If
                         Next
-                        NWSEPoly.LayerId = createLayer(TrAct, DB, pDgmOutlineLayer, 7, -1, 0, "", True, True, 0)
+                        DgmOutline.LayerId = createLayer(TrAct, DB, pDgmOutlineLayer, 7, -1, 0, "", True, True, 0)
 
                         Dim Blk As BlockTableRecord = TrAct.GetObject(pDgmBlockDefID, OpenMode.ForWrite)
                         ' Model space was opened ForWrite above, which AppendEntity needs.
                         ' AddNewlyCreatedDBObject ties the new entity to the transaction so it is
                         ' committed or rolled back with it.
-                        ModelSpace.AppendEntity(NWSEPoly)
-                        TrAct.AddNewlyCreatedDBObject(NWSEPoly, True)
-                        getOutlineAutomatically = NWSEPoly.ObjectId
+                        ModelSpace.AppendEntity(DgmOutline)
+                        TrAct.AddNewlyCreatedDBObject(DgmOutline, True)
+                        getOutlineAutomatically = DgmOutline.ObjectId
                     Else
                         TORTERIOMessaging.MessageAdd2("No points found", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         doactivate = False
@@ -588,7 +588,7 @@ Partial Public Class TORTERIODgmRaster
                     End If
                     If doactivate Then
                         'Save the DGM System variable
-                        saveDgmDetails_Grid(TrAct, DgmGrid)
+                        doactivate = saveDgmDetails_Grid(TrAct, DgmGrid)
                     End If
                 Else
                     TORTERIOMessaging.MessageAdd2("Border line invalid", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
