@@ -64,10 +64,16 @@ Public Class TerrainTests
             Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.Open(d.Name)
             Try
                 Dim db As Database = doc.Database
+                ' The model is built in the caller's transaction alone, with no nested rebuild when the outline is found.
+                Dim nested As Integer = 0
+                Dim count As ObjectEventHandler = Sub(s, e) If db.TransactionManager.NumberOfActiveTransactions > 1 Then nested += 1
+                AddHandler db.ObjectAppended, count
                 Using tr As Transaction = db.TransactionManager.StartTransaction()
                     Dim created As New TORTERIODgmRaster(doc, tr, "Site", Point3d.Origin, "", "", New Point3dCollection(HillPoints()), Nothing)
                     tr.Commit()
                 End Using
+                RemoveHandler db.ObjectAppended, count
+                Assert.Equal(0, nested)
                 ' The drawing saved and read again holds the model with its Xrecords.
                 Dim saved As String = Path.Combine(d.Root, "saved.dwg")
                 HostShell.DrawingFile.Write(db, saved)
@@ -110,8 +116,24 @@ Public Class TerrainTests
                     ' The box beside Max_Depth (bottom) has the model's max colour, the one beside Min_Depth (top) its min colour.
                     Dim colours As String() = hatches.OrderBy(Function(h) h.GeometricExtents.MinPoint.Y).Select(Function(h) h.Color.Red & "," & h.Color.Green & "," & h.Color.Blue).ToArray()
                     Assert.Equal({"255,255,0", "255,142,0", "255,0,0"}, {colours(0), colours(4), colours(9)})
-                    TORTERIODgmRaster.getDgmByName(db, tr, "Site").eraseDGM(tr)
+                    Dim erased As TORTERIODgmRaster = TORTERIODgmRaster.getDgmByName(db, tr, "Site")
+                    erased.eraseDGM(tr)
                     Assert.Empty(TORTERIODgmRaster.getDgmNameList(db, tr))
+                    ' Points given to the erased model cannot be saved, and setPoints says so.
+                    Assert.False(erased.setPoints(db, tr, New Point3dCollection(HillPoints()), Nothing, False, ""))
+                End Using
+                ' Points with a radius of 2: the automatic outline keeps 2 clear of each; an empty radius collection counts as none.
+                Using tr As Transaction = db.TransactionManager.StartTransaction()
+                    Dim radii As New DoubleCollection()
+                    For Each p As Point3d In HillPoints() : radii.Add(2.0) : Next
+                    Dim withRadii As New TORTERIODgmRaster(doc, tr, "Radii", Point3d.Origin, "", "RadiiOutline", New Point3dCollection(HillPoints()), radii)
+                    Dim ms As BlockTableRecord = tr.GetObject(CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)(BlockTableRecord.ModelSpace), OpenMode.ForRead)
+                    Dim outline As Polyline = ms.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Polyline)().Single(Function(p) p.Layer = "RadiiOutline")
+                    Assert.All(HillPoints(), Sub(p) Assert.True(outline.GetClosestPointTo(New Point3d(p.X, p.Y, 0), False).DistanceTo(New Point3d(p.X, p.Y, 0)) > 1.999999, p.ToString()))
+                    Dim noRadii As New TORTERIODgmRaster(doc, tr, "NoRadii", Point3d.Origin, "", "NoRadiiOutline", New Point3dCollection(HillPoints()), New DoubleCollection())
+                    Assert.True(noRadii.isValid)
+                    Dim def As BlockTableRecord = tr.GetObject(CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)("TORTERIODgmRaster_NoRadii"), OpenMode.ForRead)
+                    Assert.True(def.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Face)().Count() > 100)
                 End Using
             Finally
                 Bricscad.ApplicationServices.Application.DocumentManager.Close(doc)
