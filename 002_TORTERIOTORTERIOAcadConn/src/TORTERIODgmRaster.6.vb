@@ -178,8 +178,8 @@ Partial Public Class TORTERIODgmRaster
                 End If
 
                 ' The grid is stored only after every cell is done. An exception skips the
-                ' save and returns False.
-                If enhancedGridHeightAdjustment Then saveDgmDetails_Grid(TrAct, GridPnts)
+                ' save and returns False, as does a failed save.
+                If enhancedGridHeightAdjustment Then enhancedGridHeightAdjustment = saveDgmDetails_Grid(TrAct, GridPnts)
             Catch ex As Exception
                 MessageAdd2("function error", ex)
                 enhancedGridHeightAdjustment = False
