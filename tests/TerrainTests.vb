@@ -167,6 +167,9 @@ Public Class TerrainTests
                     Assert.True(noRadii.isValid)
                     Dim def As BlockTableRecord = tr.GetObject(CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)("TORTERIODgmRaster_NoRadii"), OpenMode.ForRead)
                     Assert.True(def.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Face)().Count() > 100)
+                    ' Each node takes its nearest point's height (steps from 100 to 110); faces whose first two corners lie at 100 still carry the contours round the top.
+                    noRadii.PointsForZEval = 1
+                    Assert.Equal({104.0, 106, 108}, def.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Polyline)().Where(Function(p) p.Layer = "TORTERIODgm_ContourMjr").Select(Function(p) p.Elevation).OrderBy(Function(z) z).ToArray())
                 End Using
             Finally
                 Bricscad.ApplicationServices.Application.DocumentManager.Close(doc)

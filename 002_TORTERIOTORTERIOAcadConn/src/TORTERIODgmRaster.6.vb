@@ -546,10 +546,11 @@ Partial Public Class TORTERIODgmRaster
             Parallel.ForEach(AcadFaces, _
                             Sub(Face)
                                 Dim FacePts As Point3dCollection = Face.Vertices()
-                                If Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMaxZ) AndAlso _
-                                   Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMinZ) AndAlso _
-                                   Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMaxZ) AndAlso _
-                                   Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMinZ) Then
+                                ' All four corners count: a face whose first two corners lie at the lowest height still reaches into the range.
+                                If (Math.Min((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) <= getRndAcc(ContMaxZ) OrElse _
+                                    Math.Min((getRndAcc(FacePts(2).Z - 0.00000001)), (getRndAcc(FacePts(3).Z - 0.00000001))) <= getRndAcc(ContMaxZ)) AndAlso _
+                                   (Math.Max((getRndAcc(FacePts(0).Z - 0.00000001)), (getRndAcc(FacePts(1).Z - 0.00000001))) >= getRndAcc(ContMinZ) OrElse _
+                                    Math.Max((getRndAcc(FacePts(2).Z - 0.00000001)), (getRndAcc(FacePts(3).Z - 0.00000001))) >= getRndAcc(ContMinZ)) Then
                                     'calculate and draw contours in specific contour intervals
                                     Dim newCollectedContours As DBObjectCollection = calculateContours(Face)
                                     If newCollectedContours IsNot Nothing AndAlso newCollectedContours.Count > 0 Then
