@@ -13,13 +13,13 @@ Public Class cMain
 		Dim doc As Document
 		doc = Application.DocumentManager.MdiActiveDocument
 
-		Dim tsearcpath As String
-		tsearcpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
+		Dim tsearchpath As String
+		tsearchpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
 
 		Dim tworkpath As String
 		tworkpath = doc.Editor.GetString("Zielpfad eingeben").StringResult
 
-		ExportLayouts("*", False, True, tworkpath, tsearcpath)
+		ExportLayouts("*", False, True, tworkpath, tsearchpath)
 
 	End Sub
 	<CommandMethod("TORTERIO_Layouts2PDF")>
@@ -28,13 +28,13 @@ Public Class cMain
 		Dim doc As Document
 		doc = Application.DocumentManager.MdiActiveDocument
 
-		Dim tsearcpath As String
-		tsearcpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
+		Dim tsearchpath As String
+		tsearchpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
 
 		Dim tworkpath As String
 		tworkpath = doc.Editor.GetString("Zielpfad eingeben").StringResult
 
-		ExportLayouts("*", True, False, tworkpath, tsearcpath)
+		ExportLayouts("*", True, False, tworkpath, tsearchpath)
 	End Sub
 	<CommandMethod("TORTERIO_Layouts2DWFPDF")>
 	Public Sub TORTERIO_Layouts2DWFPDF()
@@ -42,13 +42,13 @@ Public Class cMain
 		Dim doc As Document
 		doc = Application.DocumentManager.MdiActiveDocument
 
-		Dim tsearcpath As String
-		tsearcpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
+		Dim tsearchpath As String
+		tsearchpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
 
 		Dim tworkpath As String
 		tworkpath = doc.Editor.GetString("Zielpfad eingeben").StringResult
 
-		ExportLayouts("*", True, True, tworkpath, tsearcpath)
+		ExportLayouts("*", True, True, tworkpath, tsearchpath)
 	End Sub
 	<CommandMethod("TORTERIO_Layouts2DWFPDFFilterLayout")>
 	Public Sub TORTERIO_Layouts2DWFPDFFilterLayout()
@@ -56,29 +56,29 @@ Public Class cMain
 		Dim doc As Document
 		doc = Application.DocumentManager.MdiActiveDocument
 
-		Dim tsearcpath As String
-		tsearcpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
+		Dim tsearchpath As String
+		tsearchpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
 
 		Dim tworkpath As String
 		tworkpath = doc.Editor.GetString("Zielpfad eingeben").StringResult
 
 		Dim LayoutFilter As String
 		LayoutFilter = doc.Editor.GetString("Layoutname eingeben").StringResult
-		ExportLayouts(LayoutFilter, True, True, tworkpath, tsearcpath)
+		ExportLayouts(LayoutFilter, True, True, tworkpath, tsearchpath)
 	End Sub
 	Public Sub TORTERIO_Layouts2PDFNoCut()
 
 		Dim doc As Document
 		doc = Application.DocumentManager.MdiActiveDocument
 
-		Dim tsearcpath As String
-		tsearcpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
+		Dim tsearchpath As String
+		tsearchpath = doc.Editor.GetString("Suchpfad eingeben").StringResult
 
 		Dim tworkpath As String
 		tworkpath = doc.Editor.GetString("Zielpfad eingeben").StringResult
 
 		' CutPDF False copies the temp PDF unchanged.
-		ExportLayouts("*", True, False, tworkpath, tsearcpath, False)
+		ExportLayouts("*", True, False, tworkpath, tsearchpath, False)
 	End Sub
 	<CommandMethod("TORTERIO_Layouts2Bmp")>
 	Public Sub TORTERIO_LayoutBMP()
@@ -195,10 +195,10 @@ Public Class cMain
 					Dim PDFTmpfilename As String = Path.Combine(Path.GetTempPath(), tlayout.LayoutName & ".pdf")
 					' Name pattern is drawing_NNN_layout, where NNN is TabOrder minus 1. For
 					' example, TabOrder 2 gives "x_001_Plan".
-					Dim tFilNameDWF As String = Path.GetFileNameWithoutExtension(doc.Name) & "_" & (tlayout.TabOrder - 1).ToString("000") & "_" & tlayout.LayoutName
-					Dim tFilNameDWF1 As String = tFilNameDWF & ".dwf"
-					Dim tFilNamePDF As String = tFilNameDWF & ".pdf"
-					tFilNameDWF1 = Path.Combine(finalpath, tFilNameDWF1)
+					Dim tFilName As String = Path.GetFileNameWithoutExtension(doc.Name) & "_" & (tlayout.TabOrder - 1).ToString("000") & "_" & tlayout.LayoutName
+					Dim tFilNameDWF As String = tFilName & ".dwf"
+					Dim tFilNamePDF As String = tFilName & ".pdf"
+					tFilNameDWF = Path.Combine(finalpath, tFilNameDWF)
 					tFilNamePDF = Path.Combine(finalpath, tFilNamePDF)
 
 					If WriteDWF Then
@@ -219,8 +219,8 @@ Public Class cMain
 						Teigha.Export_Import.Export_Import.ExportDwf(DwfParams)
 
 						' File.Move does not overwrite, so the target is deleted first.
-						If File.Exists(tFilNameDWF1) Then System.IO.File.Delete(tFilNameDWF1)
-						File.Move(DWFTmpfilename, tFilNameDWF1)
+						If File.Exists(tFilNameDWF) Then System.IO.File.Delete(tFilNameDWF)
+						File.Move(DWFTmpfilename, tFilNameDWF)
 
 					End If
 
@@ -258,17 +258,17 @@ Public Class cMain
 
 							' Extents are read as millimetres and turned into PDF points (72 per
 							' inch, 25.4 mm per inch), rounded, plus 2. For example, 420 mm gives
-							' 1190.55, which rounds to 1191, so hi = 1193. Only MaxPoint is used,
+							' 1190.55, which rounds to 1191, so boxWidth = 1193. Only MaxPoint is used,
 							' so the box is measured from the origin.
-							Dim hi As Integer = CInt(CDbl((EXT.MaxPoint.X / 25.4 * 72).ToString("0")) + 2)
-							Dim br1a As Integer = CInt(CDbl((EXT.MaxPoint.Y / 25.4 * 72).ToString("0")) + 2)
+							Dim boxWidth As Integer = CInt(CDbl((EXT.MaxPoint.X / 25.4 * 72).ToString("0")) + 2)
+							Dim boxHeight As Integer = CInt(CDbl((EXT.MaxPoint.Y / 25.4 * 72).ToString("0")) + 2)
 
 							Dim right1a As Integer = 0
 							Dim Top1a As Integer = 0
 
-							' The new box runs from -10,-10 to width+20 and height+10. With hi =
-							' 1193 and br1a = 845, this gives "/MediaBox [-10 -10 1213 855]".
-							Dim tbb As String = "/MediaBox [" & right1a - 10 & " " & Top1a - 10 & " " & hi + right1a + 20 & " " & br1a + Top1a + 10 & "]"
+							' The new box runs from -10,-10 to width+20 and height+10. With boxWidth =
+							' 1193 and boxHeight = 845, this gives "/MediaBox [-10 -10 1213 855]".
+							Dim tbb As String = "/MediaBox [" & right1a - 10 & " " & Top1a - 10 & " " & boxWidth + right1a + 20 & " " & boxHeight + Top1a + 10 & "]"
 							Dim data() As Byte = Encoding.ASCII.GetBytes(tbb)
 
 							Dim tmbfirst As Integer = 0
