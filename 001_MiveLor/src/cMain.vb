@@ -82,9 +82,6 @@ Public Class cMain
 	End Sub
 	<CommandMethod("TORTERIO_Layouts2Bmp")>
 	Public Sub TORTERIO_LayoutBMP()
-		Dim doc As Document
-		doc = Application.DocumentManager.MdiActiveDocument
-
 		Teigha.Export_Import.Export_Import.ExportBitmap(Nothing, "C:\temp\TEST.bmp")
 
 	End Sub
@@ -120,7 +117,6 @@ Public Class cMain
 					IsVisible = False
 				End If
 
-				Dim pmx As Integer = o.GeometricExtents.MaxPoint.X.ToString("0")
 				If IsVisible Then GetLayoutExtents.AddExtents(o.GeometricExtents)
 
 			Catch ex As Teigha.Runtime.Exception
@@ -149,7 +145,6 @@ Public Class cMain
 
 			Dim layoutmgr As LayoutManager = LayoutManager.Current
 			Dim layoutDictionary As DBDictionary = ta.GetObject(doc.Database.LayoutDictionaryId, OpenMode.ForRead)
-			Dim i As Integer = 0
 
 
 			' Builds the subfolder relative to the source path. Source "c:\proj" and drawing
@@ -234,7 +229,6 @@ Public Class cMain
 						End If
 
 						Dim fileStreamBuf As New FileStreamBuf(PDFTmpfilename, False, FileShareMode.SharedRead)
-						Dim stream As StreamBuf = fileStreamBuf
 						Using pdfExportParams As New mPDFExportParams()
 							pdfExportParams.Archived = PDF_A_mode.NonePDF_A
 							pdfExportParams.GradientHatchesExportType = ExportHatchesType.Image
@@ -245,13 +239,12 @@ Public Class cMain
 							' All hatch types are written as images at 144 dpi.
 							pdfExportParams.hatchDPI = 144
 							pdfExportParams.Versions = PDFExportVersions.Pdf_15_Version
-							pdfExportParams.OutputStream = stream
+							pdfExportParams.OutputStream = fileStreamBuf
 							pdfExportParams.Flags = (PDFExportFlags.PlotPdfToFile Or PDFExportFlags.PlotWithLineweights Or PDFExportFlags.PlotByLineweight Or PDFExportFlags.EnableHidePlot)
 
 							Teigha.Export_Import.Export_Import.ExportPDF(pdfExportParams)
 						End Using
 						' Releases the temp PDF before it is reopened as a FileStream.
-						stream.Dispose()
 						fileStreamBuf.Dispose()
 
 						If CutPDF Then
@@ -263,12 +256,9 @@ Public Class cMain
 							Dim boxWidth As Integer = CInt(CDbl((EXT.MaxPoint.X / 25.4 * 72).ToString("0")) + 2)
 							Dim boxHeight As Integer = CInt(CDbl((EXT.MaxPoint.Y / 25.4 * 72).ToString("0")) + 2)
 
-							Dim right1a As Integer = 0
-							Dim Top1a As Integer = 0
-
 							' The new box runs from -10,-10 to width+20 and height+10. With boxWidth =
 							' 1193 and boxHeight = 845, this gives "/MediaBox [-10 -10 1213 855]".
-							Dim tbb As String = "/MediaBox [" & right1a - 10 & " " & Top1a - 10 & " " & boxWidth + right1a + 20 & " " & boxHeight + Top1a + 10 & "]"
+							Dim tbb As String = "/MediaBox [-10 -10 " & boxWidth + 20 & " " & boxHeight + 10 & "]"
 							Dim data() As Byte = Encoding.ASCII.GetBytes(tbb)
 
 							Dim tmbfirst As Integer = 0
@@ -288,10 +278,6 @@ Public Class cMain
 									tread = System.Text.Encoding.ASCII.GetString(inBuffer)
 									If tread.ToLower = "/mediabox" Then
 										tmbfirst = tpos
-										Dim inBuffer1(100) As Byte
-										fs.Read(inBuffer1, 0, inBuffer1.Length)
-										Dim s1 As String = System.Text.Encoding.ASCII.GetString(inBuffer1)
-										tread = tread
 									ElseIf tmbfirst > 0 AndAlso tread.StartsWith("]") Then
 										tmblast = tpos
 										Exit For
@@ -337,7 +323,6 @@ Public Class cMain
 
 
 				End If
-				i += 1
 			Next
 
 		Catch ex As Teigha.Runtime.Exception
