@@ -1,7 +1,7 @@
 Imports TORTERIO.TORTERIOTools
 Imports TeighaDb = Teigha.DatabaseServices
-Imports BricscadGeom = Teigha.Geometry
-Imports BricscadColor = Teigha.Colors
+Imports TeighaGeom = Teigha.Geometry
+Imports TeighaColor = Teigha.Colors
 
 Partial Public Class TORTERIODgmRaster
 #Region "Properties / Declarations"
@@ -11,7 +11,7 @@ Partial Public Class TORTERIODgmRaster
     ''' <summary>
     ''' ACI 256 is ByLayer.
     ''' </summary>
-    Private Shared colorTriangleDefault As BricscadColor.Color = BricscadColor.Color.FromColorIndex(BricscadColor.ColorMethod.ByAci, 256)
+    Private Shared colorTriangleDefault As TeighaColor.Color = TeighaColor.Color.FromColorIndex(TeighaColor.ColorMethod.ByAci, 256)
     'Xrecord names attached to blockref and blockdef
     Private Const XRecName_Properties As String = "TORTERIODgmRaster_Properties"
     Private Const XRecName_Points As String = "TORTERIODgmRaster_Points"
@@ -20,12 +20,12 @@ Partial Public Class TORTERIODgmRaster
     'Global DGM attributes saved in an Xrecord in BlockDef
     'General properties
     Private pDgmName As String = ""
-    Private pDgmBasePnt As BricscadGeom.Point3d = BricscadGeom.Point3d.Origin
+    Private pDgmBasePnt As TeighaGeom.Point3d = TeighaGeom.Point3d.Origin
     Private pDgmLayerName As String = "TORTERIODgm_DGM"            'on which layer is the DGM stored? The layer name of the blockref
     Private pDgmOutlineLayer As String = "TORTERIODgm_Outline"
     Private pDgmBlockDefID As TeighaDb.ObjectId = TeighaDb.ObjectId.Null
     Private pDgmBlockRefID As TeighaDb.ObjectId = TeighaDb.ObjectId.Null
-    Private pDgmBlockRefTransform As BricscadGeom.Matrix3d
+    Private pDgmBlockRefTransform As TeighaGeom.Matrix3d
     'Gridprops
     Private pArrLenX As Int16 = -1
     Private pArrLenY As Int16 = -1
@@ -97,8 +97,8 @@ Partial Public Class TORTERIODgmRaster
     ''' <param name="RadiusColl">optional point radii collection - required if only -Z coordinates are used</param>
     ''' <remarks></remarks>
     Sub New(ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef TrAct As TeighaDb.Transaction,
-            ByVal DgmName As String, ByVal DgmBasePnt As BricscadGeom.Point3d, ByVal DgmLayer As String, ByVal OutlineLayerName As String,
-            ByRef PntColl As BricscadGeom.Point3dCollection, ByRef RadiusColl As BricscadGeom.DoubleCollection)
+            ByVal DgmName As String, ByVal DgmBasePnt As TeighaGeom.Point3d, ByVal DgmLayer As String, ByVal OutlineLayerName As String,
+            ByRef PntColl As TeighaGeom.Point3dCollection, ByRef RadiusColl As TeighaGeom.DoubleCollection)
         Dim AcadDocDB As TeighaDb.Database = AcadDoc.Database
         pDgmName = DgmName
         pDgmBasePnt = DgmBasePnt
@@ -124,8 +124,8 @@ Partial Public Class TORTERIODgmRaster
     ''' <param name="RadiusColl">optional point radii collection - required if only -Z coordinates are used</param>
     ''' <remarks></remarks>
     Sub New(ByRef AcadDocDB As TeighaDb.Database, ByRef TrAct As TeighaDb.Transaction,
-            ByVal DgmName As String, ByVal DgmBasePnt As BricscadGeom.Point3d, ByVal DgmLayer As String, ByVal OutlineLayerName As String,
-            ByRef PntColl As BricscadGeom.Point3dCollection, ByRef RadiusColl As BricscadGeom.DoubleCollection)
+            ByVal DgmName As String, ByVal DgmBasePnt As TeighaGeom.Point3d, ByVal DgmLayer As String, ByVal OutlineLayerName As String,
+            ByRef PntColl As TeighaGeom.Point3dCollection, ByRef RadiusColl As TeighaGeom.DoubleCollection)
         pDgmName = DgmName
         pDgmBasePnt = DgmBasePnt
         ' Blank names keep the default layer, and other names are trimmed before use.
