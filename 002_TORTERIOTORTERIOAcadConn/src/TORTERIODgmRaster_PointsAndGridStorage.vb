@@ -33,8 +33,8 @@ Partial Public Class TORTERIODgmRaster
         ' Fast path: the cached reference is reused, but its transform is re-read in case the
         ' insertion was moved.
         If (pDgmBlockRefID.IsValid AndAlso Not pDgmBlockRefID.IsErased AndAlso Not replaceIfExisting) Then
-            Dim b1 As BlockReference = CType(TrAct.GetObject(pDgmBlockRefID, OpenMode.ForRead), BlockReference)
-            pDgmBlockRefTransform = b1.BlockTransform
+            Dim tBlRef As BlockReference = CType(TrAct.GetObject(pDgmBlockRefID, OpenMode.ForRead), BlockReference)
+            pDgmBlockRefTransform = tBlRef.BlockTransform
             Return pDgmBlockRefID
         End If
 
@@ -89,8 +89,7 @@ Partial Public Class TORTERIODgmRaster
                         Dim AcId As Teigha.DatabaseServices.ObjectId
                         ' LastId keeps the first valid, non-erased reference found. Erased or
                         ' invalid IDs are not counted.
-                        For Each m In AOId_BLREFS
-                            AcId = m
+                        For Each AcId In AOId_BLREFS
                             If AcId.IsValid = True AndAlso AcId.IsErased = False Then
                                 If Not LastId.IsValid Then
                                     LastId = AcId
@@ -132,7 +131,7 @@ Partial Public Class TORTERIODgmRaster
                 ' produced it.
                 If pDgmBlockRefID.IsValid AndAlso Not pDgmBlockRefID.IsErased Then
                     pBlRef = TrAct.GetObject(pDgmBlockRefID, OpenMode.ForRead)
-                    pDgmBlockRefTransform = pBLREF.BlockTransform
+                    pDgmBlockRefTransform = pBlRef.BlockTransform
                 End If
 
             Catch ex As Exception
@@ -200,7 +199,6 @@ Partial Public Class TORTERIODgmRaster
 
 
         Dim res As Boolean = False
-        Dim AcDoc As Bricscad.ApplicationServices.Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
         Try
             Dim pDataOK As Boolean = True
 
@@ -441,7 +439,6 @@ Partial Public Class TORTERIODgmRaster
 
                 If Not GridPntArr Is Nothing AndAlso GridPntArr.Length > 0 Then
 
-                    Dim Pnt As New Teigha.Geometry.Point3d(0, 0, 0)
                     Dim dbx As Integer = GridPntArr.GetLength(0)
                     Dim dby As Integer = GridPntArr.GetLength(1)
 
