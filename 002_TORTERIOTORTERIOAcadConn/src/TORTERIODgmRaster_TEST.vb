@@ -22,10 +22,8 @@ Public Class TORTERIODgmRaster_TEST
     Private Shared pMyDGM As TORTERIODgmRaster = Nothing
     <CommandMethod("TORTERIODgmRasterCreate02", CommandFlags.NoPaperSpace Or CommandFlags.NoBlockEditor)>
     Public Shared Sub TORTERIODgmRasterCreate02()
-        Dim DgmRaster As String = "TestDGM"
+        Dim DgmName As String = "TestDGM"
         Dim RefPnt As Point3d = Point3d.Origin
-        Dim Layer As String = "TORTERIODgmLayerName"
-        Dim LayerOutline As String = "TORTERIODgmLayerName_Outline"
         Dim TestDGM As TORTERIODgmRaster = Nothing
 
         ' Taken before any work, so that only messages raised during this run are shown at the
@@ -52,7 +50,7 @@ Public Class TORTERIODgmRaster_TEST
             '
             ' Dgm generieren
             '
-            TestDGM = New TORTERIODgmRaster(AcadDoc, ActiveTrans, DgmRaster, RefPnt, "", "", oPtsCollection, oDblCollection)
+            TestDGM = New TORTERIODgmRaster(AcadDoc, ActiveTrans, DgmName, RefPnt, "", "", oPtsCollection, oDblCollection)
 
             pMyDGM = TestDGM
             '
