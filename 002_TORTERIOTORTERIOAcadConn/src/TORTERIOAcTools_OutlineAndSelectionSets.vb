@@ -223,7 +223,6 @@ Partial Public Class TORTERIOAcTools
              If LayerName IsNot Nothing AndAlso LayerName.Trim.Length > 0 Then rb.Add(New TypedValue(DxfCode.LayerName, LayerName))
 
              'Filter
-             Dim SO As New PromptSelectionOptions
              If rb.AsArray.GetLength(0) > 0 Then
                  Dim S_Filter As New SelectionFilter(rb.AsArray)
                  ' Pnts defines the fence line, and objects crossing it are selected. A failure
