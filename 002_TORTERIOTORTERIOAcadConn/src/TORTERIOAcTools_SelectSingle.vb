@@ -29,11 +29,10 @@ Partial Public Class TORTERIOAcTools
             Dim FilterList As New Teigha.DatabaseServices.ResultBuffer
             ' DXF group 410 limits the selection to entities whose layout is named "Model", i.e.
             ' model space.
-            If ModelSpaceOnly = True Then FilterList.Add(New Teigha.DatabaseServices.TypedValue(410, "Model"))
+            If ModelSpaceOnly = True Then FilterList.Add(New Teigha.DatabaseServices.TypedValue(Teigha.DatabaseServices.DxfCode.LayoutName, "Model"))
             ' Group 8 filters on layer name. An empty or blank name adds no layer filter, and a
             ' non-blank name is used untrimmed.
-            If Not LayerName Is Nothing AndAlso LayerName.Trim.Length > 0 Then FilterList.Add(New Teigha.DatabaseServices.TypedValue(8, LayerName))
-            Dim SelOptions As New Bricscad.EditorInput.PromptSelectionOptions
+            If Not LayerName Is Nothing AndAlso LayerName.Trim.Length > 0 Then FilterList.Add(New Teigha.DatabaseServices.TypedValue(Teigha.DatabaseServices.DxfCode.LayerName, LayerName))
             ' An empty filter array is never passed. Without entries, the plain crossing window
             ' takes every crossing object.
             If FilterList.AsArray.GetLength(0) > 0 Then
@@ -102,7 +101,7 @@ Partial Public Class TORTERIOAcTools
                     ' The hint shows the text after the last '.', so
                     ' "Teigha.DatabaseServices.Line" gives "Line". With no dot, LastIndexOf is -1
                     ' and the whole string is shown.
-                    TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.ToString.LastIndexOf(".") + 1) + "' sein)",
+                    TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.LastIndexOf(".") + 1) + "' sein)",
                                             True, False, True)
                     RetID = Teigha.DatabaseServices.ObjectId.Null
                 End If
@@ -253,7 +252,7 @@ Partial Public Class TORTERIOAcTools
                     selectSingle_byGeomName.AcadObject.ObjectName.ToUpper Like TypeString.ToUpper) Then
                     Exit Do
                 ElseIf Not selectSingle_byGeomName Is Nothing Then
-                    TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.ToString.LastIndexOf(".") + 1) + "' sein)",
+                    TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.LastIndexOf(".") + 1) + "' sein)",
                                             True, False, True)
                     selectSingle_byGeomName = Nothing
                 End If
@@ -414,7 +413,7 @@ Partial Public Class TORTERIOAcTools
                         RetPoint = acResult.PickedPoint
                         Exit Do
                     ElseIf Not selectSingle_byGeomName Is Nothing Then
-                        TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.ToString.LastIndexOf(".") + 1) + "' sein)",
+                        TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.LastIndexOf(".") + 1) + "' sein)",
                                                 True, False, True)
                         selectSingle_byGeomName = Nothing
                     End If
@@ -425,7 +424,7 @@ Partial Public Class TORTERIOAcTools
                 End If
             Loop
 
-        Catch ex10 As Exception
+        Catch ex As Exception
         Finally
 
             ''*** 11-BricsCAD-05: InvalidTransAction...
@@ -518,13 +517,13 @@ Partial Public Class TORTERIOAcTools
         selectSingle_byBlockNames = Nothing
         ' Picking and name checking are done by the ObjectId overload; this one only opens the
         ' result.
-        Dim objected As TDb.ObjectId = selectSingle_byBlockNames(TrAct, AcadDoc, BlockNames, MsgText)
+        Dim objID As TDb.ObjectId = selectSingle_byBlockNames(TrAct, AcadDoc, BlockNames, MsgText)
         ' ObjectId.Null is not valid, so a cancelled pick returns Nothing without opening
         ' anything.
-        If objected.IsValid AndAlso Not objected.IsErased Then
+        If objID.IsValid AndAlso Not objID.IsErased Then
             Try
                 ' TryCast gives Nothing instead of throwing if the object is not a BlockReference.
-                selectSingle_byBlockNames = TryCast(getObjectByObjectID(TrAct, objected, OpenMode), TDb.BlockReference)
+                selectSingle_byBlockNames = TryCast(getObjectByObjectID(TrAct, objID, OpenMode), TDb.BlockReference)
             Catch ex As Exception
                 TORTERIOAcConn.AcSendMessage("Blockselektion fehlgeschlagen", True, False, True)
             End Try
@@ -655,7 +654,7 @@ Partial Public Class TORTERIOAcTools
                     If Not ErrText Is Nothing AndAlso ErrText.Length > 0 Then
                         TORTERIOAcConn.AcSendMessage(ErrText, True, False, True)
                     Else
-                        TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.ToString.LastIndexOf(".") + 1) + "' sein)",
+                        TORTERIOAcConn.AcSendMessage("Falscher Elementtyp ausgewählt (sollte '" + TypeString.Substring(TypeString.LastIndexOf(".") + 1) + "' sein)",
                                                 True, False, True)
                     End If
                     selectSingleNested_byGeomName = Nothing
