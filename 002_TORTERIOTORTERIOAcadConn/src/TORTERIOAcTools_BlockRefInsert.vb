@@ -14,7 +14,7 @@ Partial Public Class TORTERIOAcTools
     ''' or an empty ObjectId when nothing was inserted. The caller's transaction is used when given;
     ''' otherwise a local one is started, committed and disposed here.
     ''' </summary>
-    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef Space As BrxDb.BlockTableRecord, ByVal FullFileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As BrxGe.Scale3d, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = 255) As BrxDb.ObjectId
+    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef Space As BrxDb.BlockTableRecord, ByVal FullFileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As BrxGe.Scale3d, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = TORTERIOMessaging.MsgTypes.All) As BrxDb.ObjectId
         Dim ReturnValue As BrxDb.ObjectId = Nothing
 
         ' The block record name is the file name without folder and extension, e.g.
@@ -33,22 +33,22 @@ Partial Public Class TORTERIOAcTools
         Dim AcadDocTransLocked As Bricscad.ApplicationServices.DocumentLock = Nothing
         Dim LocalTransact As BrxDb.Transaction = Nothing
         If TrAct Is Nothing Then
-            Dim NumberOfActiveTransactions1 As Integer = AcadDoc.Database.TransactionManager.NumberOfActiveTransactions
-            Dim NumberOfActiveTransactions2 As Integer = AcadDoc.Database.TransactionManager.NumberOfActiveTransactions
+            Dim intNumActTransBefore As Integer = AcadDoc.Database.TransactionManager.NumberOfActiveTransactions
+            Dim intNumActTransAfter As Integer = AcadDoc.Database.TransactionManager.NumberOfActiveTransactions
             ' If the two reads differ, no local transaction is started, LocalTransact stays
             ' Nothing and the "Could not initiate TransAction" message is reported instead of
             ' inserting.
-            If NumberOfActiveTransactions1 <> NumberOfActiveTransactions2 Then
+            If intNumActTransBefore <> intNumActTransAfter Then
                 'Bricscad cannot work with local TransAct for 2 calls becasue API call numberOfActiveTransactions raises the counter
                 If System.Diagnostics.Debugger.IsAttached Then
                     MsgBox("BricsCAD invalid TransAction usage, checking .NumberOfActiveTransactions always raises the counter (BlockRefInsertNewName)")
                 Else
-                    TORTERIOMessaging.MessageAdd2("BricsCAD invalid TransAction usage, checking .NumberOfActiveTransactions always raises the counter", , 255)
+                    TORTERIOMessaging.MessageAdd2("BricsCAD invalid TransAction usage, checking .NumberOfActiveTransactions always raises the counter", , TORTERIOMessaging.MsgTypes.All)
                 End If
             Else
                 ' The document is locked only when no other transaction is active; the lock is
                 ' released at the end, after the local transaction is disposed.
-                If NumberOfActiveTransactions1 = 0 Then
+                If intNumActTransBefore = 0 Then
                     AcadDocTransLocked = AcadDoc.LockDocument()
                 End If
                 LocalTransact = AcadDoc.Database.TransactionManager.StartTransaction()
@@ -96,7 +96,7 @@ Partial Public Class TORTERIOAcTools
                         Dim acBlRefCom As BcsDb.AcadBlockReference = Nothing
                         Try
                             AcadDocCom = AcadVersionSpecific.getAcadDocCOM(AcadDoc, True)
-                            acBlRefCom = DirectCast(AcadDocCom.Database, BcsDb.IAcadDatabase).ModelSpace.InsertBlock(New Double() {0, 0, 0}, FullFileName, 1, 1, 1, 0)
+                            acBlRefCom = AcadDocCom.Database.ModelSpace.InsertBlock(New Double() {0, 0, 0}, FullFileName, 1, 1, 1, 0)
                         Catch ex As Exception
                             TORTERIOMessaging.MessageAdd2("Error opening BlockFile ('" & FullFileName & "') into AcadDocCOM", ex, CriticalErrMsgType)
                         End Try
@@ -183,7 +183,7 @@ Partial Public Class TORTERIOAcTools
     ''' <summary>
     ''' Uniform scale overload, e.g. 2.5 becomes Scale3d(2.5, 2.5, 2.5).
     ''' </summary>
-    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef Space As BrxDb.BlockTableRecord, ByVal FullFileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As Double, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = 255) As BrxDb.ObjectId
+    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef Space As BrxDb.BlockTableRecord, ByVal FullFileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As Double, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = TORTERIOMessaging.MsgTypes.All) As BrxDb.ObjectId
         Dim ScaleXYZ3d As New BrxGe.Scale3d(ScaleXYZ, ScaleXYZ, ScaleXYZ)
         BlockRefInsert = BlockRefInsert(TrAct, AcadDoc, Space, FullFileName, InsPnt, LayerObjID, ScaleXYZ3d, Rotation, IncludeAttRefs, CriticalErrMsgType)
     End Function
@@ -192,7 +192,7 @@ Partial Public Class TORTERIOAcTools
     ''' a caller transaction, a space and a non-empty file name. It returns ObjectId.Null on invalid
     ''' parameters or on any exception, which is reported.
     ''' </summary>
-    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef Space As BrxDb.BlockTableRecord, ByVal FullFileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As BrxGe.Scale3d, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = 255) As BrxDb.ObjectId
+    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef Space As BrxDb.BlockTableRecord, ByVal FullFileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As BrxGe.Scale3d, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = TORTERIOMessaging.MsgTypes.All) As BrxDb.ObjectId
         'instead of the Application.documents use the database of the DrawingSpace
         'Return Result
         Dim ReturnValue As BrxDb.ObjectId = BrxDb.ObjectId.Null
@@ -242,7 +242,7 @@ Partial Public Class TORTERIOAcTools
                     Dim NewBlRefSpace As BrxDb.BlockTableRecord = Space
                     ' A space passed in read-only is reopened for write. The caller's Space
                     ' variable still refers to the object it was given.
-                    If Not DirectCast(NewBlRefSpace, BrxDb.DBObject).IsWriteEnabled Then NewBlRefSpace = TrAct.GetObject(DirectCast(Space, BrxDb.DBObject).ObjectId, BrxDb.OpenMode.ForWrite)
+                    If Not NewBlRefSpace.IsWriteEnabled Then NewBlRefSpace = TrAct.GetObject(Space.ObjectId, BrxDb.OpenMode.ForWrite)
 
                     ReturnValue = NewBlRefSpace.AppendEntity(bRef)
                     If IncludeAttRefs = True Then
@@ -275,7 +275,7 @@ Partial Public Class TORTERIOAcTools
     ''' Inserts the block definition named Blockname, which is taken from FileName when it is not
     ''' yet in Space.Database. The file may hold other block definitions; only this one is copied.
     ''' </summary>
-    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef Space As BrxDb.BlockTableRecord, ByVal Blockname As String, ByVal FileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As BrxGe.Scale3d, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = 255) As BrxDb.ObjectId
+    Public Overloads Shared Function BlockRefInsert(ByRef TrAct As BrxDb.Transaction, ByRef Space As BrxDb.BlockTableRecord, ByVal Blockname As String, ByVal FileName As String, ByVal InsPnt As BrxGe.Point3d, ByVal LayerObjID As BrxDb.ObjectId, ByVal ScaleXYZ As BrxGe.Scale3d, ByVal Rotation As Double, Optional ByVal IncludeAttRefs As Boolean = True, Optional ByVal CriticalErrMsgType As TORTERIOMessaging.MsgTypes = TORTERIOMessaging.MsgTypes.All) As BrxDb.ObjectId
         'instead of the Application.documents use the database of the DrawingSpace
         'Return Result
         Dim ReturnValue As BrxDb.ObjectId = BrxDb.ObjectId.Null
@@ -344,7 +344,7 @@ Partial Public Class TORTERIOAcTools
                     If LayerObjID.IsValid = True AndAlso LayerObjID.IsErased = False Then bRef.LayerId = LayerObjID
 
                     Dim NewBlRefSpace As BrxDb.BlockTableRecord = Space
-                    If Not DirectCast(NewBlRefSpace, BrxDb.DBObject).IsWriteEnabled Then NewBlRefSpace = TrAct.GetObject(DirectCast(Space, BrxDb.DBObject).ObjectId, BrxDb.OpenMode.ForWrite)
+                    If Not NewBlRefSpace.IsWriteEnabled Then NewBlRefSpace = TrAct.GetObject(Space.ObjectId, BrxDb.OpenMode.ForWrite)
                     ReturnValue = NewBlRefSpace.AppendEntity(bRef)
 
                     If IncludeAttRefs = True Then
@@ -390,7 +390,7 @@ Partial Public Class TORTERIOAcTools
                 If System.Diagnostics.Debugger.IsAttached Then
                     MsgBox("BricsCAD invalid TransAction usage, object return after TrAct.commit results in crashes")
                 Else
-                    TORTERIOMessaging.MessageAdd2("BricsCAD invalid TransAction usage", , 255)
+                    TORTERIOMessaging.MessageAdd2("BricsCAD invalid TransAction usage", , TORTERIOMessaging.MsgTypes.All)
                 End If
             Else
                 ActiveTrAct = TrAct
