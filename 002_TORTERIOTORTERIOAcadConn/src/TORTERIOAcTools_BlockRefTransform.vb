@@ -86,9 +86,9 @@ Partial Public Class TORTERIOAcTools
                     ' The results go into whatever space owns the insert, which is not
                     ' necessarily model space. The two True arguments also open an owner that
                     ' is erased or on a locked layer.
-                    Dim ModelspaceBlkDef As Teigha.DatabaseServices.BlockTableRecord = TrAct.GetObject(BlRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite, True, True)
+                    Dim OwnerBlkDef As Teigha.DatabaseServices.BlockTableRecord = TrAct.GetObject(BlRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite, True, True)
                     For Each ent As Teigha.DatabaseServices.Entity In retVal
-                        ModelspaceBlkDef.AppendEntity(ent)
+                        OwnerBlkDef.AppendEntity(ent)
                         ' Each appended entity must be registered with the transaction, or
                         ' commit and abort do not manage it.
                         TrAct.AddNewlyCreatedDBObject(ent, True)
@@ -626,8 +626,8 @@ Partial Public Class TORTERIOAcTools
                                         ' The leading backslash and slash normalisation make
                                         ' the match cover the whole file name. "\X\XVALVE.DWG"
                                         ' does not end with "\VALVE.DWG".
-                                        Dim t1 As String = ("\" & targetfilepath.Replace("/", "\")).ToUpper
-                                        If t1.EndsWith("\" & localBlockName) Then
+                                        Dim tFilePath As String = ("\" & targetfilepath.Replace("/", "\")).ToUpper
+                                        If tFilePath.EndsWith("\" & localBlockName) Then
                                             retVal = targetfilepath
                                             Exit For
                                         End If
