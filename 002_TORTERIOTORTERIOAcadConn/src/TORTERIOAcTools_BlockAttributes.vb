@@ -63,8 +63,6 @@ Partial Public Class TORTERIOAcTools
                         ' Opened for write because both AdjustAlignment and the fallback below may
                         ' move the attribute.
                         Dim AttRef As AttributeReference = bTransActIntern.GetObject(ObjID, OpenMode.ForWrite)
-                        Dim AttTextHorizontMode As TextHorizontalMode = AttRef.HorizontalMode
-                        Dim AttTextVerticalMode As TextVerticalMode = AttRef.VerticalMode
                         AttRef.HorizontalMode = AttRef.HorizontalMode
                         Try
                             'Use built in calculation method in BricsCAD (this will not work with dynamic block attributes, but the bad part is, that Points are moved!
@@ -371,19 +369,19 @@ Partial Public Class TORTERIOAcTools
         Dim result As Boolean = False
         Dim bTransActIntern As Transaction = Nothing
         Try
-            Dim lvlName As String = PropName.ToUpper
+            Dim CheckName As String = PropName.ToUpper
             Dim dynPropColl As DynamicBlockReferencePropertyCollection
 
             dynPropColl = BlRef.DynamicBlockReferencePropertyCollection
             If Not dynPropColl Is Nothing AndAlso dynPropColl.Count > 0 Then
-                Dim blTR As BlockReference = BlRef
+                Dim DynBlRef As BlockReference = BlRef
                 ' With createTransAction, the reference is reopened for write in its own
                 ' transaction, which is committed after the loop. If it cannot be reopened, the
                 ' given reference is used without a transaction of its own.
                 If createTransAction Then
                     Try
                         bTransActIntern = BlRef.Database.TransactionManager.StartTransaction
-                        blTR = CType(bTransActIntern.GetObject(BlRef.ObjectId, OpenMode.ForWrite), BlockReference)
+                        DynBlRef = CType(bTransActIntern.GetObject(BlRef.ObjectId, OpenMode.ForWrite), BlockReference)
                     Catch exInner As Exception
                         If Not bTransActIntern Is Nothing Then
                             bTransActIntern.Dispose()
@@ -393,11 +391,11 @@ Partial Public Class TORTERIOAcTools
                 End If
                 ' The collection is read again from the object that was just opened, so the value
                 ' is set through that copy.
-                dynPropColl = blTR.DynamicBlockReferencePropertyCollection
+                dynPropColl = DynBlRef.DynamicBlockReferencePropertyCollection
 
 
                 For Each DynProp As DynamicBlockReferenceProperty In dynPropColl
-                    If DynProp.PropertyName.ToUpper = lvlName Then
+                    If DynProp.PropertyName.ToUpper = CheckName Then
                         If Not DynProp.ReadOnly Then
                             ' Values are compared by their string form. When they are equal,
                             ' nothing is written and the result is still True.
@@ -439,12 +437,12 @@ Partial Public Class TORTERIOAcTools
     Public Shared Function BlockRefGetDynamicPropValue(ByRef BlRef As BlockReference, ByVal PropName As String) As Object
         Dim result As Object = Nothing
         Try
-            Dim lvlName As String = PropName.ToUpper.Trim
+            Dim CheckName As String = PropName.ToUpper.Trim
             Dim dynPropColl As DynamicBlockReferencePropertyCollection = BlRef.DynamicBlockReferencePropertyCollection
             If Not dynPropColl Is Nothing AndAlso dynPropColl.Count > 0 Then
                 For Each DynProp As DynamicBlockReferenceProperty In dynPropColl
                     Debug.Print(DynProp.PropertyName)
-                    If DynProp.PropertyName.ToUpper.Trim = lvlName Then
+                    If DynProp.PropertyName.ToUpper.Trim = CheckName Then
                         result = (DynProp.Value)
                         Exit For
                     End If
