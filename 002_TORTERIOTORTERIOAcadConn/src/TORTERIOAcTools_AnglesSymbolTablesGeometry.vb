@@ -67,12 +67,11 @@ Partial Public Class TORTERIOAcTools
 
             Try
                 Dim HatchExplObjs As New Teigha.DatabaseServices.DBObjectCollection
-                Dim HatchExplAtts As Teigha.DatabaseServices.AttributeCollection = Nothing
 
                 ' The exploded entities go into the hatch's owner, which may be any block
                 ' table record. The owner is opened for write even if it is erased or on a
                 ' locked layer.
-                Dim AcadMSpace As Teigha.DatabaseServices.BlockTableRecord = LocTransAct.GetObject(Hatch.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite, True, True)
+                Dim OwnerBlkDef As Teigha.DatabaseServices.BlockTableRecord = LocTransAct.GetObject(Hatch.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite, True, True)
 
                 ' Explode creates new entities without adding them to the database. Each one
                 ' is appended to the owner and registered with the transaction, so it is
@@ -80,7 +79,7 @@ Partial Public Class TORTERIOAcTools
                 Hatch.Explode(HatchExplObjs)
                 If (HatchExplObjs IsNot Nothing) AndAlso (HatchExplObjs.Count > 0) Then
                     For Each curHatchExplEntity As Teigha.DatabaseServices.DBObject In HatchExplObjs
-                        AcadMSpace.AppendEntity(curHatchExplEntity)
+                        OwnerBlkDef.AppendEntity(curHatchExplEntity)
                         LocTransAct.AddNewlyCreatedDBObject(curHatchExplEntity, True)
                         HatchExplode.Add(curHatchExplEntity)
                     Next curHatchExplEntity
@@ -335,9 +334,9 @@ Partial Public Class TORTERIOAcTools
         End If
         Try
             Dim lTypTab As Teigha.DatabaseServices.LinetypeTable = LocTransAct.GetObject(AcadDocDB.LinetypeTableId, Teigha.DatabaseServices.OpenMode.ForRead, True, True)
-            Using LayerTabEn As Teigha.DatabaseServices.SymbolTableEnumerator = lTypTab.GetEnumerator
-                Do While LayerTabEn.MoveNext
-                    Dim ObjId As Teigha.DatabaseServices.ObjectId = LayerTabEn.Current
+            Using lTypTabEn As Teigha.DatabaseServices.SymbolTableEnumerator = lTypTab.GetEnumerator
+                Do While lTypTabEn.MoveNext
+                    Dim ObjId As Teigha.DatabaseServices.ObjectId = lTypTabEn.Current
                     If ObjId.IsValid AndAlso (Not ObjId.IsErased) Then
                         Dim lTyp As Teigha.DatabaseServices.LinetypeTableRecord = LocTransAct.GetObject(ObjId, Teigha.DatabaseServices.OpenMode.ForRead, False, True)
                         If (lTyp IsNot Nothing) AndAlso (Not lTyp.IsErased) Then
