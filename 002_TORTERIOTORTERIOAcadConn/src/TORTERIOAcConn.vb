@@ -329,7 +329,7 @@ Public Class TORTERIOAcConn
                     End If
                 End Try
             Catch ex As Exception
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei BlockClip", ex, CType(255, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei BlockClip", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             End Try
         Else
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei BlockClip, weniger als 3 Punkte angegeben", Nothing, CType(160, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)

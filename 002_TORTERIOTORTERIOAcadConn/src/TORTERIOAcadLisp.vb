@@ -44,7 +44,7 @@ Public Class TORTERIOAcadLisp
                     ObjTest = pAcadAppCOM.GetInterfaceObject("VL.Application.16")
                     If ObjTest IsNot Nothing Then pVLApp = ObjTest
                 Catch ex3 As Exception
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Lisp-Interface konnte nicht initialisiert werden", ex3, CType(255, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Lisp-Interface konnte nicht initialisiert werden", ex3, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End Try
             End Try
         End If
