@@ -252,7 +252,7 @@ Public Class TORTERIOAcJig
 
                 Loop While (PtRes.Status <> Bricscad.EditorInput.PromptStatus.Cancel _
                 AndAlso PtRes.Status <> Bricscad.EditorInput.PromptStatus.[Error] _
-                AndAlso pJigType <= 3)
+                AndAlso pJigType <= pJigTypeMax)
 
                 If pJigType = 4 Then
                     ReturnFlag = True
