@@ -20,8 +20,7 @@ Public Class TORTERIOAcImage
         If Not FullFileName Is Nothing AndAlso FullFileName.Trim.Length > 0 AndAlso My.Computer.FileSystem.FileExists(FullFileName) = True Then
             Try
                 Dim RasterImageDef As RasterImageDef = getRasterImageDef(TrAct, InsSpace.Database, FullFileName, True, OpenMode.ForRead)
-                Dim RasterImg As RasterImage = insertRasterImageRef(TrAct, InsSpace, LayerID, RasterImageDef, BCInsPnt, Width, Rot)
-                retImg = RasterImg
+                retImg = insertRasterImageRef(TrAct, InsSpace, LayerID, RasterImageDef, BCInsPnt, Width, Rot)
             Catch ex As Exception
                 Throw New System.Exception("Error inserting Rasterimage: '" & FullFileName & "' (TORTERIO.TORTERIOAcadConn.TORTERIOAcImage.insertRasterImageRef)", ex)
             End Try
