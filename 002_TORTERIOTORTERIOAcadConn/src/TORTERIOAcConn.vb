@@ -237,7 +237,7 @@ Public Class TORTERIOAcConn
             With Bricscad.ApplicationServices.Application.DocumentManager
                 acadDocCom = AcadVersionSpecific.getAcadDocCOM(.MdiActiveDocument, False)
                 If acadDocCom IsNot Nothing Then
-                    acadAppCom = TryCast(acadDocCom.Application, BricscadApp.AcadApplication)
+                    acadAppCom = acadDocCom.Application
                     If acadDocCom IsNot Nothing Then SetFocus(acadAppCom.HWND)
                 End If
             End With
