@@ -237,7 +237,7 @@ Public Class TORTERIOAcConn
             With Bricscad.ApplicationServices.Application.DocumentManager
                 acadDocCom = AcadVersionSpecific.getAcadDocCOM(.MdiActiveDocument, False)
                 If acadDocCom IsNot Nothing Then
-                    acadAppCom = TryCast(acadDocCom.Application, BricscadApp.AcadApplication)
+                    acadAppCom = acadDocCom.Application
                     If acadDocCom IsNot Nothing Then SetFocus(acadAppCom.HWND)
                 End If
             End With
@@ -329,7 +329,7 @@ Public Class TORTERIOAcConn
                     End If
                 End Try
             Catch ex As Exception
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei BlockClip", ex, CType(255, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei BlockClip", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             End Try
         Else
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei BlockClip, weniger als 3 Punkte angegeben", Nothing, CType(160, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
