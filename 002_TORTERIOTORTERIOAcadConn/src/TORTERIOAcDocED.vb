@@ -108,20 +108,20 @@ Public Class TORTERIOAcDocED
     ''' when AcadDoc is Nothing. Errors are reported as a message, not thrown.
     ''' </summary>
     Public Shared Function SharedInit(ByRef AcadDoc As Bricscad.ApplicationServices.Document) As TORTERIOAcDocED
-        Dim RetTORTERIOAcDBev As TORTERIOAcDocED = Nothing
+        Dim RetTORTERIOAcDocED As TORTERIOAcDocED = Nothing
         If Not RunningInstance Is Nothing Then
             RunningInstance.myFinalize()
         End If
 
         If Not AcadDoc Is Nothing Then
             Try
-                RetTORTERIOAcDBev = New TORTERIOAcDocED
-                RetTORTERIOAcDBev.AcadDocED = AcadDoc.Editor
+                RetTORTERIOAcDocED = New TORTERIOAcDocED
+                RetTORTERIOAcDocED.AcadDocED = AcadDoc.Editor
             Catch ex As Exception
                 TORTERIOMessaging.MessageAdd2("Initialisierung des EventHandlers 'TORTERIOAcDocED' fehlerhaft", ex, TORTERIOMessaging.MsgTypes.Ende, False, Nothing)
             End Try
         End If
-        Return RetTORTERIOAcDBev
+        Return RetTORTERIOAcDocED
     End Function
 
     Public Shared Function SharedExit() As Boolean

@@ -54,7 +54,7 @@ Public Class TORTERIOAcImage
             'Orientation('rotation', 'insertion point')
             'Insertion (BoundaryX of Image, Boundary of Image, 0)
 
-            Dim InsetionPoint As New Point3d(InsPnt.X - (Width / 2), InsPnt.Y, InsPnt.Z)
+            Dim InsertionPoint As New Point3d(InsPnt.X - (Width / 2), InsPnt.Y, InsPnt.Z)
             Dim ImgWidth As Double = RastImg.Width
             Dim ImgHeight As Double = RastImg.Height
             ' A width of exactly 1 is taken as a bad value, and the size is read from the bounds
@@ -68,7 +68,7 @@ Public Class TORTERIOAcImage
             ' Scales the image to the requested drawing width. A 400-unit image with Width 20
             ' gives factor 0.05.
             Dim factor As Double = Width / ImgWidth
-            RastImg.Orientation = New CoordinateSystem3d(InsetionPoint, _
+            RastImg.Orientation = New CoordinateSystem3d(InsertionPoint, _
                                                           Vector3d.XAxis * ImgWidth * factor, _
                                                           Vector3d.YAxis * ImgHeight * factor)
 
