@@ -277,9 +277,9 @@ Public Class TORTERIOAcLayout
 
                                     'Ein ObjectIdCollection von LayerIDs in der Destination auffüllen
                                     If (acIDsFrozen Is Nothing = False AndAlso acIDsFrozen.Count > 0) Then
-                                        For Each idLayree As ObjectId In acIDsFrozen
-                                            If idLayree.IsValid AndAlso idLayree.IsErased = False Then
-                                                Dim acSrcLayRec As LayerTableRecord = acSrcTrans.GetObject(idLayree, Teigha.DatabaseServices.OpenMode.ForRead)
+                                        For Each idLayFrozen As ObjectId In acIDsFrozen
+                                            If idLayFrozen.IsValid AndAlso idLayFrozen.IsErased = False Then
+                                                Dim acSrcLayRec As LayerTableRecord = acSrcTrans.GetObject(idLayFrozen, Teigha.DatabaseServices.OpenMode.ForRead)
                                                 If acDestLayerTable.Has(acSrcLayRec.Name) Then
 
                                                     ' Frozen layers are collected as destination ids
@@ -349,12 +349,12 @@ Public Class TORTERIOAcLayout
 
                             'Get the PlotSettings Dictionary in the Destination 
                             'Database 
-                            Dim acLayoutDic As Teigha.DatabaseServices.DBDictionary = CType(acDestTrans.GetObject(AcadDoc.Database.PlotSettingsDictionaryId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.DBDictionary)
+                            Dim acDestPlotSetDic As Teigha.DatabaseServices.DBDictionary = CType(acDestTrans.GetObject(AcadDoc.Database.PlotSettingsDictionaryId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.DBDictionary)
 
                             'now check to see if we need to add the Plot Settings
                             If Not String.IsNullOrEmpty(acNewLayout.PlotSettingsName) Then
-                                If acLayoutDic.Contains(acNewLayout.PlotSettingsName) = False Then
-                                    acLayoutDic.UpgradeOpen()
+                                If acDestPlotSetDic.Contains(acNewLayout.PlotSettingsName) = False Then
+                                    acDestPlotSetDic.UpgradeOpen()
                                     Dim acDestPlotSettings As New Teigha.DatabaseServices.PlotSettings(acNewLayout.ModelType)
 
                                     acDestPlotSettings.PlotSettingsName = acNewLayout.PlotSettingsName
@@ -367,8 +367,8 @@ Public Class TORTERIOAcLayout
                                     'destination PlotSetting dictionary 
                                     'I can do it this way to pre-create the 
                                     'object then get it and copy to the empty object. 
-                                    Dim acDestPlotSetLayoutDic As Teigha.DatabaseServices.DBDictionary = CType(acSrcTrans.GetObject(acSourceDb.PlotSettingsDictionaryId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.DBDictionary)
-                                    Dim acSrcPS As Teigha.DatabaseServices.PlotSettings = CType(acSrcTrans.GetObject(acDestPlotSetLayoutDic.GetAt(acNewLayout.PlotSettingsName), Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.PlotSettings)
+                                    Dim acSrcPlotSetDic As Teigha.DatabaseServices.DBDictionary = CType(acSrcTrans.GetObject(acSourceDb.PlotSettingsDictionaryId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.DBDictionary)
+                                    Dim acSrcPS As Teigha.DatabaseServices.PlotSettings = CType(acSrcTrans.GetObject(acSrcPlotSetDic.GetAt(acNewLayout.PlotSettingsName), Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.PlotSettings)
                                     acDestPlotSettings.CopyFrom(acSrcPS)
                                 End If
                             End If
