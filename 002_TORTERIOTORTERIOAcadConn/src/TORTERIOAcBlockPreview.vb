@@ -25,7 +25,6 @@ Public Class TORTERIOAcBlockPreview
     Dim aImg As Bitmap = Nothing
     If Not AcadDoc Is Nothing AndAlso BlockName.Trim.Length > 0 Then
       Dim acEd As Editor = Nothing, acTrans As Transaction = Nothing
-      Dim aMan As Bricscad.GraphicsSystem.Manager = Nothing
       Dim aDevice As Device = Nothing
       Dim aView As View = Nothing
       Dim aModel As Model = Nothing
@@ -78,7 +77,6 @@ Public Class TORTERIOAcBlockPreview
 
     If Not AcadDoc Is Nothing Then
       'Initialization
-      Dim AcDoc As Document = AcadDoc
       Dim aMan As Bricscad.GraphicsSystem.Manager = Nothing
       Dim acTrans As Transaction = Nothing
       Dim aDevice As Device = Nothing
@@ -104,13 +102,13 @@ Public Class TORTERIOAcBlockPreview
           End If
         Else
           'Initialize device
-          aMan = AcDoc.GraphicsManager
+          aMan = AcadDoc.GraphicsManager
           aDevice = aMan.CreateAutoCADOffScreenDevice()
           aDevice.OnSize(ImgSize)
           aDevice.BackgroundColor = System.Drawing.Color.White
 
           'Initialize view
-          acTrans = AcDoc.Database.TransactionManager.StartTransaction()
+          acTrans = AcadDoc.Database.TransactionManager.StartTransaction()
           Dim btr As BlockTableRecord = TryCast(acTrans.GetObject(SpaceID, OpenMode.ForRead), BlockTableRecord)
           If btr Is Nothing Then
             If sendErrMsgAsCritical Then
@@ -224,19 +222,19 @@ Public Class TORTERIOAcBlockPreview
           AcTrans = AcadDoc.Database.TransactionManager.StartTransaction
 
           Dim CurrentViewPortNumber As Integer = CInt(Application.GetSystemVariable("CVPORT"))
-          Dim modl As View = AcadDoc.GraphicsManager.GetGsView(CurrentViewPortNumber, True)
+          Dim aView As View = AcadDoc.GraphicsManager.GetGsView(CurrentViewPortNumber, True)
           ' The camera is saved so the user's view can be put back after the per-entity zooms.
-          Dim viewPosition As Point3d = modl.Position
-          Dim viewTarget As Point3d = modl.Target
-          Dim viewUp As Vector3d = modl.UpVector
-          Dim LenFieldWidth As Double = modl.FieldWidth
-          Dim LenFieldHeight As Double = modl.FieldHeight
+          Dim viewPosition As Point3d = aView.Position
+          Dim viewTarget As Point3d = aView.Target
+          Dim viewUp As Vector3d = aView.UpVector
+          Dim LenFieldWidth As Double = aView.FieldWidth
+          Dim LenFieldHeight As Double = aView.FieldHeight
           'background color of Screenshot to restore
-          Dim curBackGrOfScreenShot As System.Drawing.Color = modl.Device.BackgroundColor
-          modl.Device.BackgroundColor = ScreenshotBackgroundColor
+          Dim curBackGrOfScreenShot As System.Drawing.Color = aView.Device.BackgroundColor
+          aView.Device.BackgroundColor = ScreenshotBackgroundColor
           ' Every snapshot has the viewport's pixel size. Abs keeps the size positive even if min
           ' and max are reversed.
-          Dim vprct As New System.Drawing.Rectangle(0, 0, Math.Abs(CInt(modl.Viewport.MaxPoint.X - modl.Viewport.MinPoint.X)), Math.Abs(CInt(modl.Viewport.MaxPoint.Y - modl.Viewport.MinPoint.Y)))
+          Dim vprct As New System.Drawing.Rectangle(0, 0, Math.Abs(CInt(aView.Viewport.MaxPoint.X - aView.Viewport.MinPoint.X)), Math.Abs(CInt(aView.Viewport.MaxPoint.Y - aView.Viewport.MinPoint.Y)))
 
           For Each ent As Entity In ents
             If Not ent Is Nothing Then
@@ -245,19 +243,19 @@ Public Class TORTERIOAcBlockPreview
               If TORTERIOAcTools.getObjectExtents(ent, MinPnt, MaxPnt) Then
                 ' An entity listed twice keeps only its first snapshot.
                 If Not aImg.ContainsKey(ent) Then
-                  modl.ZoomExtents(MinPnt, MaxPnt)
-                  Dim aImage As System.Drawing.Bitmap = modl.GetSnapshot(vprct)
+                  aView.ZoomExtents(MinPnt, MaxPnt)
+                  Dim aImage As System.Drawing.Bitmap = aView.GetSnapshot(vprct)
                   aImg.Add(ent, aImage)
                 End If
               End If
             End If
           Next
           'Restore changes from entity collection extents
-          modl.Device.BackgroundColor = curBackGrOfScreenShot
-          modl.SetView(viewPosition, viewTarget, viewUp, LenFieldWidth, LenFieldHeight)
-          modl.Update()
+          aView.Device.BackgroundColor = curBackGrOfScreenShot
+          aView.SetView(viewPosition, viewTarget, viewUp, LenFieldWidth, LenFieldHeight)
+          aView.Update()
           'Dispose
-          modl.Dispose()
+          aView.Dispose()
           AcTrans.Commit()
           AcTrans.Dispose() : AcTrans = Nothing
           AcadDoc.Editor.UpdateScreen()
