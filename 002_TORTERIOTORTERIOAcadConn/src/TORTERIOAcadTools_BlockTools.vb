@@ -317,14 +317,14 @@ Public Class TORTERIOAcadTools_BlockTools
 				If idEnt.IsValid AndAlso Not idEnt.IsErased AndAlso idEnt.ObjectClass.DxfName = "ATTDEF" Then
 					Dim attDefX As AttributeDefinition = TrAct.GetObject(idEnt, OpenMode.ForRead)
 
-					' isNew stays True when the reference already holds an attribute with this
+					' isExisting stays True when the reference already holds an attribute with this
 					' tag. False marks one created here that still has to be appended.
-					Dim isNew As Boolean = True
+					Dim isExisting As Boolean = True
 
 					Dim attRef As AttributeReference = _
 					TORTERIOAcTools.BlockRefGetAttRef(TrAct, BlRef.AttributeCollection, attDefX.Tag, OpenMode.ForWrite)
 					If attRef Is Nothing Then
-						isNew = False
+						isExisting = False
 						attRef = New AttributeReference
 					End If
 					attRef.SetAttributeFromBlock(attDefX, BlRef.BlockTransform)
@@ -332,7 +332,7 @@ Public Class TORTERIOAcadTools_BlockTools
 						attRef.TextString = attValues(attRef.Tag.ToUpper)
 					End If
 
-					If Not isNew Then
+					If Not isExisting Then
 						BlRef.AttributeCollection.AppendAttribute(attRef)
 						' Inform transaction of new object.
 						TrAct.AddNewlyCreatedDBObject(attRef, True)
@@ -392,7 +392,6 @@ Public Class TORTERIOAcadTools_BlockTools
 	 ByRef BlRef As BlockReference, ByVal DynBlockValuesStr As String) As Boolean
 		Dim success As Boolean = True
 		If BlRef.IsDynamicBlock AndAlso Not String.IsNullOrEmpty(DynBlockValuesStr) Then
-			Dim dynVals As New Dictionary(Of String, String)
 			Dim attVals() As String = Strings.Split(DynBlockValuesStr, "|||")
 			For Each attN As String In attVals
 				If attN.Contains("=") Then
