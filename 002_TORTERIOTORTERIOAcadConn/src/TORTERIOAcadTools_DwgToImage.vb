@@ -31,7 +31,6 @@ Public Class TORTERIOAcadTools_DwgToImage
         Dim myModel As Teigha.GraphicsSystem.Model = Nothing
         Dim myDev As Teigha.GraphicsSystem.Device = Nothing
         Dim myView As Teigha.GraphicsSystem.View = Nothing
-        Dim backColor As Teigha.Colors.Color = Teigha.Colors.Color.FromRgb(10, 10, 10)
         Dim retVal As Boolean = False
         Try
             ' An existing file is deleted only when overwriting is allowed. Otherwise the check
@@ -43,7 +42,6 @@ Public Class TORTERIOAcadTools_DwgToImage
             End If
             If My.Computer.FileSystem.FileExists(FileName) = False Then
                 'init values and objects
-                Dim OutputBmpSizeInPixel As System.Drawing.Size = SizeInPixel
                 Dim ZoomExtFactor As Double = ZoomExtentsFactor
                 Dim extMin As Point3d = ZoomWindow.MinPoint
                 Dim extMax As Point3d = ZoomWindow.MaxPoint
@@ -148,15 +146,14 @@ Public Class TORTERIOAcadTools_DwgToImage
 
                 'OffScreen device - create and initialize with image size
                 myDev = AcadManager.CreateAutoCADOffScreenDevice()
-                myDev.OnSize(OutputBmpSizeInPixel)
+                myDev.OnSize(SizeInPixel)
 
                 'Off Screen view - create and initialize
                 myView = myDev.CreateView()
                 ' The viewport is given in pixel indices, so 800 x 600 pixels become
                 ' (0,0)-(799,599).
-                myView.Viewport = New Extents2d(0, 0, OutputBmpSizeInPixel.Width - 1, OutputBmpSizeInPixel.Height - 1)
-                Dim upDirection As Vector3d = UpVector
-                myView.SetView(New Point3d(0, 0, 1), New Point3d(0, 0, 0), upDirection, 1, 1)
+                myView.Viewport = New Extents2d(0, 0, SizeInPixel.Width - 1, SizeInPixel.Height - 1)
+                myView.SetView(New Point3d(0, 0, 1), New Point3d(0, 0, 0), UpVector, 1, 1)
                 myView.ZoomExtents(extMin, extMax)
                 If (ZoomExtFactor > 0.0) Then
                     myView.Zoom(ZoomExtFactor)
