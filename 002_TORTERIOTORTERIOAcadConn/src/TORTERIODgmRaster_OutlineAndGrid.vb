@@ -5,7 +5,7 @@ Imports Teigha.Geometry
 Imports Teigha.DatabaseServices
 Imports Bricscad.EditorInput
 Imports TeighaDb = Teigha.DatabaseServices
-Imports BricscadGe = Teigha.Geometry
+Imports TeighaGe = Teigha.Geometry
 Imports BricscadAppServices = Bricscad.ApplicationServices
 Imports System.Math
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
