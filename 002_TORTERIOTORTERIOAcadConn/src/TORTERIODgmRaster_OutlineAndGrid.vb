@@ -16,7 +16,6 @@ Partial Public Class TORTERIODgmRaster
     Private Function getOutlineAutomatically(ByRef TrAct As Transaction, ByRef DB As Database) As ObjectId
         ' ObjectId.Null is the result on every path that does not append an outline.
         getOutlineAutomatically = ObjectId.Null
-        Dim HighestID = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         Dim doactivate As Boolean = True
 
         ' The dictionary values are per-point radii. containingDataPnts reads them the same way.
@@ -114,9 +113,9 @@ Partial Public Class TORTERIODgmRaster
                             End If
                         End While
                         Dim DgmOutline As Polyline = NWSEPoly
-                        Dim offsetcurve = DirectCast(NWSEPoly, Curve).GetOffsetCurves(maxdist)
+                        Dim offsetcurve = NWSEPoly.GetOffsetCurves(maxdist)
                         For Each offsetcrv As Curve In offsetcurve
-                            If offsetcrv.Area > DirectCast(DgmOutline, Curve).Area Then
+                            If offsetcrv.Area > DgmOutline.Area Then
                                 If validPolyline(offsetcrv) Then
                                     DgmOutline = offsetcrv
                                 End If
@@ -207,7 +206,7 @@ Partial Public Class TORTERIODgmRaster
             If intersects.Count > Polyline.NumberOfVertices Then validPolyline = False
             If Not Polyline.Closed Then validPolyline = False
             ' A zero area rejects collinear and two-vertex outlines.
-            If DirectCast(Polyline, Curve).Area <= 0 Then validPolyline = False
+            If Polyline.Area <= 0 Then validPolyline = False
         Else
             validPolyline = False
         End If
@@ -251,7 +250,6 @@ Partial Public Class TORTERIODgmRaster
 
     Private Function createGrid(ByRef AcadDoc As BricscadAppServices.Document, ByRef TrAct As Transaction) As Point3d(,)
         'this one actually creates the grid after the Pnts have been created
-        Dim HighestID = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         createGrid = Nothing
         Dim DB As Database = AcadDoc.Database
         Dim ED As Editor = AcadDoc.Editor
@@ -266,7 +264,7 @@ Partial Public Class TORTERIODgmRaster
                         ' A positive area also guarantees nonzero extents. The spacing derivation
                         ' below needs that, because a zero diagonal would never leave its first
                         ' loop.
-                        If DirectCast(Outline, Curve).Area <= 0 Then
+                        If Outline.Area <= 0 Then
                             activate = False
                             createGrid = Nothing
                             TORTERIOMessaging.MessageAdd2("Border could not be converted to polyline. Grid was not created.", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -299,9 +297,6 @@ Partial Public Class TORTERIODgmRaster
                             OuterCurve00.TransformBy(DisplMatrix)
 
                             Extents = OuterCurve00.GeometricExtents
-
-                            Dim Max As Point3d = Extents.MaxPoint
-                            Dim Min As Point3d = Extents.MinPoint
 
                             Dim PntDist As Double = pGridSize
                             ' The spacing is diagonal / 50, rounded to two significant digits. For
@@ -365,18 +360,16 @@ Partial Public Class TORTERIODgmRaster
           ByVal PntDist As Double) As Point3d(,)
 
         Dim GridArr = New With {.Arr = Nothing}
-        Dim PntDistance = PntDist
         ' Counts are rounded to the nearest whole step, so the last column can fall short of or
         ' beyond the extents. For example, width 1010 and spacing 25 give Round(40.4) + 1 = 41
         ' columns, with the last one at 1000.
-        Dim Countx As Integer = Round((Extents.MaxPoint.X - Extents.MinPoint.X) / PntDistance, 0) + 1
-        Dim County As Integer = Round((Extents.MaxPoint.Y - Extents.MinPoint.Y) / PntDistance, 0) + 1
+        Dim Countx As Integer = Round((Extents.MaxPoint.X - Extents.MinPoint.X) / PntDist, 0) + 1
+        Dim County As Integer = Round((Extents.MaxPoint.Y - Extents.MinPoint.Y) / PntDist, 0) + 1
         ' VB array bounds are upper indices, so the array is one larger in each direction than the
         ' loops fill. The unfilled last row and column keep the default (0,0,0), the same value
         ' used for outside cells.
         GridArr.Arr = New Point3d(Countx, County) {}
 
-        Dim StartPnt As Point3d = New Point3d((Extents.MinPoint.X + Extents.MaxPoint.X) / 2, (Extents.MinPoint.Y + Extents.MaxPoint.Y) / 2, 0)
         Dim OuterPoly As Polyline = TryCast(OuterCurve00, Polyline)
         Dim OuterPnts As Point3dCollection = New Point3dCollection
         For i = 0 To OuterPoly.NumberOfVertices - 1
@@ -393,7 +386,7 @@ Partial Public Class TORTERIODgmRaster
                     For j = 0 To Countx - 1
                         ' In the aligned frame column j and row i sit at (j, i) times the spacing.
                         ' For example, j = 3, i = 2 with spacing 25 gives (75, 50).
-                        Dim NewPntNoMtx As Vector3d = New Vector3d(j * PntDistance, i * PntDistance, 0)
+                        Dim NewPntNoMtx As Vector3d = New Vector3d(j * PntDist, i * PntDist, 0)
                         Dim PntOutput As Point3d = StrtPnt.TransformBy(Matrix3d.Displacement(NewPntNoMtx))
                         ' The inverses are applied in reverse order of the forward transform:
                         ' shift back first, then rotate back.
@@ -415,9 +408,9 @@ Partial Public Class TORTERIODgmRaster
                 Next
             Else
                 ' Upper bounds are exclusive here, matching the sequential loops' 0 to Count - 1.
-                Parallel.For(CInt(0), County, Sub(i)
+                Parallel.For(0, County, Sub(i)
                                                   Parallel.For(0, Countx, Sub(j)
-                                                                              Dim NewPntNoMtx As Vector3d = New Vector3d(j * PntDistance, i * PntDistance, 0)
+                                                                              Dim NewPntNoMtx As Vector3d = New Vector3d(j * PntDist, i * PntDist, 0)
                                                                               Dim PntOutput As Point3d = StrtPnt.TransformBy(Matrix3d.Displacement(NewPntNoMtx))
                                                                               Dim PntEndCoord As Point3d = PntOutput.TransformBy(DisplMatrix.Inverse)
                                                                               PntEndCoord = PntEndCoord.TransformBy(RotMatrix.Inverse)
@@ -507,7 +500,6 @@ Partial Public Class TORTERIODgmRaster
     ''' </summary>
     Private Function adjustGridHeights(ByRef AcadDoc As BricscadAppServices.Document, ByRef TrAct As Transaction) As Boolean
 
-        Dim HighestID = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         Dim doactivate As Boolean = True
         Dim DB As Database = AcadDoc.Database
         Dim ED As Editor = AcadDoc.Editor
@@ -542,9 +534,6 @@ Partial Public Class TORTERIODgmRaster
                         doactivate = False
                     End If
                     If doactivate Then
-                        Dim minCalcX As Double = Double.MaxValue
-                        Dim maxCalcY As Double = Double.MinValue
-
                         If pMultithreading Then
                             Parallel.For(0, DgmGrid.GetLength(0),
                                          Sub(i)
@@ -568,7 +557,6 @@ Partial Public Class TORTERIODgmRaster
                                          End Sub)
 
                         Else
-                            Dim i As Integer = 0
                             For Each DgmGridPnt In DgmGrid
                                 Dim gridpnt As Point3d = DgmGridPnt.Pnt
                                 'now from these points, find the closest
@@ -582,7 +570,6 @@ Partial Public Class TORTERIODgmRaster
                                         DgmGridPnt.Pnt = newgridpnt
                                     End If
                                 End If
-                                i += 1
                             Next
                         End If
                     End If
@@ -620,7 +607,7 @@ Partial Public Class TORTERIODgmRaster
 
             Const AVG_CONST As Integer = 1
             Const LOWEST_CONST As Integer = 2
-            Select Case 2
+            Select Case LOWEST_CONST
                 Case AVG_CONST
                     Dim sumval As Double = 0
                     Dim sumz As Double = 0
