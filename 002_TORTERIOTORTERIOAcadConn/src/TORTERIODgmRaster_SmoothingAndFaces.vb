@@ -32,7 +32,6 @@ Partial Public Class TORTERIODgmRaster
                                         Count As Integer) As Dictionary(Of Point3d, Double)
         Dim PntsDic As New Dictionary(Of Point3d, Double)
         Try
-            Dim ZeroPlane = New Plane
             Dim GridPnt2d = New Point3d(GridPnt.X, GridPnt.Y, 0)
             Dim OrderedPnts As New SortedList(Of Double, Point3d)
 
@@ -110,7 +109,6 @@ Partial Public Class TORTERIODgmRaster
     'VERY slow enhanced grid height calucation...parallelized
     Private Function enhancedGridHeightAdjustment(ByRef AcadDoc As Bricscad.ApplicationServices.Document, _
                                                   ByRef TrAct As Transaction) As Boolean
-        Dim PrevMsgID As Long = MessagesLastID()
         enhancedGridHeightAdjustment = True
         Dim DB As Database = AcadDoc.Database
         Dim Ed As Bricscad.EditorInput.Editor = AcadDoc.Editor
@@ -132,7 +130,6 @@ Partial Public Class TORTERIODgmRaster
 
                     ' for each row(X) in the main thread
                     For X As Integer = 0 To GridPnts.GetLength(0) - 1
-                        Dim TMP1 = KopieArray
                         ' inside that row (X), for each column(Y)
                         Parallel.For(0, GridPnts.GetLength(1), Options, _
                                      Sub(Y)
@@ -150,7 +147,6 @@ Partial Public Class TORTERIODgmRaster
                                              If Newz < MinZ Then MinZ = Newz
                                              If Newz > MaxZ Then MaxZ = Newz
                                              Dim NewPnt As Point3d = New Point3d(TempPnt.X, TempPnt.Y, Newz)
-                                             Dim Vector3d As Vector3d = TempPnt.GetVectorTo(NewPnt)
                                              TempPnt = NewPnt
                                              ' set new myarraypnt
                                              GridPnts(X, Y).Pnt = NewPnt
@@ -158,7 +154,6 @@ Partial Public Class TORTERIODgmRaster
                                      End Sub)
                     Next
                 Else
-                    Dim i As Integer = 0
                     For x As Integer = 0 To GridPnts.GetLength(0) - 1
                         For y As Integer = 0 To GridPnts.GetLength(1) - 1
                             Dim TempPnt As Point3d = GridPnts(x, y).Pnt
@@ -169,7 +164,6 @@ Partial Public Class TORTERIODgmRaster
                                 If Newz < MinZ Then MinZ = Newz
                                 If Newz > MaxZ Then MaxZ = Newz
                                 Dim NewPnt As Point3d = New Point3d(TempPnt.X, TempPnt.Y, Newz)
-                                Dim Vector3d As Vector3d = TempPnt.GetVectorTo(NewPnt)
                                 TempPnt = NewPnt
                                 GridPnts(x, y).Pnt = NewPnt
                             End If
@@ -475,7 +469,6 @@ Partial Public Class TORTERIODgmRaster
     End Function
     Private Function generateContours(ByRef TrAct As Transaction, ByRef DB As Database) As Boolean
         generateContours = True
-        Dim BeforeROIwithoutZ As Boolean = True
         Dim ContMaxZ As Double = Double.MinValue
         Dim ContMinZ As Double = Double.MaxValue
         Dim DgmFaces As DBObjectCollection = readDgmFaces(TrAct, DB)
@@ -504,21 +497,21 @@ Partial Public Class TORTERIODgmRaster
                 ' keeps two significant digits. Example: a range of 50 gives 2.5, which is
                 ' scaled to 25 with ExpCorr 1, rounded to 25 and scaled back to 2.5. The major
                 ' spacing then becomes 12.5.
-                Dim IntervalThird As Double = interval / 20.0
+                Dim MinorInterval As Double = interval / 20.0
                 Dim ExpCorr As Integer = 0
                 ' After both loops the value lies in (10, 100], so rounding to a whole number
                 ' keeps two digits. Math.Round rounds halves to even, so 18.5 becomes 18.
-                Do While IntervalThird < 100.0
-                    IntervalThird *= 10.0
+                Do While MinorInterval < 100.0
+                    MinorInterval *= 10.0
                     ExpCorr += 1
                 Loop
-                Do While IntervalThird > 100.0
-                    IntervalThird /= 10.0
+                Do While MinorInterval > 100.0
+                    MinorInterval /= 10.0
                     ExpCorr -= 1
                 Loop
                 ' auf ganze Zehner runden Und Korrekturfaktor verrechnen
-                IntervalThird = Math.Round(IntervalThird, 0) * 10.0 ^ (0 - ExpCorr)
-                pContourDistMinor = Math.Round(IntervalThird, 8)
+                MinorInterval = Math.Round(MinorInterval, 0) * 10.0 ^ (0 - ExpCorr)
+                pContourDistMinor = Math.Round(MinorInterval, 8)
                 ' Major lines fall on every fifth minor line.
                 pContourDistMajor = pContourDistMinor * 5.0
 
