@@ -77,14 +77,14 @@ Partial Public Class TORTERIODgmRaster
                 Dim num As Integer = 0
                 Dim skipEnd As Boolean = False
                 For Each line As Teigha.DatabaseServices.Line In dictFacePnts
-                    Dim existLine As Boolean = False
+                    Dim pnt1IsHigher As Boolean = False
                     Dim pnt1 As Point3d = line.StartPoint
                     Dim pnt2 As Point3d = line.EndPoint
                     Dim zVal1 As Double = Math.Round(pnt1.Z, 8)
                     Dim zVal2 As Double = Math.Round(pnt2.Z, 8)
                     Dim zValMax As Double = Double.MinValue
                     Dim zValMin As Double = Double.MaxValue
-                    ' Both extremes start from the end point. existLine marks that the start point
+                    ' Both extremes start from the end point. pnt1IsHigher marks that the start point
                     ' is the higher end, which the interpolation below relies on.
                     zValMax = zVal2
                     zValMin = zVal2
@@ -92,7 +92,7 @@ Partial Public Class TORTERIODgmRaster
                     'Wert des zVal1 wert größer zValMax
                     If zVal1 > zValMax Then
                         zValMax = zVal1
-                        existLine = True
+                        pnt1IsHigher = True
                     End If
 
                     'Wert des zVal1 wert kleiner zValMin
@@ -130,7 +130,7 @@ Partial Public Class TORTERIODgmRaster
                         Else
                             'ein Punkt liegt über und der andere unter der Höhe vom contourDist, Linie anteilig ermitteln
                             stepWidth = (contourDist - zValMin) / (zValMax - zValMin)
-                            If existLine = True Then
+                            If pnt1IsHigher = True Then
                                 ' When the start point is the higher end, the fraction is flipped
                                 ' so it is measured from StartPoint. Ends at z 12 and 10 with
                                 ' level 10.5 give 0.75.
@@ -202,7 +202,6 @@ Partial Public Class TORTERIODgmRaster
             End Try
         Next
 
-        Dim i As Integer = 0
         Dim parallelOptions As New ParallelOptions()
         ' Keeps two processors free, but always allows at least one worker.
         parallelOptions.MaxDegreeOfParallelism = Math.Max(1, Environment.ProcessorCount - 2)
@@ -221,8 +220,6 @@ Partial Public Class TORTERIODgmRaster
                                                                  If newContourLine.IsValid AndAlso newContourLine.IsClosed Then
                                                                      resultColl.Add(newContourLine.newContourPolyline)
                                                                  End If
-
-                                                                 Threading.Interlocked.Increment(i)
                                                              End Sub)
 
         For Each dbObj As Teigha.DatabaseServices.DBObject In resultColl
@@ -354,23 +351,23 @@ Partial Public Class TORTERIODgmRaster
                 ' With heightStep 1, cntSteps 10 and lengthStep 10, the boxes fill 0..10 in X and
                 ' Y. The title sits at (0, 11), the min label at (11, 9) beside the top box, and
                 ' the max label at (11, 0) beside the bottom box.
-                Dim tmpPnt1 As New Point3d(0, heightStep * cntSteps * (1.1), 0)
-                Dim tmpPnt2 As New Point3d(lengthStep * (1.1), heightStep * (cntSteps - 1), 0)
-                Dim tmpPnt3 As New Point3d(lengthStep * (1.1), 0, 0)
+                Dim attDefPosLegende As New Point3d(0, heightStep * cntSteps * (1.1), 0)
+                Dim attDefPosMin As New Point3d(lengthStep * (1.1), heightStep * (cntSteps - 1), 0)
+                Dim attDefPosMax As New Point3d(lengthStep * (1.1), 0, 0)
 
                 Dim attDefNameMin As String = "Min_Depth"
                 Dim attDefMin As New Teigha.DatabaseServices.AttributeDefinition
                 attDefMin.Tag = attDefNameMin
                 attDefMin.TextString = strMin
                 attDefMin.Height = heightStep
-                attDefMin.Position = tmpPnt2
+                attDefMin.Position = attDefPosMin
 
                 Dim attDefNameMax As String = "Max_Depth"
                 Dim attDefMax As New Teigha.DatabaseServices.AttributeDefinition()
                 attDefMax.Tag = attDefNameMax
                 attDefMax.TextString = strMax
                 attDefMax.Height = heightStep
-                attDefMax.Position = tmpPnt3
+                attDefMax.Position = attDefPosMax
 
 
                 Dim attDefNameLegende As String = "Legende"
@@ -378,7 +375,7 @@ Partial Public Class TORTERIODgmRaster
                 attDefLegende.Tag = attDefNameLegende
                 attDefLegende.TextString = strLegende
                 attDefLegende.Height = heightStep
-                attDefLegende.Position = tmpPnt1
+                attDefLegende.Position = attDefPosLegende
 
                 Dim idLayerLegendeAttrib As ObjectId = createLayer(AcadTr, AcadDb, legendInsertLayerName & "_Attribute")
                 If idLayerLegendeAttrib.IsValid = False Then
@@ -593,15 +590,12 @@ Partial Public Class TORTERIODgmRaster
                 Exit Try
             End If
 
-            Dim myZVal As Double = ZValue
             Dim colorDifferentR As Double = Val(pGridColMin.R) - Val(pGridColMax.R)
             Dim colorDifferentG As Double = Val(pGridColMin.G) - Val(pGridColMax.G)
             Dim colorDifferentB As Double = Val(pGridColMin.B) - Val(pGridColMax.B)
 
-            Dim ZDifferent As Double = ZMax - ZMin
-
             'ergibt einen Wert zwischen 0 und 1
-            Dim scale As Double = (myZVal - ZMin) / (ZMax - ZMin)
+            Dim scale As Double = (ZValue - ZMin) / (ZMax - ZMin)
 
             If scale >= 0 AndAlso scale <= 1 Then
                 Dim newRED As Byte = Convert.ToByte(Math.Round(pGridColMin.R - scale * colorDifferentR))
