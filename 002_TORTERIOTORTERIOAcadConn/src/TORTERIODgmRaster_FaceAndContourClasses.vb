@@ -587,12 +587,10 @@ Partial Public Class TORTERIODgmRaster
                         If ZMin = ZMax Then
                             tColor = colorTriangleDefault
                         Else
-                            Dim tCombColor As Drawing.Color = Drawing.Color.Yellow
                             Dim tCurrentZ As Double = pPnt.Z
-                            Dim tDeltaZ As Double = (Val(ColMin.R) - Val(ColMax.R))
-                            Dim tDeltaZr As Double = (Val(ColMin.G) - Val(ColMax.G))
-                            Dim tDeltaZg As Double = (Val(ColMin.B) - Val(ColMax.B))
-                            Dim tDeltaXYZ As Double = ZMax - ZMin
+                            Dim tDeltaR As Double = (Val(ColMin.R) - Val(ColMax.R))
+                            Dim tDeltaG As Double = (Val(ColMin.G) - Val(ColMax.G))
+                            Dim tDeltaB As Double = (Val(ColMin.B) - Val(ColMax.B))
                             ' The colour runs from ColMax at ZMin to ColMin at ZMax. With ColMin.R
                             ' = 0, ColMax.R = 200, ZMin = 10, ZMax = 20 and Z = 15, the factor is
                             ' 0.5 and R = 200 + 0.5 * (0 - 200) = 100.
@@ -601,9 +599,9 @@ Partial Public Class TORTERIODgmRaster
                             ' input values, so Convert.ToByte cannot overflow. A Z outside the
                             ' range gets the default colour and is not cached.
                             If tFactor >= 0 AndAlso tFactor <= 1 Then
-                                Dim tR As Byte = Convert.ToByte(Round(ColMax.R + (tFactor * tDeltaZ), 0))
-                                Dim tG As Byte = Convert.ToByte(Round(ColMax.G + (tFactor * tDeltaZr), 0))
-                                Dim tB As Byte = Convert.ToByte(Round(ColMax.B + (tFactor * tDeltaZg), 0))
+                                Dim tR As Byte = Convert.ToByte(Round(ColMax.R + (tFactor * tDeltaR), 0))
+                                Dim tG As Byte = Convert.ToByte(Round(ColMax.G + (tFactor * tDeltaG), 0))
+                                Dim tB As Byte = Convert.ToByte(Round(ColMax.B + (tFactor * tDeltaB), 0))
                                 tColor = Teigha.Colors.Color.FromRgb(tR, tG, tB)
                                 pColorCachedValue = tColor
                                 pColorCached = True
