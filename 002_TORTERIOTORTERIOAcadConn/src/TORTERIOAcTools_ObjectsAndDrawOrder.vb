@@ -44,7 +44,7 @@ Partial Public Class TORTERIOAcTools
             For Each AttRef_ID As Teigha.DatabaseServices.ObjectId In BlRef.AttributeCollection
               ' The attribute is opened through the database's top transaction, not TrAct. Erased
               ' attributes are not opened, and locked layers are forced open.
-              Dim AttRef As Teigha.DatabaseServices.AttributeReference = BlRef.Database.TransactionManager.TopTransaction.GetObject(AttRef_ID, 0, False, True)
+              Dim AttRef As Teigha.DatabaseServices.AttributeReference = BlRef.Database.TransactionManager.TopTransaction.GetObject(AttRef_ID, Teigha.DatabaseServices.OpenMode.ForRead, False, True)
               ' The returned border curve is owned here and is disposed once its extents are
               ' added.
               Dim TextO As Teigha.DatabaseServices.Curve = getStringBorder(AttRef)
@@ -314,14 +314,13 @@ Partial Public Class TORTERIOAcTools
       End If
 
       Dim CurrentTransAction As Teigha.DatabaseServices.Transaction = pAcadDoc.Database.TransactionManager.StartTransaction
-      ' The queue always targets the model-space draw order table, whatever space is active. 0 is
-      ' OpenMode.ForRead.
-      Dim ModelSpaceBlockRecord As Teigha.DatabaseServices.BlockTableRecord = getModelSpace(CurrentTransAction, pAcadDoc.Database, 0)
+      ' The queue always targets the model-space draw order table, whatever space is active.
+      Dim ModelSpaceBlockRecord As Teigha.DatabaseServices.BlockTableRecord = getModelSpace(CurrentTransAction, pAcadDoc.Database, Teigha.DatabaseServices.OpenMode.ForRead)
 
       If Not IsNothing(ModelSpaceBlockRecord) Then
         If ModelSpaceBlockRecord.DrawOrderTableId.IsValid Then
-          ' 1 is OpenMode.ForWrite, which MoveToBottom and MoveToTop require.
-          Dim DrawTableTmp As Teigha.DatabaseServices.DrawOrderTable = CurrentTransAction.GetObject(ModelSpaceBlockRecord.DrawOrderTableId, 1)
+          ' MoveToBottom and MoveToTop require the table open for write.
+          Dim DrawTableTmp As Teigha.DatabaseServices.DrawOrderTable = CurrentTransAction.GetObject(ModelSpaceBlockRecord.DrawOrderTableId, Teigha.DatabaseServices.OpenMode.ForWrite)
           If Not IsNothing(DrawTableTmp) Then
             If pDrawOrderMoveDown_EntColl.Count > 0 Then
               ' Bottom moves are applied before top moves, so an ID queued both ways ends up on
@@ -405,13 +404,13 @@ Partial Public Class TORTERIOAcTools
 
         CurTransAction = AcadDoc.Database.TransactionManager.StartTransaction
 
-        Dim ActiveSpace As Teigha.DatabaseServices.BlockTableRecord = CurTransAction.GetObject(ActiveSpaceID, 0)
+        Dim ActiveSpace As Teigha.DatabaseServices.BlockTableRecord = CurTransAction.GetObject(ActiveSpaceID, Teigha.DatabaseServices.OpenMode.ForRead)
         If Not IsNothing(ActiveSpace) Then
           Dim DrawOrderTable As Teigha.DatabaseServices.DrawOrderTable = Nothing
 
           ' A space without a valid draw order table is left untouched.
           If ActiveSpace.DrawOrderTableId.IsValid Then
-            DrawOrderTable = CurTransAction.GetObject(ActiveSpace.DrawOrderTableId, 1)
+            DrawOrderTable = CurTransAction.GetObject(ActiveSpace.DrawOrderTableId, Teigha.DatabaseServices.OpenMode.ForWrite)
           Else
           End If
 
@@ -513,7 +512,7 @@ Partial Public Class TORTERIOAcTools
         ' valid after it ends, and any failure returns ObjectId.Null.
         CurTransAction = AcadDocDB.TransactionManager.StartTransaction
 
-        Dim Blocks As Teigha.DatabaseServices.BlockTable = CurTransAction.GetObject(AcadDocDB.BlockTableId, 0, False)
+        Dim Blocks As Teigha.DatabaseServices.BlockTable = CurTransAction.GetObject(AcadDocDB.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead, False)
 
         getModelSpaceID = Blocks.Item("*MODEL_SPACE")
       Catch ex As Exception
@@ -530,7 +529,7 @@ Partial Public Class TORTERIOAcTools
     Dim retSpace As Teigha.DatabaseServices.BlockTableRecord = Nothing
 
     Try
-      Dim Blocks As Teigha.DatabaseServices.BlockTable = TrAct.GetObject(AcadDocDB.BlockTableId, 0, False)
+      Dim Blocks As Teigha.DatabaseServices.BlockTable = TrAct.GetObject(AcadDocDB.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead, False)
       ' The record belongs to TrAct. Any failure returns Nothing.
       retSpace = TrAct.GetObject(Blocks.Item("*MODEL_SPACE"), OpenMode, False)
     Catch ex As Exception
@@ -616,10 +615,10 @@ Partial Public Class TORTERIOAcTools
         _BlName = Left(_BlName, _BlName.Length - 4)
       End If
 
-      Dim Blocks As Teigha.DatabaseServices.BlockTable = TrAct.GetObject(AcadDocDB.BlockTableId, 0, False, True)
+      Dim Blocks As Teigha.DatabaseServices.BlockTable = TrAct.GetObject(AcadDocDB.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead, False, True)
 
       If Blocks.Has(_BlName) Then
-        Dim CurrentBlockDef As Teigha.DatabaseServices.BlockTableRecord = TrAct.GetObject(Blocks.Item(_BlName), 1)
+        Dim CurrentBlockDef As Teigha.DatabaseServices.BlockTableRecord = TrAct.GetObject(Blocks.Item(_BlName), Teigha.DatabaseServices.OpenMode.ForWrite)
 
         ' Arguments are directOnly True and forceValidity True, so only references placed directly
         ' from this definition are collected.
@@ -629,7 +628,7 @@ Partial Public Class TORTERIOAcTools
         ' are found by their "AcDbBlockRepBTag" XData, which links back to this definition.
         If CurrentBlockDef.IsDynamicBlock Then
           For Each BlockDefID As Teigha.DatabaseServices.ObjectId In Blocks
-            Dim BlockDefWalker As Teigha.DatabaseServices.BlockTableRecord = TrAct.GetObject(BlockDefID, 1)
+            Dim BlockDefWalker As Teigha.DatabaseServices.BlockTableRecord = TrAct.GetObject(BlockDefID, Teigha.DatabaseServices.OpenMode.ForWrite)
             If BlockDefWalker.IsAnonymous Then
               If Not IsNothing(BlockDefWalker.XData) Then
                 Dim DefXDataVals() As Teigha.DatabaseServices.TypedValue = BlockDefWalker.XData.AsArray()
@@ -676,7 +675,7 @@ Partial Public Class TORTERIOAcTools
     Dim retPnts As New Teigha.Geometry.Point3dCollection
     Try
       ' If the object is not a Curve, the cast fails and an empty collection is returned.
-      Dim TrackCircle As Teigha.DatabaseServices.Curve = TrAct.GetObject(ObjID, 0, False, True)
+      Dim TrackCircle As Teigha.DatabaseServices.Curve = TrAct.GetObject(ObjID, Teigha.DatabaseServices.OpenMode.ForRead, False, True)
       retPnts = CurveToPoints(TrackCircle, Dist, OptimizeStartEnd, StartAt0)
     Catch ex As Exception
 
