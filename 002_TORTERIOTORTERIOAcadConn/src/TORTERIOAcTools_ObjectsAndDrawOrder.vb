@@ -675,8 +675,8 @@ Partial Public Class TORTERIOAcTools
     Dim retPnts As New Teigha.Geometry.Point3dCollection
     Try
       ' If the object is not a Curve, the cast fails and an empty collection is returned.
-      Dim TrackCircle As Teigha.DatabaseServices.Curve = TrAct.GetObject(ObjID, Teigha.DatabaseServices.OpenMode.ForRead, False, True)
-      retPnts = CurveToPoints(TrackCircle, Dist, OptimizeStartEnd, StartAt0)
+      Dim Curve As Teigha.DatabaseServices.Curve = TrAct.GetObject(ObjID, Teigha.DatabaseServices.OpenMode.ForRead, False, True)
+      retPnts = CurveToPoints(Curve, Dist, OptimizeStartEnd, StartAt0)
     Catch ex As Exception
 
     End Try
