@@ -377,9 +377,9 @@ Partial Public Class TORTERIOAcTools
                             If getTextExtentsViaBorder(AttRef, TxtExtents) Then
                                 ' Midpoint of the frame's extents, e.g. min (2,1,0) and max
                                 ' (8,3,0) give (5,2,0).
-                                Dim TextCntr As New Point3d(CType(TxtExtents.MinPoint.X + TxtExtents.MaxPoint.X, Double) / 2 _
-                                                            , CType(TxtExtents.MinPoint.Y + TxtExtents.MaxPoint.Y, Double) / 2 _
-                                                            , CType(TxtExtents.MinPoint.Z + TxtExtents.MaxPoint.Z, Double) / 2)
+                                Dim TextCntr As New Point3d((TxtExtents.MinPoint.X + TxtExtents.MaxPoint.X) / 2 _
+                                                            , (TxtExtents.MinPoint.Y + TxtExtents.MaxPoint.Y) / 2 _
+                                                            , (TxtExtents.MinPoint.Z + TxtExtents.MaxPoint.Z) / 2)
                                 TmpMatrix = Matrix3d.Rotation(Math.PI, New Vector3d(0, 0, 1), TextCntr)
                             Else
                                 If AttRef.HorizontalMode = TextHorizontalMode.TextCenter Then
