@@ -429,9 +429,8 @@ Partial Public Class TORTERIOAcTools
         Try
             ' The layer is created if it does not exist, so cleaning a missing layer succeeds with
             ' nothing erased.
-            Dim retVal As Teigha.DatabaseServices.ObjectId = TORTERIOAcTools.createLayer(TrAct, AcadDoc.Database, LayerName)
-            If retVal.IsValid Then
-                Dim CleanOK As Boolean = True
+            Dim LayerID As Teigha.DatabaseServices.ObjectId = TORTERIOAcTools.createLayer(TrAct, AcadDoc.Database, LayerName)
+            If LayerID.IsValid Then
                 Dim selSet As Bricscad.EditorInput.SelectionSet = getSelectionSet(AcadDoc.Editor, LayerName, ModelSpaceOnly, False, Nothing)
 
                 ' The result is True when the layer is empty or the user agreed and every entity
