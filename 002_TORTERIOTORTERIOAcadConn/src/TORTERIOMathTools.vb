@@ -100,9 +100,6 @@ Public Class TORTERIOMathTools
             '
             Dim SplitPnts As New Point3dCollection
             '
-            Dim IntPointFrom As Integer = 0
-            Dim IntPointTo As Integer = 0
-            '
             Try
                 '
                 Dim BaseEnt As Entity = BaseCurve
