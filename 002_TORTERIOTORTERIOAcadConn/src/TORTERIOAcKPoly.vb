@@ -41,8 +41,6 @@ Public Class TORTERIOAcKPoly
                 If pointRes1.Status = PromptStatus.OK Then
                     pSegCount = pointRes1.Value
                     Dim Pnt1 As Point3d = New Point3d
-                    Dim Pnt2 As Point3d = New Point3d
-                    Dim Abort As Boolean = False
                     If TORTERIOAcTools.getPoint(AcadDoc.Editor, "Punkt 1 der Kettenlinie: ", Pnt1) Then
                         ' One transaction spans all segments, so the run is kept only when the
                         ' pick loop ends without an exception.
@@ -345,7 +343,6 @@ Public Class TORTERIOAcKPoly
                     preCompute()         ' Precompute B and K.
                     Y0 = Y1 - chainSub(X1, 0, pb, pk)
                     Dim DiffH As Double = 0
-                    Dim check1 As Boolean = True
                     Dim C1 As Double = (X1 + X2) / 2
                     ' C2 is the curve height and C3 the chord height at mid X.
                     Dim C2 As Double = chainSub(C1, Y0, pb, pk)
@@ -386,7 +383,7 @@ Public Class TORTERIOAcKPoly
         ''' x = b the result is a + 1/k.
         ''' </summary>
         Private Shared Function chainSub(ByVal x As Double, ByVal a As Double, ByVal b As Double, ByVal k As Double) As Double
-            Return (a + CDbl(System.Math.Cosh(k * (x - b))) / k)
+            Return (a + System.Math.Cosh(k * (x - b)) / k)
         End Function
         ''' <summary>
         ''' Works in normalised coordinates x' = (x - mid) / dx, dx = |X2 - X1| / 2, with the ends at
