@@ -717,12 +717,12 @@ Public Class TORTERIOAcPLine
             End If
 
             If Not ResultFoundByPosOffset Then
-                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Testversatz des Basiselements (Handle: '" + Hex((CType(Curve, DBObject)).Handle.Value) + "')", Nothing, MsgTypes.Seriously, False, Nothing)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Testversatz des Basiselements (Handle: '" + Hex(Curve.Handle.Value) + "')", Nothing, MsgTypes.Seriously, False, Nothing)
                 Result = 1.0
             End If
 
         Catch ex As System.Exception
-            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Testversatz des Basiselements (Handle: '" + Hex((CType(Curve, DBObject)).Handle.Value) + "')", ex, MsgTypes.Seriously, False, Nothing)
+            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Testversatz des Basiselements (Handle: '" + Hex(Curve.Handle.Value) + "')", ex, MsgTypes.Seriously, False, Nothing)
             Result = 1.0
         End Try
         Return Result
