@@ -340,7 +340,7 @@ Public Class TORTERIOCurveSegmented
                             Dim EndP2D As Teigha.Geometry.Point2d = CA2D.EvaluatePoint(EndAng)
                             Dim Cen2D As Teigha.Geometry.Point2d = CA2D.Center
                             Dim StAng As Double = New Teigha.Geometry.Line2d(Cen2D, StP2D).Direction.Angle
-                            Endang = New Teigha.Geometry.Line2d(Cen2D, EndP2D).Direction.Angle
+                            EndAng = New Teigha.Geometry.Line2d(Cen2D, EndP2D).Direction.Angle
                             Dim Cen3D As New Teigha.Geometry.Point3d(Cen2D.X, Cen2D.Y, CurveCasted.Elevation)
                             ' Polyline vertices and arc centres are in the polyline's own
                             ' coordinate system. They are moved to world coordinates only when the
@@ -353,11 +353,11 @@ Public Class TORTERIOCurveSegmented
                             ' own angles are PI minus these, so its points still run from the
                             ' segment's start vertex toward its end vertex.
                             If CA2D.IsClockWise Then
-                                Dim Ar As New TD.DatabaseServices.Arc(Cen3D, CurveCasted.Normal.Negate, CA2D.Radius, PI - StAng, PI - Endang)
+                                Dim Ar As New TD.DatabaseServices.Arc(Cen3D, CurveCasted.Normal.Negate, CA2D.Radius, PI - StAng, PI - EndAng)
                                 CurveToPoints_SegArcsOnly_AngleSnap(Ar, AngleSnapDegree, StP, Tolerance)
                                 Ar.Dispose()
                             Else
-                                Dim Ar As New TD.DatabaseServices.Arc(Cen3D, CurveCasted.Normal, CA2D.Radius, StAng, Endang)
+                                Dim Ar As New TD.DatabaseServices.Arc(Cen3D, CurveCasted.Normal, CA2D.Radius, StAng, EndAng)
                                 CurveToPoints_SegArcsOnly_AngleSnap(Ar, AngleSnapDegree, StP, Tolerance)
                                 Ar.Dispose()
                             End If
