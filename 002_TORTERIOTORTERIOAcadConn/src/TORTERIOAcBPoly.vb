@@ -240,17 +240,17 @@ Public Class TORTERIOAcBPoly
                 'Intersections Points aufzeichnen
                 For Each pIntersectionPoint As Point3d In intPnts
                     Dim PointsKey As String = BPolyPoint.getKey(pIntersectionPoint)
-                    Dim pIntersectionPointColl As BPolyPoint = Nothing
+                    Dim pIntersectionBPP As BPolyPoint = Nothing
                     If pInterSectionPntColl.Contains(PointsKey) Then
-                        pIntersectionPointColl = pInterSectionPntColl.Item(PointsKey)
-                        pIntersectionPointColl.addEntity(Ent1B)
-                        pIntersectionPointColl.addEntity(Ent2B)
+                        pIntersectionBPP = pInterSectionPntColl.Item(PointsKey)
+                        pIntersectionBPP.addEntity(Ent1B)
+                        pIntersectionBPP.addEntity(Ent2B)
                     Else
-                        pIntersectionPointColl = New BPolyPoint(pIntersectionPoint, Ent1B, Ent2B)
-                        pInterSectionPntColl.Add(pIntersectionPointColl, PointsKey)
+                        pIntersectionBPP = New BPolyPoint(pIntersectionPoint, Ent1B, Ent2B)
+                        pInterSectionPntColl.Add(pIntersectionBPP, PointsKey)
                     End If
-                    Ent1B.addPnt(pIntersectionPointColl)
-                    Ent2B.addPnt(pIntersectionPointColl)
+                    Ent1B.addPnt(pIntersectionBPP)
+                    Ent2B.addPnt(pIntersectionBPP)
                 Next
 
                 'Punkte recorden
@@ -272,15 +272,15 @@ Public Class TORTERIOAcBPoly
                             CurrEnt = Ent2B
                     End Select
                     Dim PointsKey As String = BPolyPoint.getKey(PointTaken)
-                    Dim pEndPointColl As BPolyPoint = Nothing
+                    Dim pEndPointBPP As BPolyPoint = Nothing
                     If pInterSectionPntColl.Contains(PointsKey) Then
-                        pEndPointColl = pInterSectionPntColl.Item(PointsKey)
-                        pEndPointColl.addEntity(CurrEnt)
+                        pEndPointBPP = pInterSectionPntColl.Item(PointsKey)
+                        pEndPointBPP.addEntity(CurrEnt)
                     Else
-                        pEndPointColl = New BPolyPoint(PointTaken, CurrEnt)
-                        pInterSectionPntColl.Add(pEndPointColl, PointsKey)
+                        pEndPointBPP = New BPolyPoint(PointTaken, CurrEnt)
+                        pInterSectionPntColl.Add(pEndPointBPP, PointsKey)
                     End If
-                    CurrEnt.addPnt(pEndPointColl)
+                    CurrEnt.addPnt(pEndPointBPP)
                 Next
             Else
                 'keine Break weil ohne Schnittpunkt die Geometry nicht gültig ist
@@ -334,8 +334,8 @@ Public Class TORTERIOAcBPoly
                             Dim BPSeg As New BPolySegment(BEnt, SPntP2.Pnt, SPntCurr.Pnt)
                             ' The piece's end points are rebuilt from the stored points, so
                             ' they must round to the same keys for this lookup to find them.
-                            Dim EntPoi As BPolyPoint = pInterSectionPntColl.Item(BPolyPoint.getKey(BPSeg.PntStart))
-                            EntPoi.addSegment(BPSeg)
+                            Dim StartPoi As BPolyPoint = pInterSectionPntColl.Item(BPolyPoint.getKey(BPSeg.PntStart))
+                            StartPoi.addSegment(BPSeg)
                             Dim EndPoi As BPolyPoint = pInterSectionPntColl.Item(BPolyPoint.getKey(BPSeg.PntEnd))
                             EndPoi.addSegment(BPSeg)
                         End If
